@@ -1,0 +1,127 @@
+Imports System.ComponentModel
+Imports System.Globalization
+Imports Microsoft.Win32
+Imports System.DirectoryServices.AccountManagement
+Imports Microsoft.Toolkit.Uwp.Notifications
+Imports Application = System.Windows.Forms.Application
+Imports Shapes = System.Windows.Forms.VisualStyles.VisualStyleElement
+
+Partial Public Class ZenriDex
+    Inherits System.Windows.Forms.Form
+
+#Region "Importing and Exporting Lists"
+
+    ''' <summary>
+    ''' Returns the file's text only when its first character is "{". A cancelled dialog, a missing
+    ''' file, a read error or any other content all give "error:blocks-invalid", so callers must
+    ''' check for that string.
+    ''' </summary>
+    Public Function ImportBlocks() As String
+        Dim importFileDialog As New Microsoft.WindowsAPICodePack.Dialogs.CommonOpenFileDialog With {
+                .Title = "Import blocks from file...",
+                .IsFolderPicker = False,
+                .Multiselect = False,
+                .EnsurePathExists = False,
+                .EnsureFileExists = True,
+                .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
+            }
+        importFileDialog.Filters.Add(New Microsoft.WindowsAPICodePack.Dialogs.CommonFileDialogFilter("ZenriDex Blocker block lists (*.ctbbl)", "*.ctbbl"))
+
+        Dim importString As String
+        If importFileDialog.ShowDialog() = Microsoft.WindowsAPICodePack.Dialogs.CommonFileDialogResult.Ok Then
+            Try
+                If IO.File.Exists(importFileDialog.FileName) Then
+                    Dim importedBlocks As String = ReadAllTextWithRetry(importFileDialog.FileName, 3, 500)
+                    ' Leading whitespace before "{" also counts as invalid.
+                    If importedBlocks.StartsWith("{") Then
+                        importString = importedBlocks
+                        Return importString
+                    End If
+                End If
+            Catch ex As Exception
+                importString = "error:blocks-invalid"
+                Return importString
+            End Try
+        End If
+
+        importString = "error:blocks-invalid"
+        Return importString
+    End Function
+
+    ''' <summary>
+    ''' data goes straight to WriteAllText and must already be the finished CSV text. Choosing an
+    ''' existing file replaces its contents.
+    ''' </summary>
+    Public Sub ExportStats(data As Object)
+        Dim cultureTextInfo As TextInfo = New CultureInfo("en-US", False).TextInfo
+
+        Dim saveFileDialog As New Microsoft.WindowsAPICodePack.Dialogs.CommonSaveFileDialog With {
+                .Title = "Export statistics to file...",
+                .DefaultExtension = "csv",
+                .DefaultFileName = "ZenriDex Blocker Statistics",
+                .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
+            }
+        saveFileDialog.Filters.Add(New Microsoft.WindowsAPICodePack.Dialogs.CommonFileDialogFilter("CSV file (*.csv)", "*.csv"))
+
+        If saveFileDialog.ShowDialog() = Microsoft.WindowsAPICodePack.Dialogs.CommonFileDialogResult.Ok Then
+            ' Any write failure only shows a message, and nothing is rethrown.
+            Try
+                IO.File.WriteAllText(saveFileDialog.FileName, data)
+            Catch ex As Exception
+                MsgBox("Error writing to the selected location. Please try saving somewhere else.")
+            End Try
+        End If
+    End Sub
+
+#End Region
+
+#Region "Installing and Repairing Browser Extensions"
+
+    Public Sub InstallBrowserExt(browser As String)
+        Try
+            Dim psi As New ProcessStartInfo With {
+                .FileName = AppDomain.CurrentDomain.BaseDirectory & "CTHostInstaller.exe",
+                .Arguments = browser & " false"
+            }
+
+            ' WaitForExit blocks this thread until the installer ends, so the browser starts only
+            ' after installation finishes.
+            Dim installProcess = Process.Start(psi)
+            installProcess.WaitForExit()
+            StartBrowser(browser, True)
+
+        Catch wex As Win32Exception
+            MsgBox("Administrative rights are required to perform this action. Please click close to dismiss the ""Install Extensions"" dialog, then click the ""Fix extensions"" button and try again.")
+        Catch ex As Exception
+            MsgBox("A required file: " & AppDomain.CurrentDomain.BaseDirectory & "CTHostInstaller.exe is missing. Please re-run the ZenriDex Blocker installer.")
+            WriteError(ex)
+        End Try
+    End Sub
+
+    Public Sub RefreshBrowser(browser As String)
+        Try
+            Dim startInfo As New ProcessStartInfo
+            startInfo.FileName = AppDomain.CurrentDomain.BaseDirectory & "CTHostInstaller.exe"
+            ' The trailing argument is "true" here and "false" in InstallBrowserExt, and that is
+            ' the only difference in the installer command line.
+            startInfo.Arguments = browser & " true"
+            ' The warning appears before the installer starts, so the user can save work before
+            ' the browser restarts.
+            MsgBox("A registry key required for the block to work is missing. ZenriDex Blocker will attempt to add it again." & vbNewLine & vbNewLine & "If the selected browser is currently running, it will be restarted. Please save your work before continuing.")
+            Dim installProc = Process.Start(startInfo)
+            installProc.WaitForExit()
+
+            ' The browser restarts only when the installer exits with code 1. Any other exit code
+            ' leaves it alone.
+            If installProc.ExitCode = 1 Then StartBrowser(browser, False)
+        Catch ocex As OperationCanceledException
+            MsgBox("Administrative rights are required to perform this action. Please close the ""Install Extensions"" dialog, click the ""Extension error"" button and try again.")
+        Catch ex As Exception
+            MsgBox("A required file: " & AppDomain.CurrentDomain.BaseDirectory & "CTHostInstaller.exe is missing. Please re-run the ZenriDex Blocker installer.")
+            WriteError(ex)
+        End Try
+    End Sub
+
+#End Region
+
+End Class
