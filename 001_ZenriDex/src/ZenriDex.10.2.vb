@@ -20,7 +20,7 @@ Partial Public Class ZenriDex
             ' Quick-start entries are only offered when there is no password, or when strict
             ' password mode is neither "true" nor lists "newblocks". Otherwise both lists stay
             ' empty and the menu is disabled.
-            If settings.jc.Password = "" OrElse (settings.jc.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.jc.PasswordStrict, {","}).Contains("newblocks")) Then
+            If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, {","}).Contains("newblocks")) Then
                 For Each pair As KeyValuePair(Of String, Block) In settings.Blocks
                     If pair.Key = "Frozen Turkey" OrElse pair.Key.StartsWith("Frozen Turkey,") Then
                         Dim bKey As String = pair.Key
@@ -119,7 +119,7 @@ Partial Public Class ZenriDex
                 startTimerList.DropDownItems.AddRange(customQuickStartDurations.OrderBy(Function(x) x.Text).ToArray())
                 ' Frozen Turkey entries are shown only in this mode, below a separator. Each group
                 ' is sorted by its displayed text.
-                If settings.jc.FrozenTurkeyMode = "true" Then
+                If settings.Options.FrozenTurkeyMode = "true" Then
                     startTimerList.DropDownItems.Add(New ToolStripSeparator())
                     startTimerList.DropDownItems.AddRange(customLockOnQuickStartDurations.OrderBy(Function(x) x.Text).ToArray())
                 End If

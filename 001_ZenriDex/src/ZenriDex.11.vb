@@ -82,11 +82,7 @@ Partial Public Class ZenriDex
                         ' discarded. An exception thrown inside the lambda stays on that Task and
                         ' never reaches the Catch below.
                         Task.Factory.StartNew(Sub()
-                                                  ' allowNotificationSound is read when the lambda
-                                                  ' executes on the pool thread, not at the moment the
-                                                  ' task is queued. A change made in between is what
-                                                  ' takes effect.
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -136,7 +132,7 @@ Partial Public Class ZenriDex
                         ' The notification is queued on the thread pool exactly as in the stable
                         ' edition. Its text does not mention which edition was missing.
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -181,7 +177,7 @@ Partial Public Class ZenriDex
                         ' Fire-and-forget: the method continues immediately and returns while the
                         ' notification is still being shown.
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -229,7 +225,7 @@ Partial Public Class ZenriDex
                         ' The notification is sent off the calling thread, so showNotification
                         ' must not assume it runs on the UI thread.
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -272,7 +268,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -313,7 +309,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -358,7 +354,7 @@ Partial Public Class ZenriDex
                         ' The notification runs on a pool thread. Any exception from
                         ' showNotification is invisible to the Catch below.
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -401,7 +397,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -442,7 +438,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -520,7 +516,7 @@ Partial Public Class ZenriDex
                                     ' Copying happens before the notification is queued, so the
                                     ' link is ready when the message tells the user to paste it.
                                     Task.Factory.StartNew(Sub()
-                                                              NotificationService.showNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                              ShowNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                                           End Sub)
                                 End If
                             Catch ex As Exception
@@ -535,7 +531,7 @@ Partial Public Class ZenriDex
 
                             ' This notification is queued on the thread pool like the others.
                             Task.Factory.StartNew(Sub()
-                                                      NotificationService.showNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                      ShowNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                                   End Sub)
                         End If
 
@@ -585,7 +581,7 @@ Partial Public Class ZenriDex
 
                         ' The notification is fired off without waiting for it.
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -630,7 +626,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -678,7 +674,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -720,7 +716,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -760,7 +756,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -800,7 +796,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -845,7 +841,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -888,7 +884,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -951,7 +947,7 @@ Partial Public Class ZenriDex
 
 
                                     Task.Factory.StartNew(Sub()
-                                                              NotificationService.showNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                              ShowNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                                           End Sub)
                                 End If
                             Catch ex As Exception
@@ -965,7 +961,7 @@ Partial Public Class ZenriDex
                             Clipboard.SetText(browserSuffix)
                             ' The notification is queued to the thread pool.
                             Task.Factory.StartNew(Sub()
-                                                      NotificationService.showNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                      ShowNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                                   End Sub)
                         End If
 
@@ -1026,7 +1022,7 @@ Partial Public Class ZenriDex
                 ' The notification is queued on the thread pool and the Case ends without waiting
                 ' for it.
                 Task.Factory.StartNew(Sub()
-                                          NotificationService.showNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                          ShowNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                       End Sub)
             ' "zen" probes six places. It starts with the machine-wide ProgramFiles and
             ' ProgramFilesX86, then LocalApplicationData and ApplicationData, then the two
@@ -1064,7 +1060,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -1107,7 +1103,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -1152,7 +1148,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
 
@@ -1197,7 +1193,7 @@ Partial Public Class ZenriDex
 
 
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception
@@ -1241,7 +1237,7 @@ Partial Public Class ZenriDex
                         ' The notification is fired without waiting, the same as in all the other
                         ' Cases.
                         Task.Factory.StartNew(Sub()
-                                                  NotificationService.showNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.", allowNotificationSound)
+                                                  ShowNotification("Browser extension link copied", "The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
                                               End Sub)
                     End If
                 Catch ex As Exception

@@ -40,6 +40,16 @@ Partial Public Class ZenriDex
                               End Sub)
     End Sub
 
+    Private Sub GetSettingsInput(ByVal settingsInput As String)
+        Try
+            settings = JsonConvert.DeserializeObject(Of Settings)(settingsInput)
+            WriteSettingsToDatabase()
+            PipeSettingsReloadMessage()
+        Catch e As Exception
+            WriteError(e)
+        End Try
+    End Sub
+
     Public Sub DeleteStats()
         Process.Start(AppDomain.CurrentDomain.BaseDirectory & "\ServiceHub.Helper.exe", "-delete-stats")
     End Sub
@@ -112,6 +122,11 @@ Partial Public Class ZenriDex
         web.WebBrowserShortcutsEnabled = False
     End Sub
 
+    Private Sub DisableShortcutsAfterLongDelay()
+        Threading.Thread.Sleep(1000)
+        web.WebBrowserShortcutsEnabled = False
+    End Sub
+
     Private Sub WebPreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles web.PreviewKeyDown
         Dim code = e.KeyData
         Select Case code
@@ -165,6 +180,28 @@ Partial Public Class ZenriDex
             zoom = Integer.Parse(CStr(zoomKey.GetValue("Zoom")))
         Catch e As Exception
             ResetZoom()
+        End Try
+    End Sub
+
+    Private Sub ZoomIn()
+        zoom = Math.Min(zoom + 10, 1000)
+        ApplyZoom()
+    End Sub
+
+    Private Sub ZoomOut()
+        zoom = Math.Max(zoom - 10, 10)
+        ApplyZoom()
+    End Sub
+
+    Private Sub ResetZoom()
+        SetZoomDependingOnDPI()
+        ApplyZoom()
+    End Sub
+
+    Private Sub ApplyZoom()
+        Try
+            web.Document.Body.Style = "zoom: " & zoom & "%"
+        Catch e As Exception
         End Try
     End Sub
 
@@ -334,6 +371,39 @@ Partial Public Class ZenriDex
         Catch e As Exception
         End Try
         Return False
+    End Function
+
+    ''' <summary>
+    ''' The browsers that are installed without the extension, comma separated. For each Chromium
+    ''' browser the last used profile is remembered in startBrowserSuffix, so StartBrowser opens the
+    ''' install page in that profile.
+    ''' </summary>
+    Private Function GetBrowserInstallList() As String
+        Dim localAppData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        Dim appData = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+        Dim list As New List(Of String)
+        customUserDataChrome = ChromeCustomUserDataDir()
+        customUserDataBrave = BraveCustomUserDataDir()
+        customUserDataEdge = EdgeCustomUserDataDir()
+        Dim chromium As New Dictionary(Of String, String) From {
+            {"chrome", If(customUserDataChrome Is Nothing, localAppData & "\Google\Chrome\User Data", FillInVariables(customUserDataChrome))},
+            {"brave", If(customUserDataBrave Is Nothing, localAppData & "\BraveSoftware\Brave-Browser\User Data", FillInVariables(customUserDataBrave))},
+            {"msedge", If(customUserDataEdge Is Nothing, localAppData & "\Microsoft\Edge\User Data", FillInVariables(customUserDataEdge))}
+        }
+        For Each browser In chromium
+            If File.Exists(browser.Value & "\Local State") Then
+                Dim profile = GetChromeProfile(browser.Value & "\Local State")
+                If profile Is Nothing Then profile = "Default"
+                startBrowserSuffix(browser.Key) = " --profile-directory=""" & profile & """"
+                Dim preferences = browser.Value & "\" & profile & "\Secure Preferences"
+                If Not File.Exists(preferences) OrElse Not ReadAllTextWithRetry(preferences, 3, 500).Contains("pganeibhckoanndahmnfggfoeofncnii") Then list.Add(browser.Key)
+            End If
+        Next
+        If Directory.Exists(appData & "\Mozilla\Firefox\Profiles") Then
+            If Not Directory.EnumerateDirectories(appData & "\Mozilla\Firefox\Profiles").Any(Function(d) File.Exists(d & "\extensions.json") AndAlso ReadAllTextWithRetry(d & "\extensions.json", 3, 500).Contains("zenridex@getzenridex.com")) Then list.Add("firefox")
+        End If
+        If File.Exists(appData & "\Opera Software\Opera Stable\Preferences") AndAlso Not ReadAllTextWithRetry(appData & "\Opera Software\Opera Stable\Preferences", 3, 500).Contains("efnolkfmdbinpkbnfigocgfglnhahldj") Then list.Add("opera")
+        Return String.Join(",", list)
     End Function
 
 End Class

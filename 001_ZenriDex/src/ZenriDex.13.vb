@@ -162,13 +162,6 @@ Partial Public Class ZenriDex
 
     End Function
 
-    Private components As System.ComponentModel.IContainer
-
-    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
-    Friend WithEvents trayOpen As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents trayAbout As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents trayExit As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents calculateAllowancesTimer As System.Windows.Forms.Timer
 
     <System.Diagnostics.DebuggerNonUserCode()>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

@@ -61,41 +61,6 @@ Partial Public Class ZenriDex
 
 End Class
 
-Public Class DoubleBufferedLabel
-    Inherits Label
-
-    Public Sub New()
-        ' AllPaintingInWmPaint skips the separate background erase and OptimizedDoubleBuffer
-        ' draws off-screen, so repaints do not flicker. UpdateStyles applies the change to a
-        ' handle that already exists.
-        SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, True)
-        UpdateStyles()
-    End Sub
-End Class
-
-Public Class DoubleBufferedForm
-    Inherits Form
-
-    Public Sub New()
-        SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, True)
-        UpdateStyles()
-    End Sub
-End Class
-
-Module Tools
-    ''' <summary>
-    ''' Splits a string on string delimiters, keeping empty entries.
-    ''' </summary>
-    ''' <param name="input">String to "Split"</param>
-    ''' <param name="delimiter">Delimiter to split on</param>
-    ''' <returns>List of strings</returns>
-    Public Function Split(input As String, ParamArray delimiter As String()) As String()
-        ' StringSplitOptions.None keeps empty entries, so "a||b" split on "|" gives {"a", "",
-        ' "b"}. With no delimiters passed, String.Split splits on whitespace, and a Nothing
-        ' input throws.
-        Return input.Split(delimiter, StringSplitOptions.None)
-    End Function
-End Module
 
 Public Class TrayHelper
 

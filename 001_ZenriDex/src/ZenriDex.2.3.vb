@@ -75,8 +75,8 @@ Partial Public Class ZenriDex
                         '------------------------------------------------------------
                         Dim uiPrefix As String = Chr(&H1B) & "[1;32m"
                         Dim uiSuffix As String = Chr(&H1B) & "[0m"
-                        If settings.Password.Password <> "" Then
-                            If settings.Password.PasswordStrict = "true" OrElse Tools.Split(settings.Password.PasswordStrict, ",").Contains("overview") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, ",").Contains("overview") Then
                                 Console.WriteLine("Error: Permission denied. Status of blocks is password protected." & vbNewLine)
                                 GoTo Skip
                             End If
@@ -106,8 +106,8 @@ Partial Public Class ZenriDex
                         '------------------------------------------------------------
                         ' This doesn't change any data.
                         '------------------------------------------------------------
-                        If settings.Password.Password <> "" Then
-                            If settings.Password.PasswordStrict = "true" OrElse Tools.Split(settings.Password.PasswordStrict, ",").Contains("overview") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, ",").Contains("overview") Then
                                 Console.WriteLine("Error: Permission denied. Status of blocks is password protected." & vbNewLine)
                                 GoTo Skip
                             End If
@@ -138,8 +138,8 @@ Partial Public Class ZenriDex
                         End Try
                     Case "-add-block"
                         '-add-block "Block Name"
-                        If settings.Password.Password <> "" Then
-                            If settings.Password.PasswordStrict = "true" OrElse Tools.Split(settings.Password.PasswordStrict, ",").Contains("newwebs") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, ",").Contains("newwebs") Then
                                 Console.WriteLine("Error: Permission denied. Editing blocks is password protected." & vbNewLine)
                                 GoTo Skip
                             End If
@@ -156,7 +156,7 @@ Partial Public Class ZenriDex
                                     .StartTime = "",
                                     .PomodoroTime = "",
                                     .Timer = "",
-                                    .Lock = If(settings.Password.Password <> "" AndAlso (settings.Password.PasswordStrict = "true" OrElse Tools.Split(settings.Password.PasswordStrict, ",").Contains("lock")), "spassword", "none"),
+                                    .Lock = If(settings.Options.Password <> "" AndAlso (settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, ",").Contains("lock")), "spassword", "none"),
                                     .LockUnblock = "true",
                                     .RestartUnblock = "true",
                                     .Break = "none",
@@ -190,8 +190,8 @@ Partial Public Class ZenriDex
                         '-add-device-block "Block Name"    | default lock
                         '-add-device-block "Block Name" -sign-out
                         '-add-device-block "Block Name" -shut-down
-                        If settings.Password.Password <> "" Then
-                            If settings.Password.PasswordStrict = "true" OrElse Tools.Split(settings.Password.PasswordStrict, ",").Contains("newwebs") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, ",").Contains("newwebs") Then
                                 Console.WriteLine("Error: Permission denied. Editing blocks is password protected." & vbNewLine)
                                 GoTo Skip
                             End If
@@ -394,7 +394,7 @@ Partial Public Class ZenriDex
                                 If secondInstance = True Then
                                     ForceSettingsReload()
                                 End If
-                            ElseIf settings.Password.Password = "" OrElse (settings.Password.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Password.PasswordStrict, ",").Contains("newwebs")) Then
+                            ElseIf settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, ",").Contains("newwebs")) Then
                                 Dim blockName As String = args(2)
                                 If blockName IsNot Nothing Then
                                     Dim validName = Nothing
@@ -520,7 +520,7 @@ Partial Public Class ZenriDex
                         Try
                             If args(2) = "CTMsgHostOrServiceHubHelper" Then
                                 If args(3) = "start" Then
-                                    If settings.Password.BlockCharity <> "true" Then
+                                    If settings.Options.BlockCharity <> "true" Then
                                         Dim pauseTime As DateTime = DateAndTime.Now.AddMinutes(10)
                                         settings.Additional.Paused = pauseTime.Year.ToString() & "," & pauseTime.Month.ToString() & "," & pauseTime.Day.ToString() & "," & pauseTime.Hour.ToString() & "," & pauseTime.Minute.ToString() & "," & pauseTime.Second.ToString()
                                         WriteSettingsToDatabase()
@@ -555,8 +555,8 @@ Partial Public Class ZenriDex
                                     allowFrozen = True
                                     blockName = blockName.Substring(1)
                                 End If
-                                If Not allowFrozen AndAlso settings.Password.Password <> "" Then
-                                    If settings.Password.PasswordStrict = "true" OrElse Tools.Split(settings.Password.PasswordStrict, ",").Contains("newblocks") Then
+                                If Not allowFrozen AndAlso settings.Options.Password <> "" Then
+                                    If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, ",").Contains("newblocks") Then
                                         Console.WriteLine("Error: Permission denied. Starting blocks is password protected." & vbNewLine)
                                         GoTo Skip
                                     End If
@@ -840,7 +840,7 @@ Partial Public Class ZenriDex
                     Case "-add"
                         ' -add "Block Name" -web "URL"
                         ' -add "Block Name" -exception "URL"
-                        If settings.Password.Password = "" OrElse (settings.Password.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Password.PasswordStrict, ",").Contains("newwebs")) Then
+                        If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, ",").Contains("newwebs")) Then
                             Try
                                 Dim blockName As String = args(2)
                                 If blockName IsNot Nothing AndAlso blockName <> "Frozen Turkey" AndAlso Not blockName.StartsWith("Frozen Turkey,") Then

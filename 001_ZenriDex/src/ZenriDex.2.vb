@@ -15,13 +15,7 @@ Imports Newtonsoft.Json
 Partial Public Class ZenriDex
     Inherits System.Windows.Forms.Form
 
-    Public settings As Settings
 
-    ''' <summary>
-    ''' Page host; ForceSettingsReload pushes fresh settings into it by calling a script function,
-    ''' so its document must already be loaded.
-    ''' </summary>
-    Public WithEvents web As WebBrowser
 
     ''' <summary>
     ''' Autostart uses the form "time,year,month,day,hour,minute". Once that moment is reached it is

@@ -15,10 +15,6 @@ Imports System.Runtime.CompilerServices
 Partial Public Class ZenriDex
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' A right click on the tray icon enables this menu.
-    ''' </summary>
-    Friend WithEvents trayMenu As ContextMenuStrip
 
     ''' <summary>
     ''' Returns the seconds logged for a block from startTime (inclusive) to endTime (exclusive).

@@ -141,7 +141,7 @@ Partial Public Class ZenriDex
                 ' Strict tables are summed without the per-minute cap, and strict exceptions may
                 ' push a minute below zero. The merge below clamps each minute to 0..60: strict 30
                 ' minus a 45-second exception gives -15, which with 50 normal seconds yields 35.
-                If settings.Stats.StatsStrict = "true" Then
+                If settings.Options.StatsStrict = "true" Then
                     For Each item In settings.Blocks(blockId).Web.Distinct
                         Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                         Dim stats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
@@ -418,10 +418,10 @@ Partial Public Class ZenriDex
     End Sub
 
     Private Sub SysTray_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tray.MouseClick
-        If e.Button = Windows.Forms.MouseButtons.Right Then
+        If e.Button = MouseButtons.Right Then
             ' Right click on icon, display menu
             trayMenu.Enabled = True
-        ElseIf e.Button = Windows.Forms.MouseButtons.Left Then
+        ElseIf e.Button = MouseButtons.Left Then
             ' Left click on icon, open
             appAllowedToShow = True
             ' Passing Not Visible means the page is refreshed only when the window was hidden; an
@@ -455,7 +455,7 @@ Partial Public Class ZenriDex
         ShowInTaskbar = True
 
         If shouldReopenAppMaximized Then
-            WindowState = Windows.Forms.FormWindowState.Maximized
+            WindowState = FormWindowState.Maximized
         End If
 
         MyBase.Show()

@@ -20,7 +20,7 @@ Partial Public Class ZenriDex
         Dim highlightColor As String = "rgba(0, 0, 0, 0.0)"
         ' "system" follows lastTheme. Both entries of chartColors2 are the same grey; index 0
         ' fills the bars and index 1 outlines the remainder series.
-        If settings.jc.Theme = "dark" OrElse (settings.jc.Theme = "system" AndAlso lastTheme = "dark") Then
+        If settings.Options.Theme = "dark" OrElse (settings.Options.Theme = "system" AndAlso lastTheme = "dark") Then
             chartColors2 = New String() {"rgba(66, 66, 71, 1.0)", "rgba(66, 66, 71, 1.0)"}
         End If
 

@@ -8,32 +8,6 @@ Imports System.IO
 Partial Public Class ZenriDex
     Inherits Form
 
-    Friend WithEvents tray As NotifyIcon
-
-    ''' <summary>
-    ''' currentVersion goes into the header of every error log entry with the "0.0#" invariant
-    ''' format, so 4.9 prints as "4.9" and a whole number such as 5 would print as "5.0".
-    ''' </summary>
-    Private currentVersion As Double = 4.9
-
-    Private firstRun As Boolean = False
-    Private shouldReopenAppMaximized = False
-
-    Private lastMinuteChecked As Integer = -1
-
-    Private zoom As Integer = 100
-
-    Private ignoreFirefoxPrivateBrowsing = False
-    Private ignoreChromeIncognito = False
-    Private ignoreBraveIncognito = False
-    Private ignoreEdgePrivateWindows = False
-
-    Private customUserDataChrome As String = Nothing
-    Private customUserDataBrave As String = Nothing
-    Private customUserDataEdge As String = Nothing
-
-    Private allowances As New Dictionary(Of String, String)
-    Private startBrowserSuffix As New Dictionary(Of String, String)
 
     ''' <summary>
     ''' Each connection points to its own SQLite file in the ZenriDex folder under the all-users
@@ -45,22 +19,6 @@ Partial Public Class ZenriDex
     Private dbHelper As SQLite.SQLiteConnection = New SQLite.SQLiteConnection("Data Source=" + Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\ZenriDex\data-helper.db;Version=3;")
     Private dbService As SQLite.SQLiteConnection = New SQLite.SQLiteConnection("Data Source=" + Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\ZenriDex\data-service.db;Version=3;")
 
-    Private lastTheme = GetThemeFromOS()
-
-    Private statusFormText = ""
-    Private statusFormLabel As New DoubleBufferedLabel()
-    Private statusFormClose As New DoubleBufferedLabel()
-    Private statusFormFont As New Font("Consolas", 8)
-    Private isDragging As Boolean = False
-    Private statusFormDisplayed As Boolean = False
-    Private statusFormTimer As New System.Windows.Forms.Timer()
-    Private statusFormDragged As Boolean = False
-
-    Private trayMenuOpened As Boolean = False
-    Private ignoreFirstStatusMouseMove As Boolean = True
-    Private statusFormLoading As Boolean = True
-
-    Private appOpening As Boolean = False
 
     ''' <summary>
     ''' Logs an exception under a header with the version and local time, followed by the full

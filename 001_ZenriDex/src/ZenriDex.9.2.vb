@@ -168,7 +168,7 @@ Partial Public Class ZenriDex
             If Not settings Is Nothing AndAlso Not statusFormDisplayed AndAlso Not trayMenuOpened Then
                 ' When a password protects the overview, either as strict "true" or as a list
                 ' containing "overview", the plain tooltip is shown instead of the popup.
-                If settings.jc.Password = "" OrElse (settings.jc.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.jc.PasswordStrict, {","}).Contains("overview")) Then
+                If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, {","}).Contains("overview")) Then
                     TrayHelper.RemoveTooltip(tray)
                     ' A single mouse move is skipped after this flag is set.
                     If ignoreFirstStatusMouseMove Then
@@ -204,7 +204,7 @@ Partial Public Class ZenriDex
         ' The close label is placed 2 px from the right edge and 5 px from the top. This is
         ' recomputed after every resize.
         statusFormClose.Location = New Point(statusForm.ClientSize.Width - statusFormClose.Width - 2, 5)
-        Dim currentTheme As String = settings.jc.Theme
+        Dim currentTheme As String = settings.Options.Theme
         ' "system" falls back to lastTheme, the last resolved theme.
         If currentTheme = "system" Then
             currentTheme = lastTheme

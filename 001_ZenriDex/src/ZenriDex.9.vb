@@ -22,32 +22,6 @@ Partial Public Class ZenriDex
 #End Region
 
 #Region "Private"
-    ''' <summary>
-    ''' Tray submenu listing the blocks that can be started. TrayMenu_Opening clears and refills it
-    ''' every time the tray menu opens.
-    ''' </summary>
-    Friend WithEvents startTimerList As ToolStripMenuItem
-
-    ''' <summary>
-    ''' Cursor position at the hover that placed the popup. It is shared, like statusForm, so every
-    ''' instance sees the same value.
-    ''' </summary>
-    Private Shared initialStatusFormCursorPosition As Point
-    ''' <summary>
-    ''' Grab point inside the status label, in label coordinates. It is recorded on left mouse down
-    ''' and used to compute drag deltas.
-    ''' </summary>
-    Private startPoint As Point
-    ''' <summary>
-    ''' Last size applied to the popup, so GetTrayText resizes only when the measured text size
-    ''' changes.
-    ''' </summary>
-    Private lastStatusFormSize As Size
-    ''' <summary>
-    ''' Theme the popup colors were last painted for. When the current theme matches, recoloring is
-    ''' skipped.
-    ''' </summary>
-    Private lastStatusTheme As String
 
 #End Region
 

@@ -37,17 +37,6 @@ Partial Public Class ZenriDex
     Private Shared Function GetDeviceCaps(ByVal hdc As IntPtr, ByVal nIndex As DeviceCap) As Int32
     End Function
 
-    ''' <summary>
-    ''' One borderless popup shared by every instance of the class, created when the type
-    ''' initialises. Manual start position means the code must set its location itself. TopMost and
-    ''' no taskbar button let it float above other windows as a status overlay.
-    ''' </summary>
-    Private Shared statusForm As New DoubleBufferedForm With {
-        .FormBorderStyle = FormBorderStyle.None,
-        .StartPosition = FormStartPosition.Manual,
-        .ShowInTaskbar = False,
-        .TopMost = True
-    }
 
     ''' <summary>
     ''' Shows the window without taking focus from the app the user is in. It then places it in the

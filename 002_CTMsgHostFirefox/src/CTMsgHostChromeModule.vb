@@ -356,7 +356,7 @@ Friend Module CTMsgHostChromeModule
                         End If
                     End If
                 Next
-                browserString = "{""version"": ""5"", ""blockListInfo"" : " & JsonConvert.SerializeObject(listInfo) & ", ""paused"": """ & currentSettings.Additional.Paused & """, ""statsEnabled"": """ & currentSettings.h.StatsEnabled & """, ""statsEnabledIncognito"": """ & currentSettings.h.StatsEnabledIncognito & """, ""statsStrict"": """ & currentSettings.h.StatsStrict & """, ""blockEmbedded"": """ & currentSettings.h.BlockEmbedded & """, ""blockCharity"": """ & currentSettings.h.BlockCharity & """, ""blockInactive"": """ & currentSettings.h.BlockInactive & """, ""forceAllowFile"": """ & currentSettings.h.ForceAllowFile & """, ""isPro"": """ & currentSettings.Additional.ProStatus & """, ""ignoreIncognito"": """ & ignoreIncognito & """}"
+                browserString = "{""version"": ""5"", ""blockListInfo"" : " & JsonConvert.SerializeObject(listInfo) & ", ""paused"": """ & currentSettings.Additional.Paused & """, ""statsEnabled"": """ & currentSettings.Options.StatsEnabled & """, ""statsEnabledIncognito"": """ & currentSettings.Options.StatsEnabledIncognito & """, ""statsStrict"": """ & currentSettings.Options.StatsStrict & """, ""blockEmbedded"": """ & currentSettings.Options.BlockEmbedded & """, ""blockCharity"": """ & currentSettings.Options.BlockCharity & """, ""blockInactive"": """ & currentSettings.Options.BlockInactive & """, ""forceAllowFile"": """ & currentSettings.Options.ForceAllowFile & """, ""isPro"": """ & currentSettings.Additional.ProStatus & """, ""ignoreIncognito"": """ & ignoreIncognito & """}"
             End If
         Catch ex As Exception
             ' On any failure the browser gets a string with no blocks and pause off. The incognito
@@ -419,7 +419,7 @@ Friend Module CTMsgHostChromeModule
                 End While
             Next
 
-            If currentSettings.h.StatsStrict = "true" Then
+            If currentSettings.Options.StatsStrict = "true" Then
                 For Each web As String In currentSettings.Blocks(blockId).Web.Distinct
                     Dim url As String = web.Replace("%", "\%").Replace("*", "%")
                     Dim command As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & dateStringStart & " AND date < " & dateStringEnd & ")" & userSql & " AND (domain LIKE @url OR domain LIKE '%.' || @url ESCAPE '\' OR domain LIKE @url || '/%' ESCAPE '\' OR domain LIKE '%.' || @url || '/%' ESCAPE '\') GROUP BY date", dbBrowser)
@@ -462,7 +462,7 @@ Friend Module CTMsgHostChromeModule
                 End While
             Next
 
-            If currentSettings.h.StatsStrict = "true" Then
+            If currentSettings.Options.StatsStrict = "true" Then
                 For Each exceptionEntry As String In exceptionList
                     Dim url As String = exceptionEntry.Replace("%", "\%").Replace("*", "%")
                     Dim command As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & dateStringStart & " AND date < " & dateStringEnd & ")" & userSql & " AND (domain LIKE @url OR domain LIKE '%.' || @url ESCAPE '\' OR domain LIKE @url || '/%' ESCAPE '\' OR domain LIKE '%.' || @url || '/%' ESCAPE '\') GROUP BY date", dbBrowser)
@@ -525,7 +525,7 @@ Friend Module CTMsgHostChromeModule
                 End If
             Next
 
-            If currentSettings.h.StatsStrict = "true" Then
+            If currentSettings.Options.StatsStrict = "true" Then
                 For Each app As String In currentSettings.Blocks(blockId).Apps.Distinct
                     Dim url As String = app.Replace("%", "\%").Replace("*", "%")
                     Dim qry As String = Nothing
