@@ -50,7 +50,9 @@ Partial Public Class ZenriDex
     ''' and 144 DPI also gives 1.5.
     ''' </summary>
     Private Function GetScalingFactors() As Single
-        Dim hdc As IntPtr = Graphics.FromHwnd(IntPtr.Zero).GetHdc()
+        Using screenGraphics As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+        Dim hdc As IntPtr = screenGraphics.GetHdc()
+        Try
         Dim nativeHeight As Integer = GetDeviceCaps(hdc, DeviceCap.VERTRES)
         Dim scaledHeight As Integer = GetDeviceCaps(hdc, DeviceCap.DESKTOPVERTRES)
         Dim logicalDpiY As Integer = GetDeviceCaps(hdc, DeviceCap.LOGPIXELSY)
@@ -58,6 +60,10 @@ Partial Public Class ZenriDex
         Dim dpiScalingFactor As Single = CSng(logicalDpiY) / 96.0!
         Dim scalingFactor As Single = If(zoomFactor <> 1.0!, zoomFactor, dpiScalingFactor)
         Return scalingFactor
+        Finally
+            screenGraphics.ReleaseHdc(hdc)
+        End Try
+        End Using
     End Function
 
     Private Sub SetZoomDependingOnDPI()
@@ -143,6 +149,8 @@ Partial Public Class ZenriDex
     End Sub
 
     Private Sub CheckVersions()
+        ' The versions read are Windows' and Internet Explorer's, so the check applies on Windows only.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return
         Try
             ' AndAlso binds tighter than OrElse, so this matches Windows 6.1 or later, or any
             ' major version above 6, when the browser control is older than 11. The app exits

@@ -48,6 +48,7 @@ Partial Public Class ZenriDex
                         ' previous zenridex
                         '------------------------------------------------------------
                         firstRun = True
+                        Global.ZenriDex.FirstRun.Show()
                         showApp = True
                         close = False
                         enter = False

@@ -1,0 +1,20 @@
+#!/usr/bin/env bash
+# Builds everything and runs the tests under Mono and Xvfb; installs Mono and Xvfb from Debian's packages when missing.
+set -eo pipefail
+cd "$(dirname "$0")"
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb sqlite3 >/dev/null
+fi
+dotnet build ZenriDex.slnx -nologo -v q
+export MONO_IOMAP=all
+passed=0; failed=0; status=0
+for runner in 001_ZenriDex/ZenriDexTests/bin/Debug/net48/ZenriDexTests.exe; do
+  out=$(cd "$(dirname "$runner")" && xvfb-run -a mono "$(basename "$runner")" 2>&1) || status=1
+  echo "$out"
+  summary=$(grep -E 'Total: [0-9]+' <<<"$out" | tail -1)
+  total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary"); bad=$(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$summary"); errors=$(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$summary")
+  [ -n "$summary" ] || { total=0; bad=1; errors=0; status=1; }
+  passed=$((passed + total - bad)); failed=$((failed + bad + errors))
+done
+echo "$passed passed, $failed failed"
+exit $status
