@@ -64,7 +64,7 @@ Partial Public Class ZenriDex
                         Try
                             Title = args(2)
                             Message = args(3)
-                            Task.Factory.StartNew(Sub() MessageBox.Show(Message, Title))
+                            ShowNotification(Title, Message)
                         Catch ex As Exception
                             Console.WriteLine("Print available command line arguments using -help" & vbNewLine)
                         End Try
