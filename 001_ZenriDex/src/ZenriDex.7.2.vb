@@ -435,7 +435,7 @@ Partial Public Class ZenriDex
                         Next
 
                         Dim cmd As SqliteCommand
-                        If chartOptions.StartsWith("file://") Then
+                        If chartOptions.ToLower.StartsWith("file://") Then
                             ' Here each top-list entry is a whole domain, so it is matched with
                             ' domain = rather than with the cut expression.
                             cmd = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND domain = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser)
