@@ -127,4 +127,21 @@ Public Class TrayTests
         Blocker.CallPrivate(form, "CalculateAllowancesTimer_Tick", Nothing, EventArgs.Empty)
         Assert.Same(allowances, Blocker.Field(form, "allowances"))
     End Sub
+
+    <Fact>
+    Public Sub AThemeChangeSwapsTheTrayIconForTheTaskbarsTheme()
+        Dim form = Blocker.Start()
+        Dim tray = CType(Blocker.Field(form, "tray"), NotifyIcon)
+        Using personalize = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Themes\Personalize")
+            personalize.SetValue("AppsUseLightTheme", If(CStr(Blocker.Field(form, "lastTheme")) = "light", 1, 0))
+            For Each light In {0, 1}
+                personalize.SetValue("SystemUsesLightTheme", light)
+                Blocker.CallPrivate(form, "ThemeChanged", Nothing, New Microsoft.Win32.UserPreferenceChangedEventArgs(Microsoft.Win32.UserPreferenceCategory.General))
+                ' A dark taskbar gets the light icon, a light one the dark icon.
+                Assert.Equal(light = 0, tray.Icon.ToBitmap().GetPixel(8, 8).R > 128)
+            Next
+            personalize.DeleteValue("SystemUsesLightTheme")
+            personalize.DeleteValue("AppsUseLightTheme")
+        End Using
+    End Sub
 End Class
