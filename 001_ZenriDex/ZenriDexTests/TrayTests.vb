@@ -34,7 +34,7 @@ Public Class TrayTests
         Assert.Equal(30.0, (ParseTime(block.Lock) - ParseTime(block.StartTime)).TotalMinutes)
         ' The start is stored, and the next opening offers no durations for the running block.
         Dim stored = CStr(Blocker.Query("data-app", "SELECT value FROM settings WHERE key = 'settings'"))
-        Assert.Contains("""lock"":""" & block.Lock & """", CStr(Blocker.CallPrivate(form, "DeobfuscateString", stored.Substring(5), 17)))
+        Assert.Contains("""lock"":""" & block.Lock & """", CStr(GetType(Global.ZenriDex.ZenriDex).Assembly.GetType("ZenriDex.Tools").GetMethod("DeobfuscateString").Invoke(Nothing, {stored.Substring(5), 17})))
         Assert.False(Item(OpenStartMenu(form), "Distractions").Enabled)
     End Sub
 

@@ -51,18 +51,18 @@ Partial Public Class ZenriDex
     ''' </summary>
     Private Function GetScalingFactors() As Single
         Using screenGraphics As Graphics = Graphics.FromHwnd(IntPtr.Zero)
-        Dim hdc As IntPtr = screenGraphics.GetHdc()
-        Try
-        Dim nativeHeight As Integer = GetDeviceCaps(hdc, DeviceCap.VERTRES)
-        Dim scaledHeight As Integer = GetDeviceCaps(hdc, DeviceCap.DESKTOPVERTRES)
-        Dim logicalDpiY As Integer = GetDeviceCaps(hdc, DeviceCap.LOGPIXELSY)
-        Dim zoomFactor As Single = CSng(scaledHeight) / CSng(nativeHeight)
-        Dim dpiScalingFactor As Single = CSng(logicalDpiY) / 96.0!
-        Dim scalingFactor As Single = If(zoomFactor <> 1.0!, zoomFactor, dpiScalingFactor)
-        Return scalingFactor
-        Finally
-            screenGraphics.ReleaseHdc(hdc)
-        End Try
+            Dim hdc As IntPtr = screenGraphics.GetHdc()
+            Try
+                Dim nativeHeight As Integer = GetDeviceCaps(hdc, DeviceCap.VERTRES)
+                Dim scaledHeight As Integer = GetDeviceCaps(hdc, DeviceCap.DESKTOPVERTRES)
+                Dim logicalDpiY As Integer = GetDeviceCaps(hdc, DeviceCap.LOGPIXELSY)
+                Dim zoomFactor As Single = CSng(scaledHeight) / CSng(nativeHeight)
+                Dim dpiScalingFactor As Single = CSng(logicalDpiY) / 96.0!
+                Dim scalingFactor As Single = If(zoomFactor <> 1.0!, zoomFactor, dpiScalingFactor)
+                Return scalingFactor
+            Finally
+                screenGraphics.ReleaseHdc(hdc)
+            End Try
         End Using
     End Function
 

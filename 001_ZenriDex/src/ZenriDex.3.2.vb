@@ -384,20 +384,6 @@ Partial Public Class ZenriDex
         End Try
     End Sub
 
-    Private Function DeobfuscateString(obfuscated As String, key As Integer) As String
-        ' The input is read as pairs of hex digits. A trailing odd character is dropped, and a
-        ' pair that is not hex makes Convert throw.
-        Dim bytes As String() = Enumerable.Range(0, obfuscated.Length \ 2).Select(Function(x) obfuscated.Substring(x * 2, 2)).ToArray()
-        Dim deobfuscatedBytes As System.Collections.Generic.List(Of Byte) = New List(Of Byte)()
-
-        For Each b As String In bytes
-            Dim deobfuscatedByte As Integer = (((Convert.ToInt32(b, 16) - key) + 256) Mod 256)
-            deobfuscatedBytes.Add(CType(deobfuscatedByte, Byte))
-        Next
-
-        Return System.Text.Encoding.UTF8.GetString(deobfuscatedBytes.ToArray())
-    End Function
-
     Private Function ObfuscateString(input As String, key As Integer) As String
         Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(input)
         Dim obfuscatedBuilder As New Text.StringBuilder()

@@ -175,7 +175,8 @@ Friend Module CTMsgHostChromeModule
             If version = 4 Then
                 Dim setting As String = TryCast(New SQLiteCommand("SELECT value from settings where key = 'settings'", dbApp).ExecuteScalar(), String)
                 If setting IsNot Nothing AndAlso setting <> "" Then
-                    ' The blocker stores the row as "CTB", a 2-digit key and hex bytes (see its LoadSettings).
+                    ' The blocker stores the row as "CTB", a 2-digit key and hex bytes (see its
+                    ' LoadSettings); Tools' DeobfuscateString reads it back.
                     If setting.StartsWith("CTB") Then
                         setting = DeobfuscateString(setting.Substring(5), Integer.Parse(setting.Substring(3, 2)))
                     End If
@@ -187,20 +188,6 @@ Friend Module CTMsgHostChromeModule
             WriteError(ex)
         End Try
     End Sub
-
-    ''' <summary>
-    ''' The blocker's DeobfuscateString: each pair of hex digits is a UTF-8 byte plus the key, mod 256.
-    ''' </summary>
-    Private Function DeobfuscateString(obfuscated As String, key As Integer) As String
-        Dim bytes As String() = Enumerable.Range(0, obfuscated.Length \ 2).Select(Function(x) obfuscated.Substring(x * 2, 2)).ToArray()
-        Dim deobfuscatedBytes As List(Of Byte) = New List(Of Byte)()
-
-        For Each b As String In bytes
-            deobfuscatedBytes.Add(CType((((Convert.ToInt32(b, 16) - key) + 256) Mod 256), Byte))
-        Next
-
-        Return Encoding.UTF8.GetString(deobfuscatedBytes.ToArray())
-    End Function
 
     Private Sub UpdateBrowserString()
         Try
