@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
-# Builds everything and runs the tests under Mono and Xvfb; installs Mono and Xvfb from Debian's packages when missing.
+# Builds everything and runs the tests under Mono and Xvfb; installs Mono, Xvfb and xwininfo from Debian's packages when missing.
 set -eo pipefail
 cd "$(dirname "$0")"
-if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
-  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb sqlite3 >/dev/null
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v xwininfo >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb sqlite3 x11-utils >/dev/null
 fi
 dotnet build ZenriDex.slnx -nologo -v q
 export MONO_IOMAP=all

@@ -70,9 +70,13 @@ Public Class TrayTests
         form.OpenWindow(False)
         Assert.Equal("true", form.settings.Options.CloseToTray)
         form.Close()
+        Application.DoEvents()
         Assert.False(form.IsDisposed)
         Assert.False(form.Visible)
         Assert.True(tray.Visible)
+        ' Visible alone doesn't tell: the X window must be unmapped too.
+        Dim xwininfo = Process.Start(New ProcessStartInfo("xwininfo", "-id " & form.Handle.ToString()) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.Contains("IsUnMapped", xwininfo.StandardOutput.ReadToEnd())
 
         form.OpenWindow(False)
         form.settings.Options.CloseToTray = "false"

@@ -33,8 +33,8 @@ Partial Public Class ZenriDex
             Else
                 shouldReopenAppMaximized = False
             End If
-            Me.Hide()
             ShowInTaskbar = False
+            Me.Hide()
         Else
             DisposeOpenObjects()
         End If
