@@ -52,11 +52,22 @@ Public Class FrameTests
                 Assert.NotNull(first("blockListInfo"))
                 WriteFrame(input, """stats@" & domain.ToUpperInvariant() & """")
                 WriteFrame(input, """stats@" & domain & """")
+                ' Frames that wait in the pipe together, a long one and a non-ASCII title among them.
+                Dim burst As New MemoryStream()
+                For Each message As String In {"""stats@" & domain & """", """stats@" & New String("x"c, 2100) & """", """titleStats@Ça " & domain & """"}
+                    WriteFrame(burst, message)
+                Next
+                input.Write(burst.ToArray(), 0, CInt(burst.Length))
+                input.Flush()
                 ' The first timer tick (5 s) flushes the counted seconds, then re-sends the state.
                 Assert.Equal("5", CStr(JObject.Parse(ReadFrame(output))("version")))
                 Using cmd As New SQLiteCommand("SELECT SUM(seconds) FROM stats WHERE domain = @d", browser)
                     cmd.Parameters.AddWithValue("@d", domain)
-                    Assert.Equal(4L, Convert.ToInt64(cmd.ExecuteScalar()))
+                    Assert.Equal(6L, Convert.ToInt64(cmd.ExecuteScalar()))
+                End Using
+                Using cmd As New SQLiteCommand("SELECT SUM(seconds) FROM statsTitle WHERE title = @t", browser)
+                    cmd.Parameters.AddWithValue("@t", "ça " & domain)
+                    Assert.Equal(2L, Convert.ToInt64(cmd.ExecuteScalar()))
                 End Using
                 WriteFrame(input, "")
                 input.Close()
@@ -64,7 +75,7 @@ Public Class FrameTests
                 Assert.Equal(0, p.ExitCode)
             End Using
         Finally
-            Using cmd As New SQLiteCommand("DELETE FROM stats WHERE domain = @d", browser)
+            Using cmd As New SQLiteCommand("DELETE FROM stats WHERE domain = @d; DELETE FROM statsTitle WHERE title = 'ça ' || @d", browser)
                 cmd.Parameters.AddWithValue("@d", domain)
                 cmd.ExecuteNonQuery()
             End Using

@@ -42,62 +42,66 @@ Friend Module CTMsgHostChromeModule
         ' only through EndGracefully on an empty message.
         While InlineAssignHelper(input, Read()) IsNot Nothing
             Try
-                If input <> "" Then
-                    If input.StartsWith("""blocked") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\"), {"@"})
-                        ' Whole seconds since 1970 in local time, not UTC. Each block hit keeps
-                        ' its own timestamp instead of a minute bucket.
-                        Dim dateString As String = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second, 0).Subtract(New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
-                        If blocked.ContainsKey(inputParts(1)) Then
-                            blocked(inputParts(1)).Add(dateString)
-                        Else
-                            blocked.Add(inputParts(1), {dateString}.ToList)
+                ' The timer thread's flush copies and clears the same dictionaries under this lock.
+                SyncLock blocked
+                    If input <> "" Then
+                        If input.StartsWith("""blocked") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\"), {"@"})
+                            ' Whole seconds since 1970 in local time, not UTC. Each block hit keeps
+                            ' its own timestamp instead of a minute bucket.
+                            Dim dateString As String = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second, 0).Subtract(New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
+                            If blocked.ContainsKey(inputParts(1)) Then
+                                blocked(inputParts(1)).Add(dateString)
+                            Else
+                                blocked.Add(inputParts(1), {dateString}.ToList)
+                            End If
+                        ElseIf input.StartsWith("""stats") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
+                            If stats.ContainsKey(inputParts(1)) Then
+                                ' Each stats message adds 2 seconds for its lowercased key. The keys
+                                ' are written to the database on the next flush.
+                                stats(inputParts(1)) += 2
+                            Else
+                                stats.Add(inputParts(1), 2)
+                            End If
+                        ElseIf input.StartsWith("""strictStats") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
+                            If statsStrict.ContainsKey(inputParts(1)) Then
+                                statsStrict(inputParts(1)) += 2
+                            Else
+                                statsStrict.Add(inputParts(1), 2)
+                            End If
+                        ElseIf input.StartsWith("""titleStats") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
+                            If statsTitle.ContainsKey(inputParts(1)) Then
+                                statsTitle(inputParts(1)) += 2
+                            Else
+                                statsTitle.Add(inputParts(1), 2)
+                            End If
+                        ElseIf input.StartsWith("""titleStrictStats") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
+                            If statsTitleStrict.ContainsKey(inputParts(1)) Then
+                                statsTitleStrict(inputParts(1)) += 2
+                            Else
+                                statsTitleStrict.Add(inputParts(1), 2)
+                            End If
+                        ElseIf input.StartsWith("""open-blocker") Then
+                            Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ServiceHub.Helper.exe", "-open-blocker")
+                        ElseIf input.StartsWith("""pause") Then
+                            Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ServiceHub.Helper.exe", "-pause")
+                        ElseIf input.StartsWith("""add-block") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\\@", "\\"), {"@"})
+                            Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ZenriDex Blocker.exe", "-add " & QuoteArgument(inputParts(1).Replace("\\", "@").Replace("\""""", "\""").Replace("\""", """")) & " -web " & QuoteArgument(inputParts(2).Replace("\\", "@").Replace("\""""", "\""").Replace("\""", """")))
+                        ElseIf input.StartsWith("""start-block") Then
+                            Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\\@", "\\"), {"@"})
+                            Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ZenriDex Blocker.exe", "-start " & QuoteArgument(inputParts(1).Replace("\\", "@").Replace("\""""", "\""").Replace("\""", """")))
                         End If
-                    ElseIf input.StartsWith("""stats") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
-                        If stats.ContainsKey(inputParts(1)) Then
-                            ' Each stats message adds 2 seconds for its lowercased key. The keys
-                            ' are written to the database on the next flush.
-                            stats(inputParts(1)) += 2
-                        Else
-                            stats.Add(inputParts(1), 2)
-                        End If
-                    ElseIf input.StartsWith("""strictStats") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
-                        If statsStrict.ContainsKey(inputParts(1)) Then
-                            statsStrict(inputParts(1)) += 2
-                        Else
-                            statsStrict.Add(inputParts(1), 2)
-                        End If
-                    ElseIf input.StartsWith("""titleStats") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
-                        If statsTitle.ContainsKey(inputParts(1)) Then
-                            statsTitle(inputParts(1)) += 2
-                        Else
-                            statsTitle.Add(inputParts(1), 2)
-                        End If
-                    ElseIf input.StartsWith("""titleStrictStats") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\""", """").Replace("\\@", "\\").ToLowerInvariant, {"@"})
-                        If statsTitleStrict.ContainsKey(inputParts(1)) Then
-                            statsTitleStrict(inputParts(1)) += 2
-                        Else
-                            statsTitleStrict.Add(inputParts(1), 2)
-                        End If
-                    ElseIf input.StartsWith("""open-blocker") Then
-                        Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ServiceHub.Helper.exe", "-open-blocker")
-                    ElseIf input.StartsWith("""pause") Then
-                        Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ServiceHub.Helper.exe", "-pause")
-                    ElseIf input.StartsWith("""add-block") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\\@", "\\"), {"@"})
-                        Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ZenriDex Blocker.exe", "-add " & QuoteArgument(inputParts(1).Replace("\\", "@").Replace("\""""", "\""").Replace("\""", """")) & " -web " & QuoteArgument(inputParts(2).Replace("\\", "@").Replace("\""""", "\""").Replace("\""", """")))
-                    ElseIf input.StartsWith("""start-block") Then
-                        Dim inputParts As String() = Tools.Split(input.Trim(""""c).Replace("\\@", "\\"), {"@"})
-                        Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ZenriDex Blocker.exe", "-start " & QuoteArgument(inputParts(1).Replace("\\", "@").Replace("\""""", "\""").Replace("\""", """")))
+                    Else
+                        EndGracefully()
                     End If
-                Else
-                    EndGracefully()
-                End If
+                End SyncLock
             Catch ex As Exception
+                WriteError(ex)
             End Try
         End While
     End Sub
@@ -151,17 +155,21 @@ Friend Module CTMsgHostChromeModule
         Try
             ' A DisablePrivateBrowsing value of 1 in either hive sets this flag. Nothing here
             ' resets it to "false". A missing key or value leaves it unchanged.
-            If GetLMRegistryKey("SOFTWARE\Policies\Mozilla\Firefox") IsNot Nothing AndAlso GetLMRegistryKey("SOFTWARE\Policies\Mozilla\Firefox").GetValue("DisablePrivateBrowsing") IsNot Nothing AndAlso CInt(GetLMRegistryKey("SOFTWARE\Policies\Mozilla\Firefox").GetValue("DisablePrivateBrowsing")) = 1 Then
-                ignoreIncognito = "true"
-            End If
+            Using policyKey As Microsoft.Win32.RegistryKey = GetLMRegistryKey("SOFTWARE\Policies\Mozilla\Firefox")
+                If policyKey IsNot Nothing AndAlso policyKey.GetValue("DisablePrivateBrowsing") IsNot Nothing AndAlso CInt(policyKey.GetValue("DisablePrivateBrowsing")) = 1 Then
+                    ignoreIncognito = "true"
+                End If
+            End Using
         Catch ex As Exception
 
         End Try
 
         Try
-            If GetCURegistryKey("SOFTWARE\Policies\Mozilla\Firefox") IsNot Nothing AndAlso GetCURegistryKey("SOFTWARE\Policies\Mozilla\Firefox").GetValue("DisablePrivateBrowsing") IsNot Nothing AndAlso CInt(GetCURegistryKey("SOFTWARE\Policies\Mozilla\Firefox").GetValue("DisablePrivateBrowsing")) = 1 Then
-                ignoreIncognito = "true"
-            End If
+            Using policyKey As Microsoft.Win32.RegistryKey = GetCURegistryKey("SOFTWARE\Policies\Mozilla\Firefox")
+                If policyKey IsNot Nothing AndAlso policyKey.GetValue("DisablePrivateBrowsing") IsNot Nothing AndAlso CInt(policyKey.GetValue("DisablePrivateBrowsing")) = 1 Then
+                    ignoreIncognito = "true"
+                End If
+            End Using
         Catch ex As Exception
 
         End Try
@@ -422,6 +430,8 @@ Friend Module CTMsgHostChromeModule
                         dateSeconds(date1) = 60
                     End If
                 End While
+                reader.Close()
+                command.Dispose()
             Next
 
             If currentSettings.Options.StatsStrict = "true" Then
@@ -443,6 +453,8 @@ Friend Module CTMsgHostChromeModule
                             dateSeconds(date1) = 60
                         End If
                     End While
+                    reader.Close()
+                    command.Dispose()
                 Next
             End If
 
@@ -450,7 +462,7 @@ Friend Module CTMsgHostChromeModule
             ' app seconds are added. It only reduces minutes already present and never goes below
             ' zero. For example, web 50 + 30 is capped to 60, then a 30 s exception leaves 30.
             ' Moving these loops changes the result.
-            For Each exceptionEntry As String In exceptionList
+            For Each exceptionEntry As String In exceptionList.Distinct
                 Dim url As String = exceptionEntry.Replace("%", "\%").Replace("*", "%")
                 Dim command As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " & dateStringStart & " AND date < " & dateStringEnd & ")" & userSql & " AND (domain LIKE @url OR domain LIKE '%.' || @url ESCAPE '\' OR domain LIKE @url || '/%' ESCAPE '\' OR domain LIKE '%.' || @url || '/%' ESCAPE '\') GROUP BY date", dbBrowser)
                 command.Parameters.Add(New SQLiteParameter("@url", url))
@@ -465,10 +477,12 @@ Friend Module CTMsgHostChromeModule
                         End If
                     End If
                 End While
+                reader.Close()
+                command.Dispose()
             Next
 
             If currentSettings.Options.StatsStrict = "true" Then
-                For Each exceptionEntry As String In exceptionList
+                For Each exceptionEntry As String In exceptionList.Distinct
                     Dim url As String = exceptionEntry.Replace("%", "\%").Replace("*", "%")
                     Dim command As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & dateStringStart & " AND date < " & dateStringEnd & ")" & userSql & " AND (domain LIKE @url OR domain LIKE '%.' || @url ESCAPE '\' OR domain LIKE @url || '/%' ESCAPE '\' OR domain LIKE '%.' || @url || '/%' ESCAPE '\') GROUP BY date", dbBrowser)
                     command.Parameters.Add(New SQLiteParameter("@url", url))
@@ -483,6 +497,8 @@ Friend Module CTMsgHostChromeModule
                             End If
                         End If
                     End While
+                    reader.Close()
+                    command.Dispose()
                 Next
             End If
 
@@ -527,6 +543,8 @@ Friend Module CTMsgHostChromeModule
                             dateSeconds(date1) = 60
                         End If
                     End While
+                    reader.Close()
+                    command.Dispose()
                 End If
             Next
 
@@ -568,6 +586,8 @@ Friend Module CTMsgHostChromeModule
                                 dateSeconds(date1) = 60
                             End If
                         End While
+                        reader.Close()
+                        command.Dispose()
                     End If
                 Next
             End If
@@ -602,19 +622,26 @@ Friend Module CTMsgHostChromeModule
     Private Sub WriteStatsToDatabase()
         Try
             If currentSettings IsNot Nothing Then
-                ' The dictionaries are copied and then cleared, so messages that arrive afterwards
-                ' start a fresh batch for the next flush.
-                Dim blockedCopy As Dictionary(Of String, List(Of String)) = New Dictionary(Of String, List(Of String))(blocked)
-                Dim statsCopy As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(stats)
-                Dim statsCopyTitle As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(statsTitle)
-                Dim statsCopyStrict As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(statsStrict)
-                Dim statsCopyTitleStrict As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(statsTitleStrict)
+                ' The dictionaries are copied and then cleared under Main's lock, so messages that
+                ' arrive afterwards start a fresh batch for the next flush.
+                Dim blockedCopy As Dictionary(Of String, List(Of String))
+                Dim statsCopy As Dictionary(Of String, Integer)
+                Dim statsCopyTitle As Dictionary(Of String, Integer)
+                Dim statsCopyStrict As Dictionary(Of String, Integer)
+                Dim statsCopyTitleStrict As Dictionary(Of String, Integer)
+                SyncLock blocked
+                    blockedCopy = New Dictionary(Of String, List(Of String))(blocked)
+                    statsCopy = New Dictionary(Of String, Integer)(stats)
+                    statsCopyTitle = New Dictionary(Of String, Integer)(statsTitle)
+                    statsCopyStrict = New Dictionary(Of String, Integer)(statsStrict)
+                    statsCopyTitleStrict = New Dictionary(Of String, Integer)(statsTitleStrict)
 
-                blocked.Clear()
-                stats.Clear()
-                statsTitle.Clear()
-                statsStrict.Clear()
-                statsTitleStrict.Clear()
+                    blocked.Clear()
+                    stats.Clear()
+                    statsTitle.Clear()
+                    statsStrict.Clear()
+                    statsTitleStrict.Clear()
+                End SyncLock
 
                 Dim date1 As Date = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 ' The bucket is the start of the previous minute. A flush normally runs at second
@@ -623,7 +650,7 @@ Friend Module CTMsgHostChromeModule
                 ' 10:03:00. Seconds are counted from 1970 in local time, matching the keys read by
                 ' GetSecondsSpentOn.
                 Dim dateString As String = (date1.Subtract(New DateTime(1970, 1, 1)).TotalSeconds - 60).ToString("F0")
-                Dim userName As String = Environment.UserName.Replace("'", "")
+                Dim userName As String = Environment.UserName
 
                 For Each kv As KeyValuePair(Of String, List(Of String)) In blockedCopy
                     For Each time As String In kv.Value
@@ -717,17 +744,19 @@ Friend Module CTMsgHostChromeModule
             stdin.Read(lengthBytes, 0, 4)
             length = BitConverter.ToInt32(lengthBytes, 0)
 
-            ' Messages of 2048 or more are not read and come back as "error". That value is
-            ' non-empty and matches no command, so Main ignores it. A length below zero makes the
-            ' array declaration throw, which also returns "error".
+            ' Exactly length bytes are read, so the next message stays in the pipe, and they are
+            ' decoded as UTF-8. Messages of 2048 or more are read and come back as "error". That
+            ' value is non-empty and matches no command, so Main ignores it. A length below zero
+            ' makes the array declaration throw, which also returns "error".
+            Dim buffer((length - 1)) As Byte
+            Dim count As Integer = 0
+            While count < length
+                Dim got As Integer = stdin.Read(buffer, count, length - count)
+                If got = 0 Then Exit While
+                count += got
+            End While
             If length < 2048 Then
-                Dim buffer((length - 1)) As Char
-                Using sr As StreamReader = New StreamReader(stdin)
-                    While sr.Peek >= 0
-                        sr.Read(buffer, 0, buffer.Length)
-                    End While
-                End Using
-                Return New String(buffer)
+                Return Encoding.UTF8.GetString(buffer, 0, count)
             Else
                 Return "error"
             End If
