@@ -60,6 +60,7 @@ Public Class SharedClass
                     sitesDic.Add(sitesReader("domain").ToString(), New Dictionary(Of Integer, Integer))
                     sitesList &= ("'" + sitesReader("domain").ToString().Replace("'", "''") + "', ")
                 End While
+                sitesReader.Close()
 
                 If (sitesDic.Count = 0) Then
                     sitesDic.Add("No Data", New Dictionary(Of Integer, Integer))
@@ -79,6 +80,7 @@ Public Class SharedClass
                     Dim dateAz As Integer = Convert.ToInt32(reader("date").ToString()) - (Convert.ToInt32(reader("date").ToString) Mod 86400)
                     sitesDic.Item(reader("domain").ToString()).Item(dateAz) += Convert.ToInt32(reader("seconds").ToString())
                 End While
+                reader.Close()
             Catch ex As Exception
                 WriteError(ex)
             End Try
@@ -90,6 +92,7 @@ Public Class SharedClass
                     appsDic.Add(appsReader("file").ToString(), New Dictionary(Of Integer, Integer))
                     appsList &= "'" & appsReader("file").ToString.Replace("'", "''") & "', "
                 End While
+                appsReader.Close()
                 If (appsDic.Count = 0) Then
                     appsDic.Add("No Data", New Dictionary(Of Integer, Integer))
                     appsList = "'No Data'"
@@ -106,6 +109,7 @@ Public Class SharedClass
                     Dim dateAz As Integer = Convert.ToInt32(reader("date").ToString()) - (Convert.ToInt32(reader("date").ToString) Mod 86400)
                     appsDic.Item(reader("file").ToString()).Item(dateAz) += Convert.ToInt32(reader("seconds").ToString())
                 End While
+                reader.Close()
             Catch ex As Exception
                 WriteError(ex)
             End Try
@@ -113,7 +117,7 @@ Public Class SharedClass
 
         Dim sitesData2 As String = ""
         For Each entry In sitesDic
-            sitesData2 &= """" + entry.Key + """:["
+            sitesData2 &= Newtonsoft.Json.JsonConvert.ToString(entry.Key).Replace("\", "\\").Replace("'", "\'") + ":["
             For Each dataDate In entry.Value
                 sitesData2 &= "[" + (Double.Parse(dataDate.Key) * 1000).ToString(System.Globalization.CultureInfo.InvariantCulture) + "," + (Double.Parse(dataDate.Value) / 60).ToString(System.Globalization.CultureInfo.InvariantCulture) + "],"
             Next
@@ -122,7 +126,7 @@ Public Class SharedClass
         sitesData2 = sitesData2.Trim(CChar(","))
         Dim appsData1 As String = ""
         For Each entry In appsDic
-            appsData1 &= """" + entry.Key + """:["
+            appsData1 &= Newtonsoft.Json.JsonConvert.ToString(entry.Key).Replace("\", "\\").Replace("'", "\'") + ":["
             For Each dataDate In entry.Value
                 appsData1 &= "[" + (Double.Parse(dataDate.Key) * 1000).ToString(System.Globalization.CultureInfo.InvariantCulture) + "," + (Double.Parse(dataDate.Value) / 60).ToString(System.Globalization.CultureInfo.InvariantCulture) + "],"
             Next

@@ -50,8 +50,9 @@ Partial Public Class ZenriDex
 
     ''' <summary>
     ''' Reads a text file with one URL per line and returns the URLs as a JSON array string. It
-    ''' returns "[]" when the dialog is cancelled or the file no longer exists, and a one-element
-    ''' array holding an "error:" marker when the file has too many lines or cannot be read.
+    ''' returns "[]" when the dialog is cancelled, the file no longer exists or no line is kept,
+    ''' and a one-element array holding an "error:" marker when the file has too many lines or
+    ''' cannot be read.
     ''' </summary>
     Function ImportUrlsFromFile() As String
         Dim urlsJson As String = "[]"
@@ -86,9 +87,11 @@ Partial Public Class ZenriDex
                     Next
                     ' The array is assembled by hand: entries are joined with "," between quotes
                     ' and then wrapped, so a.com and b.com give ["a.com","b.com"].
-                    urlsJson = Join(urlsList.ToArray, """,""")
-                    urlsJson = """" + urlsJson + """"
-                    urlsJson = "[" + urlsJson + "]"
+                    If urlsList.Count > 0 Then
+                        urlsJson = Join(urlsList.ToArray, """,""")
+                        urlsJson = """" + urlsJson + """"
+                        urlsJson = "[" + urlsJson + "]"
+                    End If
                 End If
             Catch ex As Exception
                 urlsJson = "[""error:list-invalid""]"
@@ -127,13 +130,17 @@ Partial Public Class ZenriDex
                         If (app <> "") Then
                             ' Strip out invalid apps that do not start with proper application labels
                             If (app.StartsWith("file:") OrElse app.StartsWith("folder:") OrElse app.StartsWith("win10:") OrElse app.StartsWith("title:")) Then
-                                appsList.Add(app)
+                                ' Backslashes and double quotes are escaped so each entry can sit
+                                ' inside JSON quotes.
+                                appsList.Add(app.Replace("\", "\\").Replace("""", "\"""))
                             End If
                         End If
                     Next
-                    applicationsJson = Join(appsList.ToArray, """,""")
-                    applicationsJson = """" + applicationsJson + """"
-                    applicationsJson = "[" + applicationsJson + "]"
+                    If appsList.Count > 0 Then
+                        applicationsJson = Join(appsList.ToArray, """,""")
+                        applicationsJson = """" + applicationsJson + """"
+                        applicationsJson = "[" + applicationsJson + "]"
+                    End If
                 End If
             Catch ex As Exception
                 applicationsJson = "[""error:list-invalid""]"

@@ -64,7 +64,7 @@ Partial Public Class ZenriDex
                         audio_file = FillInVariables(audio_file)
 
                         If Not audio_file = quote + "null" + quote Then
-                            Dim root_string As String = quote + audio_file + quote
+                            Dim root_string As String = audio_file.Substring(1, audio_file.Length - 2)
                             If Not IO.File.Exists(root_string) Then
                                 audio_file = quote + "null" + quote
                             End If
@@ -90,8 +90,8 @@ Partial Public Class ZenriDex
                     Dim new_rules_action As String = GetCURegistryKey(settings_loc, False).GetValue("NewRules")
                     Dim blocker_sound As String = GetCURegistryKey(settings_loc, False).GetValue("BlockerSound")
 
-                    Dim timer_set As String = GetLMRegistryKey(locked_mode_path).GetValue("Started")
-                    Dim timer_date_end As String = GetLMRegistryKey(locked_mode_path).GetValue("End")
+                    Dim timer_set As String = GetLMRegistryKey(locked_mode_path)?.GetValue("Started")
+                    Dim timer_date_end As String = GetLMRegistryKey(locked_mode_path)?.GetValue("End")
 
                     Dim locked_mode_status As String = "null"
                     Dim timer_date_status As Boolean = False
@@ -136,9 +136,9 @@ Partial Public Class ZenriDex
 
                                 If Not GetLMRegistryKey(locked_mode_path) Is Nothing Then
                                     Try
-                                        GetLMRegistryKey(locked_mode_integrity_loc).SetValue("Package", "null")
+                                        GetLMRegistryKey(locked_mode_integrity_loc, True).SetValue("Package", "null")
 
-                                        GetLMRegistryKey(locked_mode_path).SetValue("Started", "null")
+                                        GetLMRegistryKey(locked_mode_path, True).SetValue("Started", "null")
                                     Catch ex As Exception
 
                                         ' I'm sorry, there's not much more I can do.
@@ -180,7 +180,7 @@ Partial Public Class ZenriDex
                     Thread.Sleep(1000)
 
                     Dim VB6 As System.Windows.Forms.WebBrowser = MainWindow_EB.Controls.Item("VB6")
-                    VB6.Navigate("www.zenridexblocker/init?user_account_group_exists=user_account_group_exists__html5_storage__null__first_run=first_run__php_version=php_version__localcritical=localcritical__dataCritical=dataCritical__foldercritical=foldercritical__lockCritical=lockCritical__eventLogCritical=eventLogCritical__lockedmodestatus=" + locked_mode_status + "__lockedmodestart=lockedmodestart__lockedmodeend=" + locked_mode_end + "__AppLogo=applogo__blockerAudio=" + audio_file + "__newRulesAction=" + new_rules_action + "__export_action=" + export_action + "__existing_background=" + existing_background + "__whitelist_applications=" + whitelist_applications + "__whitelist_websites=" + whitelist_websites + "__usersettings=" + settingsInput + "__screenshot_index=" + screenshot_index + "__SOURCE_ID=" + GetCURegistryKey(settings_loc, False).GetValue("SOURCE_ID", "404") + "__is_secure=true" + "__extensions=extensions__numberextensions=0__update_info=update_info__blocks_stats=blocks_stats__updater=true" + "__quote=quote" + "__text_autostart_blocker_header=text_autostart_blocker_header__quickblock_control=quickblock_control__text_submit_restriction=text_submit_restriction__text_congrats=text_congrats" + "__cancel=")
+                    MainWindow_EB.Invoke(New MethodInvoker(Sub() VB6.Navigate("www.zenridexblocker/init?user_account_group_exists=user_account_group_exists__html5_storage__null__first_run=first_run__php_version=php_version__localcritical=localcritical__dataCritical=dataCritical__foldercritical=foldercritical__lockCritical=lockCritical__eventLogCritical=eventLogCritical__lockedmodestatus=" + locked_mode_status + "__lockedmodestart=lockedmodestart__lockedmodeend=" + locked_mode_end + "__AppLogo=applogo__blockerAudio=" + audio_file + "__newRulesAction=" + new_rules_action + "__export_action=" + export_action + "__existing_background=" + existing_background + "__whitelist_applications=" + whitelist_applications + "__whitelist_websites=" + whitelist_websites + "__usersettings=" + settingsInput + "__screenshot_index=" + screenshot_index + "__SOURCE_ID=" + GetCURegistryKey(settings_loc, False).GetValue("SOURCE_ID", "404") + "__is_secure=true" + "__extensions=extensions__numberextensions=0__update_info=update_info__blocks_stats=blocks_stats__updater=true" + "__quote=quote" + "__text_autostart_blocker_header=text_autostart_blocker_header__quickblock_control=quickblock_control__text_submit_restriction=text_submit_restriction__text_congrats=text_congrats" + "__cancel=")))
 
                 Catch ex As Exception
                     WriteError(ex)
@@ -258,7 +258,7 @@ Partial Public Class ZenriDex
 
 
     ' Gets a registry key located under the LOCAL_MACHINE hive
-    Private Shared Function GetLMRegistryKey(ByVal keyPath As String) As RegistryKey
+    Private Shared Function GetLMRegistryKey(ByVal keyPath As String, Optional writeAccess As Boolean = False) As RegistryKey
 
         Dim x64regview As RegistryView
 
@@ -268,8 +268,9 @@ Partial Public Class ZenriDex
             x64regview = RegistryView.Registry32
         End If
 
-        Dim baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, x64regview)
-        Return baseKey.OpenSubKey(keyPath, False)
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, x64regview)
+            Return baseKey.OpenSubKey(keyPath, writeAccess)
+        End Using
     End Function
 
     ' Gets a registry key located under the CURRENT_USER hive
@@ -283,8 +284,9 @@ Partial Public Class ZenriDex
             x64regview = RegistryView.Registry32
         End If
 
-        Dim baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, x64regview)
-        Return baseKey.CreateSubKey(keyPath, writeAccess)
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, x64regview)
+            Return baseKey.CreateSubKey(keyPath, writeAccess)
+        End Using
     End Function
 
 
@@ -588,7 +590,7 @@ Partial Public Class ZenriDex
         'First check if win 10 OS... actually don't bother.
         Try
             Dim installedPackages = New Windows.Management.Deployment.PackageManager().FindPackagesForUser("", id)
-            Return (installedPackages IsNot Nothing)
+            Return installedPackages IsNot Nothing AndAlso installedPackages.Any()
         Catch
             Return False
         End Try

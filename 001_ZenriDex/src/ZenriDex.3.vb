@@ -178,7 +178,7 @@ Partial Public Class ZenriDex
             If CheckConnection() = True Then
                 ' The body is parsed with the invariant culture, so a dot is always the decimal
                 ' separator.
-                Dim latestVersion = Double.Parse(Regex.Replace(GetHTML("https://updates.example/version/windows/"), "\\s+", String.Empty), CultureInfo.InvariantCulture)
+                Dim latestVersion = Double.Parse(Regex.Replace(GetHTML("https://updates.example/version/windows/"), "\s+", String.Empty), CultureInfo.InvariantCulture)
                 ' Example: current 9.1, published 9.2 gives "true"; an equal or older published
                 ' number leaves "false".
                 If latestVersion > currentVersion Then
@@ -193,13 +193,14 @@ Partial Public Class ZenriDex
         Dim win10 As New List(Of String)
         Try
             ' Every row of the apps table in the block database is read.
-            Dim reader As SQLiteDataReader = New SQLiteCommand("Select * FROM apps", dbService).ExecuteReader
-            While reader.Read()
-                ' Keeps the text after the last backslash. For "C:\x\app.exe" that is "app.exe";
-                ' with no backslash, LastIndexOf gives -1, so the start is 0 and the whole string
-                ' is kept.
-                win10.Add(reader("file").ToString().Substring(reader("file").ToString().LastIndexOf("\"c) + 1))
-            End While
+            Using command As New SQLiteCommand("Select * FROM apps", dbService), reader As SQLiteDataReader = command.ExecuteReader
+                While reader.Read()
+                    ' Keeps the text after the last backslash. For "C:\x\app.exe" that is "app.exe";
+                    ' with no backslash, LastIndexOf gives -1, so the start is 0 and the whole string
+                    ' is kept.
+                    win10.Add(reader("file").ToString().Substring(reader("file").ToString().LastIndexOf("\"c) + 1))
+                End While
+            End Using
         Catch ex As Exception
         End Try
         ' Runs even after an exception, so any names read before the failure are kept. Distinct
@@ -224,14 +225,17 @@ Partial Public Class ZenriDex
         Dim users As New List(Of String)
         ' Enumerates the local machine's entries through the WinNT directory provider. Nothing
         ' here catches errors, so any exception reaches the caller.
-        Dim d As New DirectoryEntry("WinNT://" & Environment.MachineName)
-        For Each child As DirectoryEntry In d.Children
-            ' Only entries of schema class User are kept, minus three fixed built-in account
-            ' names.
-            If child.SchemaClassName = "User" AndAlso child.Name <> "WDAGUtilityAccount" AndAlso child.Name <> "DefaultAccount" AndAlso child.Name <> "defaultuser0" Then
-                users.Add(child.Name)
-            End If
-        Next
+        Using d As New DirectoryEntry("WinNT://" & Environment.MachineName)
+            For Each child As DirectoryEntry In d.Children
+                Using child
+                    ' Only entries of schema class User are kept, minus three fixed built-in account
+                    ' names.
+                    If child.SchemaClassName = "User" AndAlso child.Name <> "WDAGUtilityAccount" AndAlso child.Name <> "DefaultAccount" AndAlso child.Name <> "defaultuser0" Then
+                        users.Add(child.Name)
+                    End If
+                End Using
+            Next
+        End Using
         ' Replaces the whole list instead of merging with the old one.
         settings.Additional.Users = users
     End Sub

@@ -99,12 +99,13 @@ Partial Public Class ZenriDex
                             getSecondsByDate(key) = 60
                         End If
                     End While
+                    readerGetSecondsByDate.Close()
                 Next
 
-                ' Second pass: runs the same six-way match for each collected exception and
-                ' subtracts its seconds. It must come after the first pass, since it only reduces
-                ' buckets that already exist.
-                For Each exceptionDomainToMatch As String In winApps
+                ' Second pass: runs the same six-way match for each distinct collected exception
+                ' (one can be collected once per blocked domain) and subtracts its seconds once. It
+                ' must come after the first pass, since it only reduces buckets that already exist.
+                For Each exceptionDomainToMatch As String In winApps.Distinct()
                     Dim formattedDomainToMatch As String = exceptionDomainToMatch.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim commandGetSecondsByDate As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " + startTimeEpoch + " AND date < " + endTimeEpoch + ")" + userSqlStr + " AND (domain LIKE '" + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "?%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "?%' ESCAPE '\') GROUP BY date", dbBrowser)
                     Dim readerGetSecondsByDate As SQLiteDataReader = commandGetSecondsByDate.ExecuteReader()
@@ -119,6 +120,7 @@ Partial Public Class ZenriDex
                             End If
                         End If
                     End While
+                    readerGetSecondsByDate.Close()
                 Next
 
                 ' Third pass: adds app and window-title time after the subtraction, so exceptions
@@ -167,6 +169,7 @@ Partial Public Class ZenriDex
                                 getSecondsByDate(key) = 60
                             End If
                         End While
+                        readerGetSecondsByDate.Close()
                     End If
                 Next
 
@@ -189,9 +192,10 @@ Partial Public Class ZenriDex
                                 getSecondsByDateStrict(key) = Convert.ToDouble(readerGetSecondsByDate("SUM(seconds)"))
                             End If
                         End While
+                        readerGetSecondsByDate.Close()
                     Next
 
-                    For Each exceptionDomainToMatch As String In winApps
+                    For Each exceptionDomainToMatch As String In winApps.Distinct()
                         Dim formattedDomainToMatch As String = exceptionDomainToMatch.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                         Dim commandGetSecondsByDate As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " + startTimeEpoch + " AND date < " + endTimeEpoch + ")" + userSqlStr + " AND (domain LIKE '" + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "?%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "?%' ESCAPE '\') GROUP BY date", dbBrowser)
                         Dim readerGetSecondsByDate As SQLiteDataReader = commandGetSecondsByDate.ExecuteReader()
@@ -203,6 +207,7 @@ Partial Public Class ZenriDex
                                 getSecondsByDateStrict(key) = getSecondsByDateStrict(key) - Convert.ToDouble(readerGetSecondsByDate("SUM(seconds)"))
                             End If
                         End While
+                        readerGetSecondsByDate.Close()
                     Next
 
                     ' Strict app lookups use the same prefix rules as the main app pass, but read
@@ -234,6 +239,7 @@ Partial Public Class ZenriDex
                                     getSecondsByDateStrict(key) = Convert.ToDouble(readerGetSecondsByDate("SUM(seconds)"))
                                 End If
                             End While
+                            readerGetSecondsByDate.Close()
                         End If
                     Next
 
@@ -313,6 +319,7 @@ Partial Public Class ZenriDex
                         getSecondsByDate(key) = 60
                     End If
                 End While
+                reader.Close()
             Else
                 ' Same exception collection and three passes as GetSecondsSpentOn: a 60-second cap
                 ' on additions, a clamp at 0 after subtraction, and app time added last.
@@ -342,11 +349,12 @@ Partial Public Class ZenriDex
                             getSecondsByDate(key) = 60
                         End If
                     End While
+                    readerGetSecondsByDate.Close()
                 Next
 
                 ' An exception can bring a date down to 0, and the walk below treats that date as
                 ' a break in the session.
-                For Each exceptionDomainToMatch As String In winApps
+                For Each exceptionDomainToMatch As String In winApps.Distinct()
                     Dim formattedDomainToMatch As String = exceptionDomainToMatch.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim commandGetSecondsByDate As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " + startTimeEpoch + " AND date < " + endTimeEpoch + ")" + userSqlStr + " AND (domain LIKE '" + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "?%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "?%' ESCAPE '\') GROUP BY date", dbBrowser)
                     Dim readerGetSecondsByDate As SQLiteDataReader = commandGetSecondsByDate.ExecuteReader()
@@ -359,6 +367,7 @@ Partial Public Class ZenriDex
                             End If
                         End If
                     End While
+                    readerGetSecondsByDate.Close()
                 Next
 
                 For Each appToMatch As String In settings.Blocks(blockId).Apps.Distinct()
@@ -391,6 +400,7 @@ Partial Public Class ZenriDex
                                 getSecondsByDate(key) = 60
                             End If
                         End While
+                        readerGetSecondsByDate.Close()
                     End If
                 Next
             End If

@@ -390,9 +390,10 @@ Partial Public Class ZenriDex
                             Next
 
                             Dim readerWebsiteCommand As SQLite.SQLiteCommand
-                            ' This check is case-sensitive. It chooses between full-domain
-                            ' matching and host-part matching for each item's daily totals.
-                            If chartOptions.StartsWith("file://") Then
+                            ' Like the top list above, this check ignores case. It chooses between
+                            ' full-domain matching and host-part matching for each item's daily
+                            ' totals.
+                            If chartOptions.ToLower.StartsWith("file://") Then
                                 readerWebsiteCommand = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND domain = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser)
                             Else
                                 readerWebsiteCommand = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser)
@@ -417,9 +418,9 @@ Partial Public Class ZenriDex
                         For i As Double = startDateOffset To endDateOffset Step 86400
                             seriesWebOther.Data.Add({i * 1000, 0})
                         Next
-                        ' The catch-all always compares host parts, whichever branch picked the
-                        ' names above.
-                        Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", readerWebsites.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
+                        ' The catch-all compares names in the form the top list picked them:
+                        ' whole domains for a file:// search, host parts otherwise.
+                        Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND " & If(chartOptions.ToLower.StartsWith("file://"), "domain", "SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1))") & " NOT IN ('" & String.Join("','", readerWebsites.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
                         Do While readerWebOther.Read
                             Dim chartDate As Double = Convert.ToDouble(readerWebOther("date"))
                             chartDate = chartDate - (chartDate Mod 86400)

@@ -366,7 +366,9 @@ Partial Public Class ZenriDex
                                 Dim selectedBlock As String = args(3)
 
                                 If selectedBlock IsNot Nothing Then
-                                    If settings.Blocks(selectedBlock) IsNot Nothing Then
+                                    If settings.Blocks(selectedBlock) IsNot Nothing AndAlso Not TimedLockOver(selectedBlock) Then
+                                        Console.WriteLine("Error: This block is locked and can't be stopped via command line." & vbCrLf)
+                                    ElseIf settings.Blocks(selectedBlock) IsNot Nothing Then
 
                                         If settings.Blocks(selectedBlock).LockUnblock = "true" OrElse selectedBlock = "Frozen Turkey" OrElse selectedBlock.StartsWith("Frozen Turkey,") Then
 
@@ -1099,7 +1101,7 @@ Partial Public Class ZenriDex
 
                                             ElseIf tab = "-exception" Then
 
-                                                If url <> "" AndAlso Not settings.Blocks(selectedBlock).Web.Contains(url) Then
+                                                If url <> "" AndAlso Not settings.Blocks(selectedBlock).Exceptions.Contains(url) Then
 
                                                     If settings.Blocks(selectedBlock).Enabled = "false" OrElse settings.Blocks(selectedBlock).Lock = "none" Then
 
@@ -1114,7 +1116,7 @@ Partial Public Class ZenriDex
                                                     End If
 
                                                 Else
-                                                    Console.WriteLine("Error: This block is locked and exceptions can't be added." & vbCrLf)
+                                                    Console.WriteLine("Error: This exception is invalid or was already added." & vbCrLf)
                                                 End If
 
                                             Else
@@ -1251,5 +1253,14 @@ Partial Public Class ZenriDex
         End If
 
     End Sub
+
+    ''' <summary>
+    ''' True when the block's timed lock (its lock or, for device blocks, its timer, both
+    ''' "year,month,day,hour,minute") is over: the helper's stop after a timer asks this.
+    ''' </summary>
+    Private Function TimedLockOver(selectedBlock As String) As Boolean
+        Dim lockEndSplit() As String = Tools.Split(If(settings.Blocks(selectedBlock).Timer.Split(",").Length = 5, settings.Blocks(selectedBlock).Timer, settings.Blocks(selectedBlock).Lock), {","})
+        Return lockEndSplit.Length = 5 AndAlso New DateTime(Integer.Parse(lockEndSplit(0)), Integer.Parse(lockEndSplit(1)), Integer.Parse(lockEndSplit(2)), Integer.Parse(lockEndSplit(3)), Integer.Parse(lockEndSplit(4)), 0, 0) <= Now
+    End Function
 
 End Class

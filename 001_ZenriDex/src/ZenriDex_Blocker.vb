@@ -68,20 +68,25 @@ Partial Public Class ZenriDex
     ''' virtualisation), it falls back to logical DPI over the 96 baseline, e.g. 120/96 gives 1.25.
     ''' </summary>
     Private Function GetScalingFactors() As Single
-        Dim g As Graphics = System.Drawing.Graphics.FromHwnd(IntPtr.Zero)
-        Dim desktop As IntPtr = g.GetHdc
-        Dim screenResolution As Integer = GetDeviceCaps(desktop, DeviceCap.VERTRES)
-        Dim desktopResolution As Integer = GetDeviceCaps(desktop, DeviceCap.DESKTOPVERTRES)
-        Dim desktopDPI As Integer = GetDeviceCaps(desktop, DeviceCap.LOGPIXELSY)
-        ' VB's / on two Integers yields a floating result, so 1080/720 gives 1.5 rather than
-        ' truncating to 1.
-        Dim scaleResolution As Single = desktopResolution / screenResolution
-        Dim scaleDPI As Single = desktopDPI / 96
-        If scaleResolution <> 1 Then
-            Return scaleResolution
-        Else
-            Return scaleDPI
-        End If
+        Using g As Graphics = System.Drawing.Graphics.FromHwnd(IntPtr.Zero)
+            Dim desktop As IntPtr = g.GetHdc
+            Try
+                Dim screenResolution As Integer = GetDeviceCaps(desktop, DeviceCap.VERTRES)
+                Dim desktopResolution As Integer = GetDeviceCaps(desktop, DeviceCap.DESKTOPVERTRES)
+                Dim desktopDPI As Integer = GetDeviceCaps(desktop, DeviceCap.LOGPIXELSY)
+                ' VB's / on two Integers yields a floating result, so 1080/720 gives 1.5 rather than
+                ' truncating to 1.
+                Dim scaleResolution As Single = desktopResolution / screenResolution
+                Dim scaleDPI As Single = desktopDPI / 96
+                If scaleResolution <> 1 Then
+                    Return scaleResolution
+                Else
+                    Return scaleDPI
+                End If
+            Finally
+                g.ReleaseHdc(desktop)
+            End Try
+        End Using
     End Function
 
     ''' <summary>
@@ -211,8 +216,9 @@ Partial Public Class ZenriDex
     Private Sub AddMaxScriptStatementsKey()
         Try
             Dim value As Integer = -1
-            Dim key As RegistryKey = GetCURegistryKey("Software\Microsoft\Internet Explorer\Styles", True)
-            key.SetValue("MaxScriptStatements", value, RegistryValueKind.DWord)
+            Using key As RegistryKey = GetCURegistryKey("Software\Microsoft\Internet Explorer\Styles", True)
+                key.SetValue("MaxScriptStatements", value, RegistryValueKind.DWord)
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -317,6 +323,9 @@ Partial Public Class ZenriDex
             Try
                 dbApp.Open()
             Catch ex As SQLiteException
+                ' A locked or corrupt database is not helped by creating the file, so it goes
+                ' straight to the outer handler.
+                Throw
             Catch ex As Exception
                 ' File.Create returns an open stream; disposing it at once releases the handle so
                 ' the SQLite open that follows can use the file.
