@@ -40,6 +40,11 @@ Public Class CommandLineTests
         Assert.Equal(5, form.settings.Blocks("Work").Lock.Split(","c).Length)
         Assert.Contains("locked and can't be stopped", Send("-stop", "Work"))
         Assert.Contains("A lock is already set", Send("-start", "Work", "-random-text", "20"))
+        Assert.Contains("locked and can't be stopped", Send("-stop", "ServiceHubHelperTimer", "Work"))
+        Assert.Equal("true", form.settings.Blocks("Work").Enabled)
+        ' The helper sends its stop once the lock's minute has come.
+        form.settings.Blocks("Work").Lock = Now.AddMinutes(-1).ToString("yyyy,M,d,H,m")
+        CallPrivate(form, "WriteSettingsToDatabase")
         Send("-stop", "ServiceHubHelperTimer", "Work")
         Assert.Equal("false", form.settings.Blocks("Work").Enabled)
         Assert.Equal("none", form.settings.Blocks("Work").Lock)
@@ -74,6 +79,12 @@ Public Class CommandLineTests
         Send("-start", "Night", "-lock", "5")
         Assert.Equal("true", form.settings.Blocks("Frozen Turkey,Night").Enabled)
         Assert.Equal(5, form.settings.Blocks("Frozen Turkey,Night").Timer.Split(","c).Length)
+        ' A lock of zero minutes starts a scheduled device block, as it does an ordinary one.
+        Send("-add-device-block", "Evening")
+        form.settings.Blocks("Frozen Turkey,Evening").Type = "scheduled"
+        CallPrivate(form, "WriteSettingsToDatabase")
+        Send("-start", "Evening", "-lock", "0")
+        Assert.Equal("true", form.settings.Blocks("Frozen Turkey,Evening").Enabled)
     End Sub
 
     <Fact>

@@ -84,6 +84,7 @@ Public Class PageTests
         Assert.Equal("[]", form.SendStats("unknown", "all", "all", TodayUtc, TodayUtc))
         ' The scheme of a file search is matched in any case, as when the top list was made.
         Assert.Equal(10.0, Today(form, "web-search-domain", "FILE://")("file:///home/a.html"))
+        Assert.Equal(2.0, Today(form, "web-search-domain", "FILE://")("all other websites"))
 
         Directory.CreateDirectory(Files)
         File.Delete(Path.Combine(Files, "stats.csv"))
@@ -105,10 +106,12 @@ Public Class PageTests
         For Each old In Directory.GetFiles(Files) : File.Delete(old) : Next
         Dim urls = Path.Combine(Files, "urls.txt"), apps = Path.Combine(Files, "apps.ctbal"), blocks = Path.Combine(Files, "blocks.ctbbl")
         File.WriteAllLines(urls, {"a.com", "", vbTab & "say""hi\"})
-        File.WriteAllLines(apps, {"file:C:/x.exe", "notes", "win10:Foo"})
+        File.WriteAllLines(apps, {"file:C:\x.exe", "notes", "title:say ""hi"""})
         File.WriteAllText(blocks, " {}")
         Answer(urls) : Assert.Equal("[""a.com"",""say\""hi""]", form.ImportUrlsFromFile())
-        Answer(apps) : Assert.Equal("[""file:C:/x.exe"",""win10:Foo""]", form.ImportApplicationsFromFile())
+        Answer(apps) : Assert.Equal("[""file:C:\\x.exe"",""title:say \""hi\""""]", form.ImportApplicationsFromFile())
+        File.WriteAllLines(apps, {"notes", vbTab})
+        Answer(apps) : Assert.Equal("[]", form.ImportApplicationsFromFile())
         Answer(blocks) : Assert.Equal("error:blocks-invalid", form.ImportBlocks())
         Answer(Path.Combine(Files, "all.ctbbl")) : form.ExportBlocks("{""blocks"":{}}")
         Answer(Path.Combine(Files, "all.ctbbl")) : Assert.Equal("{""blocks"":{}}", form.ImportBlocks())

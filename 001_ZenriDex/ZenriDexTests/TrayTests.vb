@@ -102,12 +102,13 @@ Public Class TrayTests
             block.Enabled = "true"
             block.Break = pair(1)
             block.Web = New List(Of String) From {"reddit.com", "youtube.com"}
+            block.Exceptions.Add("*youtube.com/ok")
             block.StartTime = started.ToString("yyyy,M,d,H,m", CultureInfo.InvariantCulture)
             form.settings.Blocks.Add(pair(0), block)
         Next
         Dim user = Environment.UserName
         Using db = Blocker.Database("data-browser")
-            For Each row In {(-60, "reddit.com", 60), (-10, "reddit.com", 50), (-10, "youtube.com", 40), (-9, "www.reddit.com/r/x", 30), (-8, "notreddit.com", 45), (0, "reddit.com", 10)}
+            For Each row In {(-60, "reddit.com", 60), (-10, "reddit.com", 50), (-10, "youtube.com", 40), (-10, "youtube.com/ok", 20), (-9, "www.reddit.com/r/x", 30), (-8, "notreddit.com", 45), (0, "reddit.com", 10)}
                 Call New Microsoft.Data.Sqlite.SqliteCommand("INSERT INTO stats VALUES (" & Minute(row.Item1) & ", '" & row.Item2 & "', " & row.Item3 & ", '" & user & "')", db).ExecuteNonQuery()
             Next
         End Using
@@ -121,12 +122,13 @@ Public Class TrayTests
         End While
         Blocker.CallPrivate(form, "CalculateAllowancesTimer_Tick", Nothing, EventArgs.Empty)
         Dim allowances = CType(Blocker.Field(form, "allowances"), Dictionary(Of String, String))
-        ' Since the start: 60 (50 + 40 capped) + 30 + 10 seconds; the row before the start and notreddit.com don't count.
-        Assert.Equal("500", allowances("allowance"))
-        Assert.Equal("800", allowances("typical"))
+        ' Since the start: 40 (50 + 40 + 20 capped at 60, less the exception's 20 once, though it
+        ' fits both sites) + 30 + 10 seconds; the row before the start and notreddit.com don't count.
+        Assert.Equal("520", allowances("allowance"))
+        Assert.Equal("820", allowances("typical"))
         ' One finished session (minutes -10, -9); the one still going (this minute) isn't counted yet.
         Assert.Equal("2", allowances("sessions"))
-        ' floor((4000 - 100) / 1800) * 10 minutes = 1200 s earned, less 100 used, up to a whole minute.
+        ' floor((4000 - 80) / 1800) * 10 minutes = 1200 s earned, less 80 used, up to a whole minute.
         Assert.Equal("1140", allowances("reward"))
         Blocker.CallPrivate(form, "CalculateAllowancesTimer_Tick", Nothing, EventArgs.Empty)
         Assert.Same(allowances, Blocker.Field(form, "allowances"))

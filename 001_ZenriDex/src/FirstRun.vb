@@ -131,7 +131,11 @@ Public Class FirstRun
             For Each p As Process In Process.GetProcesses()
                 ' Binary comparison, so only processes named exactly "firefox" are killed.
                 If StrComp(p.ProcessName, "firefox") = 0 Then
-                    p.Kill()
+                    Try
+                        p.Kill()
+                    Catch ex As Exception
+                        ' A child that ended with the main process can't be killed any more.
+                    End Try
                 End If
             Next
             If File.Exists("C:\Program Files\Mozilla Firefox\firefox.exe") Then

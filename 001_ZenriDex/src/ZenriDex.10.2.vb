@@ -240,17 +240,18 @@ Partial Public Class ZenriDex
                             ' a.com, a blank line and say"hi give ["a.com","say\"hi"].
                             Dim cleanLine As String = Regex.Replace(line, "[\t\r\n\\]", "").Replace("""", "\""")
                             ' Blank lines are skipped after cleaning, so a line holding only tabs
-                            ' is dropped too. If every line is skipped, the result is [""], not
-                            ' [].
+                            ' is dropped too. If every line is skipped, the result stays [].
                             If cleanLine = "" Then
                                 Continue For
                             End If
                             finalLines.Add(cleanLine)
                         Next
-                        'JOIN WITH COMMA
-                        url_data = String.Join(""",""", finalLines)
-                        'Add brackets to get stringified array
-                        url_data = "[""" & url_data & """]"
+                        If finalLines.Count > 0 Then
+                            'JOIN WITH COMMA
+                            url_data = String.Join(""",""", finalLines)
+                            'Add brackets to get stringified array
+                            url_data = "[""" & url_data & """]"
+                        End If
                     End If
                 End If
             Catch ex As Exception
@@ -290,19 +291,22 @@ Partial Public Class ZenriDex
                     Else
                         For Each line In lines
                             ' Lines of only whitespace also fail the prefix check below and are
-                            ' dropped. If nothing is kept, the result is [""].
+                            ' dropped. If nothing is kept, the result stays [].
                             If line = "" Then
                                 Continue For
                             End If
                             'ALLOW ONLY SPECIFIC APPLICATION LIST ENTRIES HERE
                             If line.StartsWith("file:") OrElse line.StartsWith("folder:") OrElse line.StartsWith("win10:") OrElse line.StartsWith("title:") Then
-                                finalLines.Add(line)
+                                ' Backslashes and quotes are escaped, as a JSON string needs.
+                                finalLines.Add(line.Replace("\", "\\").Replace("""", "\"""))
                             End If
                         Next
-                        'JOIN WITH COMMA
-                        url_data = String.Join(""",""", finalLines)
-                        'Add brackets to get stringified array
-                        url_data = "[""" & url_data & """]"
+                        If finalLines.Count > 0 Then
+                            'JOIN WITH COMMA
+                            url_data = String.Join(""",""", finalLines)
+                            'Add brackets to get stringified array
+                            url_data = "[""" & url_data & """]"
+                        End If
                     End If
                 End If
             Catch ex As Exception

@@ -124,7 +124,8 @@ Partial Public Class ZenriDex
 
     Private Sub DisableShortcutsAfterLongDelay()
         Threading.Thread.Sleep(1000)
-        web.WebBrowserShortcutsEnabled = False
+        ' This runs on a pool thread; the control is changed on its own thread.
+        Invoke(Sub() web.WebBrowserShortcutsEnabled = False)
     End Sub
 
     Private Sub WebPreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles web.PreviewKeyDown
@@ -132,25 +133,25 @@ Partial Public Class ZenriDex
         Select Case code
             Case Keys.A Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.C Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.F Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.V Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.X Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.Y Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.Z Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.Add Or Keys.Control, Keys.Oemplus Or Keys.Control
                 ZoomIn()
             Case Keys.Subtract Or Keys.Control, Keys.OemMinus Or Keys.Control
@@ -159,7 +160,7 @@ Partial Public Class ZenriDex
                 ResetZoom()
             Case Keys.Delete
                 web.WebBrowserShortcutsEnabled = True
-                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False)
+                Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
             Case Keys.F4 Or Keys.Alt
                 web.WebBrowserShortcutsEnabled = True
                 Task.Delay(50).ContinueWith(Sub() DisableShortcutsAfterLongDelay())
@@ -168,16 +169,18 @@ Partial Public Class ZenriDex
 
     Public Sub SaveZoom()
         Try
-            Dim zoomKey As RegistryKey = GetCURegistryKey("Software\ZenriDex\Blocker\Settings", True)
-            zoomKey.SetValue("Zoom", zoom.ToString)
+            Using zoomKey As RegistryKey = GetCURegistryKey("Software\ZenriDex\Blocker\Settings", True)
+                zoomKey.SetValue("Zoom", zoom.ToString)
+            End Using
         Catch e As Exception
         End Try
     End Sub
 
     Public Sub GetZoom()
         Try
-            Dim zoomKey As RegistryKey = GetCURegistryKey("Software\ZenriDex\Blocker\Settings", False)
-            zoom = Integer.Parse(CStr(zoomKey.GetValue("Zoom")))
+            Using zoomKey As RegistryKey = GetCURegistryKey("Software\ZenriDex\Blocker\Settings", False)
+                zoom = Integer.Parse(CStr(zoomKey.GetValue("Zoom")))
+            End Using
         Catch e As Exception
             ResetZoom()
         End Try

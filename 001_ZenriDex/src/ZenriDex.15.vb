@@ -190,7 +190,9 @@ Partial Public Class ZenriDex
             ' limit. Failures are ignored.
             Dim theValue As Integer = -1
 
-            GetCURegistryKey("Software\Microsoft\Internet Explorer\Styles", True).SetValue("MaxScriptStatements", theValue, RegistryValueKind.DWord)
+            Using stylesKey As RegistryKey = GetCURegistryKey("Software\Microsoft\Internet Explorer\Styles", True)
+                stylesKey.SetValue("MaxScriptStatements", theValue, RegistryValueKind.DWord)
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -212,10 +214,11 @@ Partial Public Class ZenriDex
     Sub OpenDatabases()
         Try
             Try
-                ' A SqliteException from dbApp leaves the handler without creating a file or
-                ' retrying, and the method moves on to dbBrowser.
+                ' A SqliteException from dbApp (a locked or corrupt file) is not helped by
+                ' creating the file or retrying, so it goes straight to the outer handler.
                 dbApp.Open()
             Catch ex As SqliteException
+                Throw
             Catch ex As Exception
                 If Not File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-app.db") Then
                     ' An empty file is created so the retry has something to open. The stream is

@@ -22,6 +22,7 @@ Partial Public Class ZenriDex
             ' WaitForExit runs on the calling thread, so the form stays unresponsive until the
             ' installer finishes.
             installProcess.WaitForExit()
+            installProcess.Dispose()
             StartBrowser(browser, True)
         Catch ex As OperationCanceledException
             ' A cancelled process start and a Win32Exception with native code 1223 both lead to
@@ -56,6 +57,7 @@ Partial Public Class ZenriDex
             If (refreshProcess.ExitCode = 1) Then
                 StartBrowser(browser, False)
             End If
+            refreshProcess.Dispose()
         Catch ex As OperationCanceledException
             MsgBox("Administrative rights are required to perform this action. Please close the ""Install Extensions"" dialog, click the ""Extension error"" button and try again.")
         Catch ex As ComponentModel.Win32Exception When ex.NativeErrorCode = 1223

@@ -330,7 +330,9 @@ Partial Public Class ZenriDex
                                 ' timer is over, unlock method activate
                                 Dim blockName As String = args(3)
                                 If blockName IsNot Nothing Then
-                                    If settings.Blocks(blockName) IsNot Nothing Then
+                                    If settings.Blocks(blockName) IsNot Nothing AndAlso Not TimedLockOver(blockName) Then
+                                        Console.WriteLine("Error: This block is locked and can't be stopped via command line." & vbNewLine)
+                                    ElseIf settings.Blocks(blockName) IsNot Nothing Then
                                         If settings.Blocks(blockName).LockUnblock = "true" OrElse blockName = "Frozen Turkey" OrElse blockName.StartsWith("Frozen Turkey,") Then
                                             Dim temp As DateTime = DateAndTime.Now
                                             settings.Blocks(blockName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
@@ -574,7 +576,8 @@ Partial Public Class ZenriDex
                                             Try
                                                 Dim lock As String = args(3)
                                                 Dim time As String = args(4)
-                                                If lock = "-lock" AndAlso Integer.TryParse(time, Nothing) Then
+                                                ' A lock of zero minutes starts a scheduled device block as it is.
+                                                If lock = "-lock" AndAlso (Integer.Parse(time) <> 0 OrElse settings.Blocks(validName).Type = "scheduled") Then
                                                     If settings.Blocks(validName).Lock.Split(",").Length = 5 Then
                                                         ' lock has been set for specified amount of time
                                                         Dim temp As DateTime = DateAndTime.Now
@@ -688,7 +691,8 @@ Partial Public Class ZenriDex
                                             Try
                                                 Dim lock As String = args(3)
                                                 Dim time As String = args(4)
-                                                If lock = "-lock" AndAlso Integer.Parse(time) Then
+                                                ' A lock of zero minutes starts a scheduled device block as it is.
+                                                If lock = "-lock" AndAlso (Integer.Parse(time) <> 0 OrElse settings.Blocks(validName).Type = "scheduled") Then
                                                     If settings.Blocks(validName).Timer.Split(",").Length = 5 Then
                                                         ' lock has been set for specified amount of time
                                                         Dim temp As DateTime = DateAndTime.Now
@@ -1019,5 +1023,14 @@ Skip:
 
         End Try
     End Sub
+
+    ''' <summary>
+    ''' True when the block's timed lock (its lock or, for device blocks, its timer, both
+    ''' "year,month,day,hour,minute") is over: the helper's stop after a timer asks this.
+    ''' </summary>
+    Private Function TimedLockOver(blockName As String) As Boolean
+        Dim lockEnd As String() = Tools.Split(If(settings.Blocks(blockName).Timer.Split(",").Length = 5, settings.Blocks(blockName).Timer, settings.Blocks(blockName).Lock), ",")
+        Return lockEnd.Length = 5 AndAlso New DateTime(CInt(lockEnd(0)), CInt(lockEnd(1)), CInt(lockEnd(2)), CInt(lockEnd(3)), CInt(lockEnd(4)), 0) <= Now
+    End Function
 
 End Class

@@ -530,7 +530,8 @@ Partial Public Class ZenriDex
             stream.Dispose()
             pipeClientApp.Dispose()
         Catch ex As Exception
-            ' the writer holds no handle of its own, and disposing it would flush again and throw
+            ' A failed connect or write still releases the pipe; the writer holds no handle of
+            ' its own, and disposing it would flush again and throw.
             pipeClientApp.Dispose()
         End Try
 
@@ -541,7 +542,8 @@ Partial Public Class ZenriDex
             streamHelper.Dispose()
             pipeClientHelper.Dispose()
         Catch ex As Exception
-            ' the writer holds no handle of its own, and disposing it would flush again and throw
+            ' A failed connect or write still releases the pipe; the writer holds no handle of
+            ' its own, and disposing it would flush again and throw.
             pipeClientHelper.Dispose()
         End Try
     End Sub

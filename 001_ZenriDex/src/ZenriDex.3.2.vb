@@ -359,6 +359,9 @@ Partial Public Class ZenriDex
             objWriterApp.Dispose()
             pipeClientApp.Dispose()
         Catch ex As Exception
+            ' A failed connect or write still releases the pipe; the writer holds no handle of
+            ' its own, and disposing it would flush again and throw.
+            pipeClientApp.Dispose()
         End Try
         Try
             pipeClientHelper.Connect(500)
@@ -367,6 +370,7 @@ Partial Public Class ZenriDex
             objWriterHelper.Dispose()
             pipeClientHelper.Dispose()
         Catch ex As Exception
+            pipeClientHelper.Dispose()
         End Try
 
     End Sub

@@ -201,7 +201,7 @@ Partial Public Class ZenriDex
         settings.Additional.UpdateAvailable = "false"
 
         Try
-            If CheckConnection() AndAlso Double.Parse(Regex.Replace(GetHTML("https://updates.example/version/windows/"), "\\s+", String.Empty), CultureInfo.InvariantCulture) > currentVersion Then
+            If CheckConnection() AndAlso Double.Parse(Regex.Replace(GetHTML("https://updates.example/version/windows/"), "\s+", String.Empty), CultureInfo.InvariantCulture) > currentVersion Then
                 settings.Additional.UpdateAvailable = "true"
             End If
         Catch ex As Exception
@@ -219,6 +219,7 @@ Partial Public Class ZenriDex
             While data.Read()
                 win10.Add(data("file").ToString.Substring(data("file").ToString.LastIndexOf("\"c) + 1))
             End While
+            data.Close()
         Catch ex As Exception
 
         End Try

@@ -76,12 +76,13 @@ Partial Public Class ZenriDex
                             webVisits(date1) = 60
                         End If
                     End While
+                    stats.Close()
                 Next
 
                 ' Exceptions are subtracted after the 60-second cap, and only from minutes that
                 ' already have blocked web time. E.g. two domains at 50 and 40 seconds in one
                 ' minute cap to 60, and an exception with 40 seconds in that minute leaves 20.
-                For Each item In exceptions
+                For Each item In exceptions.Distinct
                     Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim exceptedStats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                     While exceptedStats.Read()
@@ -93,6 +94,7 @@ Partial Public Class ZenriDex
                             End If
                         End If
                     End While
+                    exceptedStats.Close()
                 Next
 
                 ' App time is added after the web exceptions, so exceptions never reduce it. An
@@ -135,6 +137,7 @@ Partial Public Class ZenriDex
                                 webVisits(date1) = 60
                             End If
                         End While
+                        stats.Close()
                     End If
                 Next
 
@@ -153,9 +156,10 @@ Partial Public Class ZenriDex
                                 webVisitsStrict(date1) = Convert.ToDouble(stats("SUM(seconds)"))
                             End If
                         End While
+                        stats.Close()
                     Next
 
-                    For Each item In exceptions
+                    For Each item In exceptions.Distinct
                         Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                         Dim exceptedStats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                         While exceptedStats.Read()
@@ -164,6 +168,7 @@ Partial Public Class ZenriDex
                                 webVisitsStrict(date1) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
                             End If
                         End While
+                        exceptedStats.Close()
                     Next
 
                     ' Strict app time is added after the strict exceptions, the same way as in the
@@ -196,6 +201,7 @@ Partial Public Class ZenriDex
                                     webVisitsStrict(date1) = Convert.ToDouble(stats("SUM(seconds)"))
                                 End If
                             End While
+                            stats.Close()
                         End If
                     Next
 
@@ -259,6 +265,7 @@ Partial Public Class ZenriDex
                         secondsSpent(date1) = 60
                     End If
                 End While
+                stats.Close()
             Else
                 For Each domain In settings.Blocks(blockId).Web.Distinct().ToArray()
                     For Each exceptionItem In settings.Blocks(blockId).Exceptions.Distinct()
@@ -285,9 +292,10 @@ Partial Public Class ZenriDex
                             secondsSpent(date1) = 60
                         End If
                     End While
+                    stats.Close()
                 Next
 
-                For Each item In exceptions
+                For Each item In exceptions.Distinct
                     Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim exceptedStats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                     While exceptedStats.Read()
@@ -299,6 +307,7 @@ Partial Public Class ZenriDex
                             End If
                         End If
                     End While
+                    exceptedStats.Close()
                 Next
 
                 For Each item In settings.Blocks(blockId).Apps.Distinct
@@ -333,6 +342,7 @@ Partial Public Class ZenriDex
                                 secondsSpent(date1) = 60
                             End If
                         End While
+                        stats.Close()
                     End If
                 Next
             End If

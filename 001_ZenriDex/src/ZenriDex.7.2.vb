@@ -86,6 +86,7 @@ Partial Public Class ZenriDex
                                 blocked.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
 
                         blocked.Label = "blocked with no breaks"
@@ -115,6 +116,7 @@ Partial Public Class ZenriDex
                                 blocked2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row2("fsum")) / 60, 2)}
                             End If
                         End While
+                        row2.Close()
 
 
                         blocked2.Label = "blocked with breaks"
@@ -144,6 +146,7 @@ Partial Public Class ZenriDex
                                 blocked3.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                             End If
                         End While
+                        row3.Close()
 
 
                         blocked3.Label = "no blocks"
@@ -180,6 +183,7 @@ Partial Public Class ZenriDex
                             series1.Data(i) = New Double() {day * 1000, Convert.ToDouble(row("COUNT(*)"))}
                         End If
                     End While
+                    row.Close()
 
                     series1.Label = "websites blocked"
                     series1.Color = chartColors(0)
@@ -203,6 +207,7 @@ Partial Public Class ZenriDex
                             series3.Data(i) = New Double() {day * 1000, Convert.ToDouble(row2("COUNT(*)"))}
                         End If
                     End While
+                    row2.Close()
 
                     series3.Label = "apps blocked"
                     series3.Color = chartColors(6)
@@ -245,6 +250,7 @@ Partial Public Class ZenriDex
                     While top5row.Read()
                         topList.Add(top5row("fdomain").ToString)
                     End While
+                    top5row.Close()
 
                     For Each website As String In topList
                         Dim series As New Series
@@ -268,6 +274,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = website
                         ' The palette has 10 entries, which matches the largest LIMIT of 10; a
@@ -300,6 +307,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other websites"
                     series2.Color = chartColors2(1)
@@ -330,6 +338,7 @@ Partial Public Class ZenriDex
                     While top5row.Read()
                         topList.Add(top5row("fdomain").ToString)
                     End While
+                    top5row.Close()
 
                     For Each website As String In topList
                         Dim series As New Series
@@ -351,6 +360,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = website
                         series.Color = chartColors(topList.IndexOf(website))
@@ -378,6 +388,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other websites"
                     series2.Color = chartColors2(1)
@@ -424,6 +435,7 @@ Partial Public Class ZenriDex
                     While topListReader.Read()
                         topList.Add(topListReader("fdomain").ToString)
                     End While
+                    topListReader.Close()
 
                     For Each website As String In topList
                         Dim series As New Series
@@ -452,6 +464,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = website
                         series.Color = chartColors(topList.IndexOf(website))
@@ -468,7 +481,9 @@ Partial Public Class ZenriDex
                         series2.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                    ' The catch-all compares names in the form the top list picked them:
+                    ' whole domains for a file:// search, host parts otherwise.
+                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND " & If(chartOptions.ToLower.StartsWith("file://"), "domain", "SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1))") & " NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
                     Dim row3 As SqliteDataReader = cmd3
                     While row3.Read()
                         Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
@@ -479,6 +494,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other websites"
                     series2.Color = chartColors2(1)
@@ -519,6 +535,7 @@ Partial Public Class ZenriDex
                     While top5row.Read()
                         topList.Add(top5row("ffile").ToString)
                     End While
+                    top5row.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -542,6 +559,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -569,6 +587,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other apps"
                     series2.Color = chartColors2(1)
@@ -598,6 +617,7 @@ Partial Public Class ZenriDex
                     While top5row.Read()
                         topList.Add(top5row("ffile").ToString)
                     End While
+                    top5row.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -619,6 +639,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -646,6 +667,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other apps"
                     series2.Color = chartColors2(1)
@@ -679,6 +701,7 @@ Partial Public Class ZenriDex
                     While topListCommand.Read()
                         topList.Add(topListCommand("ffile").ToString)
                     End While
+                    topListCommand.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -700,6 +723,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -727,6 +751,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other apps"
                     series2.Color = chartColors2(1)
@@ -761,6 +786,7 @@ Partial Public Class ZenriDex
                     While topListCommand.Read()
                         topList.Add(topListCommand("title").ToString)
                     End While
+                    topListCommand.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -782,6 +808,7 @@ Partial Public Class ZenriDex
                                 series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
                             End If
                         End While
+                        row.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -809,6 +836,7 @@ Partial Public Class ZenriDex
                             series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
                         End If
                     End While
+                    row3.Close()
 
                     series2.Label = "all other apps"
                     series2.Color = chartColors2(1)
