@@ -80,6 +80,9 @@ Public Class CommandLineTests
         Assert.Equal("true", form.settings.Blocks("Frozen Turkey,Night").Enabled)
         Assert.Equal(5, form.settings.Blocks("Frozen Turkey,Night").Timer.Split(","c).Length)
         ' A lock of zero minutes starts a scheduled device block, as it does an ordinary one.
+        Send("-add-block", "Work")
+        Send("-start", "Work", "-lock", "0")
+        Assert.Equal("true", form.settings.Blocks("Work").Enabled)
         Send("-add-device-block", "Evening")
         form.settings.Blocks("Frozen Turkey,Evening").Type = "scheduled"
         CallPrivate(form, "WriteSettingsToDatabase")

@@ -576,8 +576,7 @@ Partial Public Class ZenriDex
                                             Try
                                                 Dim lock As String = args(3)
                                                 Dim time As String = args(4)
-                                                ' A lock of zero minutes starts a scheduled device block as it is.
-                                                If lock = "-lock" AndAlso (Integer.Parse(time) <> 0 OrElse settings.Blocks(validName).Type = "scheduled") Then
+                                                If lock = "-lock" AndAlso Integer.TryParse(time, Nothing) Then
                                                     If settings.Blocks(validName).Lock.Split(",").Length = 5 Then
                                                         ' lock has been set for specified amount of time
                                                         Dim temp As DateTime = DateAndTime.Now
