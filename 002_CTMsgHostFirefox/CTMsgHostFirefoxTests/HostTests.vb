@@ -202,25 +202,25 @@ Public Class BlockListTests
     Sub AllowanceHidesTheListsUntilUsedUpCountingEachMinuteOnce()
         Dim m As Long = Key(Today)
         Dim add As Action(Of Long, String, Integer, String) = Sub(minute, domain, seconds, user) Exec(Db("browser"), "INSERT INTO stats (date, domain, seconds, user) VALUES (@p0, @p1, @p2, @p3)", m + 60 * minute, domain, seconds, user)
-        Dim me1 As String = Environment.UserName
-        add(0, "video.example", 40, me1) : add(0, "www.video.example", 35, me1)          ' capped: 60
-        add(1, "video.example", 50, me1) : add(1, "docs.video.example", 30, me1)         ' 80, capped 60, less the exception's 30
+        Dim userName As String = Environment.UserName
+        add(0, "video.example", 40, userName) : add(0, "www.video.example", 35, userName)          ' capped: 60
+        add(1, "video.example", 50, userName) : add(1, "docs.video.example", 30, userName)         ' 80, capped 60, less the exception's 30
         add(2, "video.example", 60, "someone-else")                                      ' counts for all users only
-        add(-1, "video.example", 60, me1) : add(3, "unrelated.example", 60, me1)          ' yesterday, another site
-        Exec(Db("helper"), "INSERT INTO statsTitle (date, title, seconds, user) VALUES (@p0, 'cat videos', 20, @p1)", m + 240, me1)
+        add(-1, "video.example", 60, userName) : add(3, "unrelated.example", 60, userName)          ' yesterday, another site
+        Exec(Db("helper"), "INSERT INTO statsTitle (date, title, seconds, user) VALUES (@p0, 'cat videos', 20, @p1)", m + 240, userName)
         Dim forAll As Block = Continuous("15", "video.example")
         forAll.Exceptions.Add("docs.video.example") : forAll.Apps.Add("title:cat*")
         Dim forMe As Block = Continuous("15", "video.example")
         forMe.Exceptions.Add("docs.video.example") : forMe.Apps.Add("title:cat*")
-        forMe.Users = "custom" : forMe.CustomUsers.Add(me1)
+        forMe.Users = "custom" : forMe.CustomUsers.Add(userName)
         Dim f As JObject = Frame(New Dictionary(Of String, Block) From {{"All", forAll}, {"Me", forMe}})
         Assert.Equal({"900", "730"}, {CStr(Info(f, "All")("allowance")), CStr(Info(f, "All")("allowanceRemaining"))})
         Assert.Equal("790", CStr(Info(f, "Me")("allowanceRemaining")))
         Assert.Empty(Info(f, "All")("blockList"))
         For minute As Integer = 5 To 16
-            add(minute, "video.example", 60, me1)
+            add(minute, "video.example", 60, userName)
         Next
-        add(17, "video.example", 10, me1)                                                 ' exactly the 900 s allowed
+        add(17, "video.example", 10, userName)                                                 ' exactly the 900 s allowed
         f = Frame(New Dictionary(Of String, Block) From {{"All", forAll}})
         Assert.Equal("0", CStr(Info(f, "All")("allowanceRemaining")))
         Assert.Equal({"video.example"}, Info(f, "All")("blockList").ToObject(Of String()))

@@ -37,10 +37,10 @@ Friend Module CTMsgHostChromeModule
         SendDataToBrowser()
         StartTimers()
 
-        Dim input As String = ""
         ' Read never returns Nothing, because errors come back as "error". The loop therefore ends
         ' only through EndGracefully on an empty message.
-        While InlineAssignHelper(input, Read()) IsNot Nothing
+        Dim input As String = Read()
+        While input IsNot Nothing
             Try
                 ' The timer thread's flush copies and clears the same dictionaries under this lock.
                 SyncLock blocked
@@ -103,6 +103,7 @@ Friend Module CTMsgHostChromeModule
             Catch ex As Exception
                 WriteError(ex)
             End Try
+            input = Read()
         End While
     End Sub
 
@@ -300,11 +301,11 @@ Friend Module CTMsgHostChromeModule
                                     'Check if break
                                     If breakMinutes <> "none" Then
                                         If breakMinutes.Contains(",") Then
-                                            Dim now2 As Date = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0, 0)
+                                            Dim thisMinute As Date = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0, 0)
                                             Dim minuteDay As Integer = Integer.Parse(Tools.Split(breakMinutes, {","})(0))
                                             Dim minuteBreak As Integer = Integer.Parse(Tools.Split(breakMinutes, {","})(1))
                                             Dim minuteTotal As Integer = minuteDay + minuteBreak
-                                            Dim minutesSpent As Integer = CInt(DateDiff(DateInterval.Minute, startTimeEnabled, now2))
+                                            Dim minutesSpent As Integer = CInt(DateDiff(DateInterval.Minute, startTimeEnabled, thisMinute))
                                             ' Worked example with break "25,5" and the period
                                             ' starting at 9:00. minuteTotal is 30 and
                                             ' fractionBreak is floor(25/30*100) = 83. At 9:27,
@@ -416,18 +417,18 @@ Friend Module CTMsgHostChromeModule
                 command.Parameters.Add(New SQLiteParameter("@user", userName))
                 Dim reader As SQLiteDataReader = command.ExecuteReader
                 While reader.Read
-                    Dim date1 As Double = Convert.ToDouble(reader("date"))
-                    If dateSeconds.ContainsKey(date1) Then
-                        dateSeconds(date1) += Convert.ToDouble(reader("SUM(seconds)"))
+                    Dim dateKey As Double = Convert.ToDouble(reader("date"))
+                    If dateSeconds.ContainsKey(dateKey) Then
+                        dateSeconds(dateKey) += Convert.ToDouble(reader("SUM(seconds)"))
                     Else
-                        dateSeconds(date1) = Convert.ToDouble(reader("SUM(seconds)"))
+                        dateSeconds(dateKey) = Convert.ToDouble(reader("SUM(seconds)"))
                     End If
 
                     ' Each minute bucket is capped at 60 seconds. Several matching sites or tabs
                     ' in the same minute therefore count as at most one full minute. For example,
                     ' 40 s and 35 s in one minute give 60, not 75.
-                    If dateSeconds(date1) > 60 Then
-                        dateSeconds(date1) = 60
+                    If dateSeconds(dateKey) > 60 Then
+                        dateSeconds(dateKey) = 60
                     End If
                 End While
                 reader.Close()
@@ -442,15 +443,15 @@ Friend Module CTMsgHostChromeModule
                     command.Parameters.Add(New SQLiteParameter("@user", userName))
                     Dim reader As SQLiteDataReader = command.ExecuteReader
                     While reader.Read
-                        Dim date1 As Double = Convert.ToDouble(reader("date"))
-                        If dateSeconds.ContainsKey(date1) Then
-                            dateSeconds(date1) += Convert.ToDouble(reader("SUM(seconds)"))
+                        Dim dateKey As Double = Convert.ToDouble(reader("date"))
+                        If dateSeconds.ContainsKey(dateKey) Then
+                            dateSeconds(dateKey) += Convert.ToDouble(reader("SUM(seconds)"))
                         Else
-                            dateSeconds(date1) = Convert.ToDouble(reader("SUM(seconds)"))
+                            dateSeconds(dateKey) = Convert.ToDouble(reader("SUM(seconds)"))
                         End If
 
-                        If dateSeconds(date1) > 60 Then
-                            dateSeconds(date1) = 60
+                        If dateSeconds(dateKey) > 60 Then
+                            dateSeconds(dateKey) = 60
                         End If
                     End While
                     reader.Close()
@@ -469,11 +470,11 @@ Friend Module CTMsgHostChromeModule
                 command.Parameters.Add(New SQLiteParameter("@user", userName))
                 Dim reader As SQLiteDataReader = command.ExecuteReader
                 While reader.Read
-                    Dim date1 As Double = Convert.ToDouble(reader("date"))
-                    If dateSeconds.ContainsKey(date1) Then
-                        dateSeconds(date1) -= Convert.ToDouble(reader("SUM(seconds)"))
-                        If dateSeconds(date1) < 0 Then
-                            dateSeconds(date1) = 0
+                    Dim dateKey As Double = Convert.ToDouble(reader("date"))
+                    If dateSeconds.ContainsKey(dateKey) Then
+                        dateSeconds(dateKey) -= Convert.ToDouble(reader("SUM(seconds)"))
+                        If dateSeconds(dateKey) < 0 Then
+                            dateSeconds(dateKey) = 0
                         End If
                     End If
                 End While
@@ -489,11 +490,11 @@ Friend Module CTMsgHostChromeModule
                     command.Parameters.Add(New SQLiteParameter("@user", userName))
                     Dim reader As SQLiteDataReader = command.ExecuteReader
                     While reader.Read
-                        Dim date1 As Double = Convert.ToDouble(reader("date"))
-                        If dateSeconds.ContainsKey(date1) Then
-                            dateSeconds(date1) -= Convert.ToDouble(reader("SUM(seconds)"))
-                            If dateSeconds(date1) < 0 Then
-                                dateSeconds(date1) = 0
+                        Dim dateKey As Double = Convert.ToDouble(reader("date"))
+                        If dateSeconds.ContainsKey(dateKey) Then
+                            dateSeconds(dateKey) -= Convert.ToDouble(reader("SUM(seconds)"))
+                            If dateSeconds(dateKey) < 0 Then
+                                dateSeconds(dateKey) = 0
                             End If
                         End If
                     End While
@@ -532,15 +533,15 @@ Friend Module CTMsgHostChromeModule
                     command.Parameters.Add(New SQLiteParameter("@user", userName))
                     Dim reader As SQLiteDataReader = command.ExecuteReader
                     While reader.Read
-                        Dim date1 As Double = Convert.ToDouble(reader("date"))
-                        If dateSeconds.ContainsKey(date1) Then
-                            dateSeconds(date1) += Convert.ToDouble(reader("SUM(seconds)"))
+                        Dim dateKey As Double = Convert.ToDouble(reader("date"))
+                        If dateSeconds.ContainsKey(dateKey) Then
+                            dateSeconds(dateKey) += Convert.ToDouble(reader("SUM(seconds)"))
                         Else
-                            dateSeconds(date1) = Convert.ToDouble(reader("SUM(seconds)"))
+                            dateSeconds(dateKey) = Convert.ToDouble(reader("SUM(seconds)"))
                         End If
 
-                        If dateSeconds(date1) > 60 Then
-                            dateSeconds(date1) = 60
+                        If dateSeconds(dateKey) > 60 Then
+                            dateSeconds(dateKey) = 60
                         End If
                     End While
                     reader.Close()
@@ -575,15 +576,15 @@ Friend Module CTMsgHostChromeModule
                         command.Parameters.Add(New SQLiteParameter("@user", userName))
                         Dim reader As SQLiteDataReader = command.ExecuteReader
                         While reader.Read
-                            Dim date1 As Double = Convert.ToDouble(reader("date"))
-                            If dateSeconds.ContainsKey(date1) Then
-                                dateSeconds(date1) += Convert.ToDouble(reader("SUM(seconds)"))
+                            Dim dateKey As Double = Convert.ToDouble(reader("date"))
+                            If dateSeconds.ContainsKey(dateKey) Then
+                                dateSeconds(dateKey) += Convert.ToDouble(reader("SUM(seconds)"))
                             Else
-                                dateSeconds(date1) = Convert.ToDouble(reader("SUM(seconds)"))
+                                dateSeconds(dateKey) = Convert.ToDouble(reader("SUM(seconds)"))
                             End If
 
-                            If dateSeconds(date1) > 60 Then
-                                dateSeconds(date1) = 60
+                            If dateSeconds(dateKey) > 60 Then
+                                dateSeconds(dateKey) = 60
                             End If
                         End While
                         reader.Close()
@@ -643,13 +644,13 @@ Friend Module CTMsgHostChromeModule
                     statsTitleStrict.Clear()
                 End SyncLock
 
-                Dim date1 As Date = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
+                Dim thisMinute As Date = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 ' The bucket is the start of the previous minute. A flush normally runs at second
                 ' 5 or later of a new minute, so the seconds it carries belong mostly to the
                 ' minute that just ended. For example, a flush at 10:04:07 files them under
                 ' 10:03:00. Seconds are counted from 1970 in local time, matching the keys read by
                 ' GetSecondsSpentOn.
-                Dim dateString As String = (date1.Subtract(New DateTime(1970, 1, 1)).TotalSeconds - 60).ToString("F0")
+                Dim dateString As String = (thisMinute.Subtract(New DateTime(1970, 1, 1)).TotalSeconds - 60).ToString("F0")
                 Dim userName As String = Environment.UserName
 
                 For Each kv As KeyValuePair(Of String, List(Of String)) In blockedCopy
@@ -668,12 +669,12 @@ Friend Module CTMsgHostChromeModule
                     Dim cmd As SQLiteCommand = New SQLiteCommand("INSERT OR IGNORE INTO stats (date, domain, seconds, user) values (@date, @domain, @seconds, @user)", dbBrowser)
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@domain", kv.Key.Replace("\\", "@")))
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(0, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", 0))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
                     cmd.ExecuteNonQuery()
 
                     cmd = New SQLiteCommand("UPDATE stats SET seconds = seconds + @seconds WHERE (date = @date AND domain = @domain AND user = @user)", dbBrowser)
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(kv.Value, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", kv.Value))
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@domain", kv.Key.Replace("\\", "@")))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
@@ -684,12 +685,12 @@ Friend Module CTMsgHostChromeModule
                     Dim cmd As SQLiteCommand = New SQLiteCommand("INSERT OR IGNORE INTO statsTitle (date, title, seconds, user) values (@date, @title, @seconds, @user)", dbBrowser)
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@title", kv.Key.Replace("\\", "@")))
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(0, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", 0))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
                     cmd.ExecuteNonQuery()
 
                     cmd = New SQLiteCommand("UPDATE statsTitle SET seconds = seconds + @seconds WHERE (date = @date AND title = @title AND user = @user)", dbBrowser)
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(kv.Value, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", kv.Value))
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@title", kv.Key.Replace("\\", "@")))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
@@ -700,12 +701,12 @@ Friend Module CTMsgHostChromeModule
                     Dim cmd As SQLiteCommand = New SQLiteCommand("INSERT OR IGNORE INTO statsStrict (date, domain, seconds, user) values (@date, @domain, @seconds, @user)", dbBrowser)
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@domain", kv.Key.Replace("\\", "@")))
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(0, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", 0))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
                     cmd.ExecuteNonQuery()
 
                     cmd = New SQLiteCommand("UPDATE statsStrict SET seconds = seconds + @seconds WHERE (date = @date AND domain = @domain AND user = @user)", dbBrowser)
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(kv.Value, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", kv.Value))
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@domain", kv.Key.Replace("\\", "@")))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
@@ -716,12 +717,12 @@ Friend Module CTMsgHostChromeModule
                     Dim cmd As SQLiteCommand = New SQLiteCommand("INSERT OR IGNORE INTO statsTitleStrict (date, title, seconds, user) values (@date, @title, @seconds, @user)", dbBrowser)
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@title", kv.Key.Replace("\\", "@")))
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(0, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", 0))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
                     cmd.ExecuteNonQuery()
 
                     cmd = New SQLiteCommand("UPDATE statsTitleStrict SET seconds = seconds + @seconds WHERE (date = @date AND title = @title AND user = @user)", dbBrowser)
-                    cmd.Parameters.Add(New SQLiteParameter("@seconds", CType(kv.Value, Object)))
+                    cmd.Parameters.Add(New SQLiteParameter("@seconds", kv.Value))
                     cmd.Parameters.Add(New SQLiteParameter("@date", dateString))
                     cmd.Parameters.Add(New SQLiteParameter("@title", kv.Key.Replace("\\", "@")))
                     cmd.Parameters.Add(New SQLiteParameter("@user", userName))
@@ -737,7 +738,7 @@ Friend Module CTMsgHostChromeModule
         Try
             Dim stdin As Stream = Console.OpenStandardInput()
             Dim length As Integer = 0
-            Dim lengthBytes((4 - 1)) As Byte
+            Dim lengthBytes(3) As Byte
             ' At end of input nothing is read and lengthBytes stays zero. Length 0 then yields an
             ' empty string, which makes Main call EndGracefully. The prefix is read in machine
             ' byte order, matching the little-endian prefix written by SendDataToBrowser.
@@ -748,7 +749,7 @@ Friend Module CTMsgHostChromeModule
             ' decoded as UTF-8. Messages of 2048 or more are read and come back as "error". That
             ' value is non-empty and matches no command, so Main ignores it. A length below zero
             ' makes the array declaration throw, which also returns "error".
-            Dim buffer((length - 1)) As Byte
+            Dim buffer(length - 1) As Byte
             Dim count As Integer = 0
             While count < length
                 Dim got As Integer = stdin.Read(buffer, count, length - count)
@@ -840,14 +841,6 @@ Friend Module CTMsgHostChromeModule
         sb.Append("\"c, backslashes * 2)
         sb.Append(""""c)
         Return sb.ToString
-    End Function
-
-    ''' <summary>
-    ''' Allows assigning and testing in one While condition.
-    ''' </summary>
-    Private Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-        target = value
-        Return value
     End Function
 
     Private Function EscapeRegex(input As String) As String
