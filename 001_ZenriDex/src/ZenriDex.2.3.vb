@@ -17,8 +17,8 @@ Partial Public Class ZenriDex
                 '------------------------------------------------------------
                 ' enable console
                 '------------------------------------------------------------
-                Dim close As Boolean = Not secondInstance
-                Dim enter As Boolean = close
+                Dim endProcess As Boolean = Not secondInstance
+                Dim pressEnter As Boolean = endProcess
                 Try
                     AttachConsole(-1)
                     Console.WriteLine(vbNewLine)
@@ -33,15 +33,15 @@ Partial Public Class ZenriDex
                         ' end process
                         '------------------------------------------------------------
                         showApp = False
-                        close = True
-                        enter = False
+                        endProcess = True
+                        pressEnter = False
                     Case "-tray"
                         '------------------------------------------------------------
                         ' when started with tray icon
                         '------------------------------------------------------------
                         showApp = False
-                        close = False
-                        enter = False
+                        endProcess = False
+                        pressEnter = False
                     Case "-first-run"
                         '------------------------------------------------------------
                         ' when started with tray icon, but already installed
@@ -50,16 +50,16 @@ Partial Public Class ZenriDex
                         firstRun = True
                         Global.ZenriDex.FirstRun.Show()
                         showApp = True
-                        close = False
-                        enter = False
+                        endProcess = False
+                        pressEnter = False
                     Case "-show-extension-install"
                         '------------------------------------------------------------
                         ' display extensions for every browser
                         '------------------------------------------------------------
                         web.Document.InvokeScript("ForceExtensionInstall", {GetBrowserInstallList(), "true"})
                         showApp = True
-                        close = False
-                        enter = False
+                        endProcess = False
+                        pressEnter = False
                     Case "-notify"
                         Try
                             Title = args(2)
@@ -69,7 +69,7 @@ Partial Public Class ZenriDex
                             Console.WriteLine("Print available command line arguments using -help" & vbNewLine)
                         End Try
                         showApp = False
-                        enter = False
+                        pressEnter = False
                     Case "-list-blocks"
                         '------------------------------------------------------------
                         ' This doesn't change any data.
@@ -334,8 +334,8 @@ Partial Public Class ZenriDex
                                         Console.WriteLine("Error: This block is locked and can't be stopped via command line." & vbNewLine)
                                     ElseIf settings.Blocks(blockName) IsNot Nothing Then
                                         If settings.Blocks(blockName).LockUnblock = "true" OrElse blockName = "Frozen Turkey" OrElse blockName.StartsWith("Frozen Turkey,") Then
-                                            Dim temp As DateTime = DateAndTime.Now
-                                            settings.Blocks(blockName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                            Dim currentTime As DateTime = DateAndTime.Now
+                                            settings.Blocks(blockName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                             ' gets around quickstart download delay while unlocking
                                             settings.Blocks(blockName).Enabled = "false"
                                         End If
@@ -359,8 +359,8 @@ Partial Public Class ZenriDex
                                 If blockName IsNot Nothing Then
                                     If settings.Blocks(blockName) IsNot Nothing Then
                                         If Tools.Split(settings.Blocks(blockName).Lock.Substring(settings.Blocks(blockName).Lock.IndexOf(",") + 1), ",")(2) = "true" Then
-                                            Dim temp As DateTime = DateAndTime.Now
-                                            settings.Blocks(blockName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                            Dim currentTime As DateTime = DateAndTime.Now
+                                            settings.Blocks(blockName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                             ' gets around quickstart download delay while unlocking
                                             settings.Blocks(blockName).Enabled = "false"
                                         End If
@@ -382,8 +382,8 @@ Partial Public Class ZenriDex
                                 For Each pair As KeyValuePair(Of String, Block) In settings.Blocks
                                     If pair.Value.Lock = "restart" Then
                                         If pair.Value.RestartUnblock = "true" Then
-                                            Dim temp As DateTime = DateAndTime.Now
-                                            pair.Value.StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                            Dim currentTime As DateTime = DateAndTime.Now
+                                            pair.Value.StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                             ' gets around quickstart download delay while unlocking
                                             pair.Value.Enabled = "false"
                                         End If
@@ -412,8 +412,8 @@ Partial Public Class ZenriDex
                                                 ' is not a device block
                                                 If settings.Blocks(validName).Lock = "none" Then
                                                     ' is not locked
-                                                    Dim temp As DateTime = DateAndTime.Now
-                                                    settings.Blocks(validName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                                    Dim currentTime As DateTime = DateAndTime.Now
+                                                    settings.Blocks(validName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                     ' gets around quickstart download delay while unlocking
                                                     settings.Blocks(validName).Enabled = "false"
                                                     ClearTimedAutostartIfPast(validName)
@@ -426,13 +426,13 @@ Partial Public Class ZenriDex
                                                     ' is locked (password)
                                                     Try
                                                         If args.Length = 5 Then
-                                                            Dim lock As String = args(3)
+                                                            Dim lockType As String = args(3)
                                                             Dim pw As String = args(4)
-                                                            If lock = "-password" Then
+                                                            If lockType = "-password" Then
                                                                 If settings.Blocks(validName).Password = pw Then
                                                                     ' correct password given
-                                                                    Dim temp As DateTime = DateAndTime.Now
-                                                                    settings.Blocks(validName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                                                    Dim currentTime As DateTime = DateAndTime.Now
+                                                                    settings.Blocks(validName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                                     ' gets around quickstart download delay while unlocking
                                                                     settings.Blocks(validName).Enabled = "false"
                                                                     ClearTimedAutostartIfPast(validName)
@@ -458,8 +458,8 @@ Partial Public Class ZenriDex
                                                 End If
                                             ElseIf settings.Blocks(validName).Lock = "none" AndAlso settings.Blocks(validName).Timer = "" Then
                                                 ' the one case a device block can be stopped by the command line
-                                                Dim temp As DateTime = DateAndTime.Now
-                                                settings.Blocks(validName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                                Dim currentTime As DateTime = DateAndTime.Now
+                                                settings.Blocks(validName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                 ' gets around quickstart download delay while unlocking
                                                 settings.Blocks(validName).Enabled = "false"
                                                 ClearTimedAutostartIfPast(validName)
@@ -473,13 +473,13 @@ Partial Public Class ZenriDex
                                                 If settings.Blocks(validName).Lock = "password" Then
                                                     Try
                                                         If args.Length = 5 Then
-                                                            Dim lock As String = args(3)
+                                                            Dim lockType As String = args(3)
                                                             Dim pw As String = args(4)
-                                                            If lock = "-password" Then
+                                                            If lockType = "-password" Then
                                                                 If settings.Blocks(validName).Password = pw Then
                                                                     ' correct password given
-                                                                    Dim temp As DateTime = DateAndTime.Now
-                                                                    settings.Blocks(validName).StartTime = temp.Year.ToString(CultureInfo.InvariantCulture) & "," & temp.Month.ToString(CultureInfo.InvariantCulture) & "," & temp.Day.ToString(CultureInfo.InvariantCulture) & "," & temp.Hour.ToString(CultureInfo.InvariantCulture) & "," & temp.Minute.ToString(CultureInfo.InvariantCulture)
+                                                                    Dim currentTime As DateTime = DateAndTime.Now
+                                                                    settings.Blocks(validName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                                     ' gets around quickstart download delay while unlocking
                                                                     settings.Blocks(validName).Enabled = "false"
                                                                     ClearTimedAutostartIfPast(validName)
@@ -574,17 +574,16 @@ Partial Public Class ZenriDex
                                         ' not a device block
                                         If args.Length = 5 Then
                                             Try
-                                                Dim lock As String = args(3)
-                                                Dim time As String = args(4)
-                                                If lock = "-lock" AndAlso Integer.TryParse(time, Nothing) Then
+                                                Dim lockType As String = args(3)
+                                                Dim lockValue As String = args(4)
+                                                If lockType = "-lock" AndAlso Integer.TryParse(lockValue, Nothing) Then
                                                     If settings.Blocks(validName).Lock.Split(",").Length = 5 Then
                                                         ' lock has been set for specified amount of time
-                                                        Dim temp As DateTime = DateAndTime.Now
-                                                        Dim tempEnd As DateTime = temp.AddMinutes(Double.Parse(time))
+                                                        Dim newLockEnd As DateTime = DateAndTime.Now.AddMinutes(Double.Parse(lockValue))
                                                         Dim lockSplit() As String = Tools.Split(settings.Blocks(validName).Lock, ",")
-                                                        Dim currentLock As New DateTime(Integer.Parse(lockSplit(0)), Integer.Parse(lockSplit(1)), Integer.Parse(lockSplit(2)), Integer.Parse(lockSplit(3)), Integer.Parse(lockSplit(4)), 0, 0)
-                                                        If tempEnd > currentLock OrElse settings.Blocks(validName).Enabled = "false" Then
-                                                            QuickStart("command", validName, time, Nothing)
+                                                        Dim currentLockEnd As New DateTime(Integer.Parse(lockSplit(0)), Integer.Parse(lockSplit(1)), Integer.Parse(lockSplit(2)), Integer.Parse(lockSplit(3)), Integer.Parse(lockSplit(4)), 0, 0)
+                                                        If newLockEnd > currentLockEnd OrElse settings.Blocks(validName).Enabled = "false" Then
+                                                            QuickStart("command", validName, lockValue, Nothing)
                                                             PipeSettingsReloadMessage()
                                                             If secondInstance = True Then
                                                                 ForceSettingsReload()
@@ -594,7 +593,7 @@ Partial Public Class ZenriDex
                                                         End If
                                                     ElseIf settings.Blocks(validName).Enabled = "false" OrElse settings.Blocks(validName).Lock = "none" Then
                                                         ' not locked
-                                                        QuickStart("command", validName, time, Nothing)
+                                                        QuickStart("command", validName, lockValue, Nothing)
                                                         PipeSettingsReloadMessage()
                                                         If secondInstance = True Then
                                                             ForceSettingsReload()
@@ -603,13 +602,13 @@ Partial Public Class ZenriDex
                                                         ' already locked
                                                         Console.WriteLine("Error: A lock is already set for this block." & vbNewLine)
                                                     End If
-                                                ElseIf lock = "-random-text" Then
-                                                    If Integer.TryParse(time, Nothing) Then
+                                                ElseIf lockType = "-random-text" Then
+                                                    If Integer.TryParse(lockValue, Nothing) Then
                                                         Dim newCharLength As Integer = 0
-                                                        Integer.TryParse(time, newCharLength)
+                                                        Integer.TryParse(lockValue, newCharLength)
                                                         If settings.Blocks(validName).Enabled = "false" OrElse settings.Blocks(validName).Lock = "none" Then
                                                             If 0 < newCharLength AndAlso newCharLength <= 5000 Then
-                                                                QuickStart("command-random", validName, time, Nothing)
+                                                                QuickStart("command-random", validName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance = True Then
                                                                     ForceSettingsReload()
@@ -623,11 +622,11 @@ Partial Public Class ZenriDex
                                                     Else
                                                         Console.WriteLine("Error: Lock parameters are invalid." & vbNewLine)
                                                     End If
-                                                ElseIf lock = "-password" Then
+                                                ElseIf lockType = "-password" Then
                                                     If settings.Additional.ProStatus <> "free" And settings.Additional.ProStatus <> "trialed" Then
                                                         If settings.Blocks(validName).Enabled = "false" OrElse settings.Blocks(validName).Lock = "none" Then
-                                                            If Not time.Contains("\") AndAlso Not time.Contains(Chr(34)) AndAlso Not time.Contains("'") Then
-                                                                QuickStart("command-password", validName, time, Nothing)
+                                                            If Not lockValue.Contains("\") AndAlso Not lockValue.Contains(Chr(34)) AndAlso Not lockValue.Contains("'") Then
+                                                                QuickStart("command-password", validName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance = True Then
                                                                     ForceSettingsReload()
@@ -641,9 +640,9 @@ Partial Public Class ZenriDex
                                                     Else
                                                         Console.WriteLine("Error: The password lock requires Blocker Pro." & vbNewLine)
                                                     End If
-                                                ElseIf lock = "-as-is" Then
-                                                    If time.Split(",").Length = 5 Then 'smt like 2018,12,22,23,48
-                                                        QuickStart("command", validName, "-1", time)
+                                                ElseIf lockType = "-as-is" Then
+                                                    If lockValue.Split(",").Length = 5 Then 'smt like 2018,12,22,23,48
+                                                        QuickStart("command", validName, "-1", lockValue)
                                                         PipeSettingsReloadMessage()
                                                         If secondInstance = True Then
                                                             ForceSettingsReload()
@@ -688,18 +687,17 @@ Partial Public Class ZenriDex
                                         ' is a device block
                                         If args.Length = 5 Then
                                             Try
-                                                Dim lock As String = args(3)
-                                                Dim time As String = args(4)
+                                                Dim lockType As String = args(3)
+                                                Dim lockValue As String = args(4)
                                                 ' A lock of zero minutes starts a scheduled device block as it is.
-                                                If lock = "-lock" AndAlso (Integer.Parse(time) <> 0 OrElse settings.Blocks(validName).Type = "scheduled") Then
+                                                If lockType = "-lock" AndAlso (Integer.Parse(lockValue) <> 0 OrElse settings.Blocks(validName).Type = "scheduled") Then
                                                     If settings.Blocks(validName).Timer.Split(",").Length = 5 Then
                                                         ' lock has been set for specified amount of time
-                                                        Dim temp As DateTime = DateAndTime.Now
-                                                        Dim tempEnd As DateTime = temp.AddMinutes(Double.Parse(time))
+                                                        Dim newLockEnd As DateTime = DateAndTime.Now.AddMinutes(Double.Parse(lockValue))
                                                         Dim lockSplit() As String = Tools.Split(settings.Blocks(validName).Timer, ",")
-                                                        Dim currentLock As New DateTime(Integer.Parse(lockSplit(0)), Integer.Parse(lockSplit(1)), Integer.Parse(lockSplit(2)), Integer.Parse(lockSplit(3)), Integer.Parse(lockSplit(4)), 0, 0)
-                                                        If tempEnd > currentLock OrElse settings.Blocks(validName).Enabled = "false" Then
-                                                            QuickStartFrozen("command", validName, time, Nothing)
+                                                        Dim currentLockEnd As New DateTime(Integer.Parse(lockSplit(0)), Integer.Parse(lockSplit(1)), Integer.Parse(lockSplit(2)), Integer.Parse(lockSplit(3)), Integer.Parse(lockSplit(4)), 0, 0)
+                                                        If newLockEnd > currentLockEnd OrElse settings.Blocks(validName).Enabled = "false" Then
+                                                            QuickStartFrozen("command", validName, lockValue, Nothing)
                                                             PipeSettingsReloadMessage()
                                                             If secondInstance = True Then
                                                                 ForceSettingsReload()
@@ -711,7 +709,7 @@ Partial Public Class ZenriDex
                                                             (settings.Blocks(validName).Type = "continuous" AndAlso settings.Blocks(validName).Timer = "") OrElse
                                                             (settings.Blocks(validName).Type = "scheduled" AndAlso settings.Blocks(validName).Lock = "none") Then
                                                         ' not locked
-                                                        QuickStartFrozen("command", validName, time, Nothing)
+                                                        QuickStartFrozen("command", validName, lockValue, Nothing)
                                                         PipeSettingsReloadMessage()
                                                         If secondInstance = True Then
                                                             ForceSettingsReload()
@@ -720,13 +718,13 @@ Partial Public Class ZenriDex
                                                         ' already locked
                                                         Console.WriteLine("Error: A lock is already set for this block." & vbNewLine)
                                                     End If
-                                                ElseIf lock = "-random-text" Then
-                                                    If Integer.TryParse(time, Nothing) Then
+                                                ElseIf lockType = "-random-text" Then
+                                                    If Integer.TryParse(lockValue, Nothing) Then
                                                         Dim newCharLength As Integer = 0
-                                                        Integer.TryParse(time, newCharLength)
+                                                        Integer.TryParse(lockValue, newCharLength)
                                                         If settings.Blocks(validName).Type = "scheduled" AndAlso (settings.Blocks(validName).Enabled = "false" OrElse settings.Blocks(validName).Lock = "none") Then
                                                             If 0 < newCharLength AndAlso newCharLength <= 5000 Then
-                                                                QuickStartFrozen("command-random", validName, time, Nothing)
+                                                                QuickStartFrozen("command-random", validName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance = True Then
                                                                     ForceSettingsReload()
@@ -740,11 +738,11 @@ Partial Public Class ZenriDex
                                                     Else
                                                         Console.WriteLine("Error: Lock parameters are invalid." & vbNewLine)
                                                     End If
-                                                ElseIf lock = "-password" Then
+                                                ElseIf lockType = "-password" Then
                                                     If settings.Additional.ProStatus <> "free" And settings.Additional.ProStatus <> "trialed" Then
                                                         If settings.Blocks(validName).Type = "scheduled" AndAlso (settings.Blocks(validName).Enabled = "false" OrElse settings.Blocks(validName).Lock = "none") Then
-                                                            If Not time.Contains("\") AndAlso Not time.Contains(Chr(34)) AndAlso Not time.Contains("'") Then
-                                                                QuickStartFrozen("command-password", validName, time, Nothing)
+                                                            If Not lockValue.Contains("\") AndAlso Not lockValue.Contains(Chr(34)) AndAlso Not lockValue.Contains("'") Then
+                                                                QuickStartFrozen("command-password", validName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance = True Then
                                                                     ForceSettingsReload()
@@ -758,9 +756,9 @@ Partial Public Class ZenriDex
                                                     Else
                                                         Console.WriteLine("Error: The password lock requires Blocker Pro." & vbNewLine)
                                                     End If
-                                                ElseIf lock = "-as-is" Then
-                                                    If time.Split(",").Length = 5 Then 'smt like 2018,12,22,23,48
-                                                        QuickStartFrozen("command", validName, "-1", time)
+                                                ElseIf lockType = "-as-is" Then
+                                                    If lockValue.Split(",").Length = 5 Then 'smt like 2018,12,22,23,48
+                                                        QuickStartFrozen("command", validName, "-1", lockValue)
                                                         PipeSettingsReloadMessage()
                                                         If secondInstance = True Then
                                                             ForceSettingsReload()
@@ -994,7 +992,7 @@ Partial Public Class ZenriDex
 
 Skip:
 
-                If enter Then
+                If pressEnter Then
                     Try
                         SendKeys.SendWait("{ENTER}")
                     Catch ex As Exception
@@ -1003,7 +1001,7 @@ Skip:
                 End If
                 FreeConsole()
 
-                If close = True Then
+                If endProcess = True Then
                     DisposeOpenObjects()
                     End
                 End If

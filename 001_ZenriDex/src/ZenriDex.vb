@@ -16,12 +16,12 @@ Partial Public Class ZenriDex
 
 
     Public Sub HandleCommandLineArguments(args() As String, secondInstance As Boolean)
-        Dim windowSet As Boolean = False
+        Dim showApp As Boolean = False
         Try
 
             If args.Count > 1 Then
 
-                Dim windowHide As Boolean = Not (secondInstance)
+                Dim endProcess As Boolean = Not (secondInstance)
 
                 AttachConsole(-1)
 
@@ -38,20 +38,20 @@ Partial Public Class ZenriDex
                         Me.ShowInTaskbar = False
                         Me.Hide()
 
-                        windowHide = False
+                        endProcess = False
 
                     Case "-first-run"
 
                         firstRun = True
-                        windowSet = True
-                        windowHide = False
+                        showApp = True
+                        endProcess = False
 
                     Case "-show-extension-install"
 
                         web.Document.InvokeScript("ForceExtensionInstall", {GetBrowserInstallList(), "true"})
 
-                        windowSet = True
-                        windowHide = False
+                        showApp = True
+                        endProcess = False
 
                     Case "-notify"
 
@@ -374,7 +374,7 @@ Partial Public Class ZenriDex
 
                                             'reset start time if there's still a time set for the next break
                                             Dim currentTime As DateTime = Now
-                                            settings.Blocks(selectedBlock).StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                            settings.Blocks(selectedBlock).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
 
                                             settings.Blocks(selectedBlock).Enabled = "false"
 
@@ -409,7 +409,7 @@ Partial Public Class ZenriDex
                                         If Tools.Split(settings.Blocks(selectedBlock).Lock.Substring(settings.Blocks(selectedBlock).Lock.IndexOf(",") + 1), {","})(2) = "true" Then
 
                                             Dim currentTime As DateTime = Now
-                                            settings.Blocks(selectedBlock).StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                            settings.Blocks(selectedBlock).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
 
                                             'enabled needs to be false so that delays won't resume with an autostart
                                             settings.Blocks(selectedBlock).Enabled = "false"
@@ -439,7 +439,7 @@ Partial Public Class ZenriDex
                                         If blockInstance.Value.RestartUnblock = "true" Then
                                             'reset start time such that the block will need to run uninterrupted for restart again
                                             Dim currentTime As DateTime = Now
-                                            blockInstance.Value.StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                            blockInstance.Value.StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
 
                                             blockInstance.Value.Enabled = "false"
                                         End If
@@ -480,7 +480,7 @@ Partial Public Class ZenriDex
                                                     If settings.Blocks(blockName).Lock = "none" Then
 
                                                         Dim currentTime As DateTime = Now
-                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                         settings.Blocks(blockName).Enabled = "false"
                                                         ClearTimedAutostartIfPast(blockName)
                                                         WriteSettingsToDatabase()
@@ -502,7 +502,7 @@ Partial Public Class ZenriDex
 
                                                                         'password is good so we can unlock and set the enabled to false
                                                                         Dim currentTime As DateTime = Now
-                                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                                         settings.Blocks(blockName).Enabled = "false"
 
                                                                         ClearTimedAutostartIfPast(blockName)
@@ -536,7 +536,7 @@ Partial Public Class ZenriDex
 
                                                         'if it's continuous and no lock then set the start time and enabled false
                                                         Dim currentTime As DateTime = Now
-                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                         settings.Blocks(blockName).Enabled = "false"
                                                         ClearTimedAutostartIfPast(blockName)
                                                         WriteSettingsToDatabase()
@@ -558,7 +558,7 @@ Partial Public Class ZenriDex
 
                                                                         'password is good so we can unlock and set the enabled to false
                                                                         Dim currentTime As DateTime = Now
-                                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                                                                        settings.Blocks(blockName).StartTime = currentTime.Year.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Month.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Day.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Hour.ToString(CultureInfo.InvariantCulture) & "," & currentTime.Minute.ToString(CultureInfo.InvariantCulture)
                                                                         settings.Blocks(blockName).Enabled = "false"
 
                                                                         ClearTimedAutostartIfPast(blockName)
@@ -616,11 +616,10 @@ Partial Public Class ZenriDex
                                 If args(3) = "start" Then
                                     If settings.ia.BlockCharity <> "true" Then
 
-                                        Dim currentTime As DateTime = Now
-                                        Dim addedTime As DateTime = currentTime.AddMinutes(10)
+                                        Dim pauseTime As DateTime = Now.AddMinutes(10)
 
                                         'set additional paused for 10 minutes
-                                        settings.Additional.Paused = addedTime.Year.ToString & "," & addedTime.Month.ToString & "," & addedTime.Day.ToString & "," & addedTime.Hour.ToString & "," & addedTime.Minute.ToString & "," & addedTime.Second.ToString
+                                        settings.Additional.Paused = pauseTime.Year.ToString & "," & pauseTime.Month.ToString & "," & pauseTime.Day.ToString & "," & pauseTime.Hour.ToString & "," & pauseTime.Minute.ToString & "," & pauseTime.Second.ToString
 
                                         WriteSettingsToDatabase()
                                         PipeSettingsReloadMessage()
@@ -683,22 +682,21 @@ Partial Public Class ZenriDex
 
                                             Try
                                                 Dim lockType As String = args(3)
-                                                Dim lockLength As String = args(4)
+                                                Dim lockValue As String = args(4)
 
                                                 If lockType = "-lock" Then
 
-                                                    If Integer.TryParse(lockLength, Nothing) Then
+                                                    If Integer.TryParse(lockValue, Nothing) Then
 
                                                         If settings.Blocks(blockName).Lock.Split(",").Length = 5 Then
 
-                                                            Dim currentTime As Date = Now
-                                                            Dim addedTime As DateTime = currentTime.AddMinutes(Double.Parse(lockLength))
+                                                            Dim newLockEnd As DateTime = Now.AddMinutes(Double.Parse(lockValue))
 
                                                             Dim lockEndSplit() As String = Tools.Split(settings.Blocks(blockName).Lock, {","})
                                                             Dim lockEndDate As New DateTime(Integer.Parse(lockEndSplit(0)), Integer.Parse(lockEndSplit(1)), Integer.Parse(lockEndSplit(2)), Integer.Parse(lockEndSplit(3)), Integer.Parse(lockEndSplit(4)), 0, 0)
 
-                                                            If addedTime > lockEndDate OrElse settings.Blocks(blockName).Enabled = "false" Then
-                                                                QuickStart("command", blockName, lockLength, Nothing)
+                                                            If newLockEnd > lockEndDate OrElse settings.Blocks(blockName).Enabled = "false" Then
+                                                                QuickStart("command", blockName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance Then ForceSettingsReload()
                                                             Else
@@ -708,7 +706,7 @@ Partial Public Class ZenriDex
                                                         ElseIf settings.Blocks(blockName).Enabled = "false" OrElse settings.Blocks(blockName).Lock = "none" Then
 
                                                             'otherwise, if already stopped or no lock set
-                                                            QuickStart("command", blockName, lockLength, Nothing)
+                                                            QuickStart("command", blockName, lockValue, Nothing)
                                                             PipeSettingsReloadMessage()
                                                             If secondInstance Then ForceSettingsReload()
 
@@ -722,17 +720,17 @@ Partial Public Class ZenriDex
 
                                                 ElseIf lockType = "-random-text" Then
 
-                                                    If Integer.TryParse(lockLength, Nothing) Then
+                                                    If Integer.TryParse(lockValue, Nothing) Then
 
-                                                        Dim userStartValue As Integer = 0
-                                                        Integer.TryParse(lockLength, userStartValue)
+                                                        Dim newCharLength As Integer = 0
+                                                        Integer.TryParse(lockValue, newCharLength)
 
                                                         If settings.Blocks(blockName).Enabled = "false" OrElse settings.Blocks(blockName).Lock = "none" Then
 
-                                                            If userStartValue > 0 AndAlso userStartValue <= 5000 Then
+                                                            If newCharLength > 0 AndAlso newCharLength <= 5000 Then
 
                                                                 'if already stopped, start and lock it
-                                                                QuickStart("command-random", blockName, lockLength, Nothing)
+                                                                QuickStart("command-random", blockName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance Then ForceSettingsReload()
 
@@ -755,10 +753,10 @@ Partial Public Class ZenriDex
                                                         If settings.Blocks(blockName).Enabled = "false" OrElse settings.Blocks(blockName).Lock = "none" Then
 
                                                             'make sure we didn't use weird characters
-                                                            If Not lockLength.Contains("\") AndAlso Not lockLength.Contains("""") AndAlso Not lockLength.Contains("'") Then
+                                                            If Not lockValue.Contains("\") AndAlso Not lockValue.Contains("""") AndAlso Not lockValue.Contains("'") Then
 
                                                                 'if already stopped, start and lock it
-                                                                QuickStart("command-password", blockName, lockLength, Nothing)
+                                                                QuickStart("command-password", blockName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance Then ForceSettingsReload()
 
@@ -774,12 +772,10 @@ Partial Public Class ZenriDex
 
                                                 ElseIf lockType = "-as-is" Then
 
-                                                    Dim checkLockSplit As String() = lockLength.Split(",")
-
-                                                    If checkLockSplit.Length = 5 Then
+                                                    If lockValue.Split(",").Length = 5 Then
 
                                                         'a unique way to lock a block "as-is" where we will keep all of it's existing properties and using it's existing lock end time (lockend is already a string)
-                                                        QuickStart("command", blockName, "-1", lockLength)
+                                                        QuickStart("command", blockName, "-1", lockValue)
                                                         PipeSettingsReloadMessage()
                                                         If secondInstance Then ForceSettingsReload()
 
@@ -838,22 +834,21 @@ Partial Public Class ZenriDex
 
                                             Try
                                                 Dim lockType As String = args(3)
-                                                Dim lockLength As String = args(4)
+                                                Dim lockValue As String = args(4)
 
                                                 If lockType = "-lock" Then
 
-                                                    If Integer.Parse(lockLength) <> 0 Then
+                                                    If Integer.Parse(lockValue) <> 0 Then
 
                                                         If settings.Blocks(blockName).Timer.Split(",").Length = 5 Then
 
-                                                            Dim currentTime As Date = Now
-                                                            Dim addedTime As DateTime = currentTime.AddMinutes(Double.Parse(lockLength))
+                                                            Dim newLockEnd As DateTime = Now.AddMinutes(Double.Parse(lockValue))
 
                                                             Dim lockEndSplit() As String = Tools.Split(settings.Blocks(blockName).Timer, {","})
                                                             Dim lockEndDate As New DateTime(Integer.Parse(lockEndSplit(0)), Integer.Parse(lockEndSplit(1)), Integer.Parse(lockEndSplit(2)), Integer.Parse(lockEndSplit(3)), Integer.Parse(lockEndSplit(4)), 0, 0)
 
-                                                            If addedTime > lockEndDate OrElse settings.Blocks(blockName).Enabled = "false" Then
-                                                                QuickStartFrozen("command", blockName, lockLength, Nothing)
+                                                            If newLockEnd > lockEndDate OrElse settings.Blocks(blockName).Enabled = "false" Then
+                                                                QuickStartFrozen("command", blockName, lockValue, Nothing)
                                                                 PipeSettingsReloadMessage()
                                                                 If secondInstance Then ForceSettingsReload()
                                                             Else
@@ -863,7 +858,7 @@ Partial Public Class ZenriDex
                                                         ElseIf settings.Blocks(blockName).Enabled = "false" OrElse (settings.Blocks(blockName).Type = "continuous" AndAlso settings.Blocks(blockName).Timer = "") OrElse (settings.Blocks(blockName).Type = "scheduled" AndAlso settings.Blocks(blockName).Lock = "none") Then
 
                                                             'otherwise, if already stopped or no lock set
-                                                            QuickStartFrozen("command", blockName, lockLength, Nothing)
+                                                            QuickStartFrozen("command", blockName, lockValue, Nothing)
                                                             PipeSettingsReloadMessage()
                                                             If secondInstance Then ForceSettingsReload()
 
@@ -876,18 +871,18 @@ Partial Public Class ZenriDex
 
                                                 ElseIf lockType = "-random-text" Then
 
-                                                    If Integer.TryParse(lockLength, Nothing) Then
+                                                    If Integer.TryParse(lockValue, Nothing) Then
 
-                                                        Dim userStartValue As Integer = 0
-                                                        Integer.TryParse(lockLength, userStartValue)
+                                                        Dim newCharLength As Integer = 0
+                                                        Integer.TryParse(lockValue, newCharLength)
 
                                                         If settings.Blocks(blockName).Type = "scheduled" Then
                                                             If settings.Blocks(blockName).Enabled = "false" OrElse settings.Blocks(blockName).Lock = "none" Then
 
-                                                                If userStartValue > 0 AndAlso userStartValue <= 5000 Then
+                                                                If newCharLength > 0 AndAlso newCharLength <= 5000 Then
 
                                                                     'if already stopped, start and lock it
-                                                                    QuickStartFrozen("command-random", blockName, lockLength, Nothing)
+                                                                    QuickStartFrozen("command-random", blockName, lockValue, Nothing)
                                                                     PipeSettingsReloadMessage()
                                                                     If secondInstance Then ForceSettingsReload()
 
@@ -916,10 +911,10 @@ Partial Public Class ZenriDex
                                                             If settings.Blocks(blockName).Enabled = "false" OrElse settings.Blocks(blockName).Lock = "none" Then
 
                                                                 'make sure we didn't use weird characters
-                                                                If Not lockLength.Contains("\") AndAlso Not lockLength.Contains("""") AndAlso Not lockLength.Contains("'") Then
+                                                                If Not lockValue.Contains("\") AndAlso Not lockValue.Contains("""") AndAlso Not lockValue.Contains("'") Then
 
                                                                     'if already stopped, start and lock it
-                                                                    QuickStartFrozen("command-password", blockName, lockLength, Nothing)
+                                                                    QuickStartFrozen("command-password", blockName, lockValue, Nothing)
                                                                     PipeSettingsReloadMessage()
                                                                     If secondInstance Then ForceSettingsReload()
 
@@ -941,12 +936,10 @@ Partial Public Class ZenriDex
 
                                                 ElseIf lockType = "-as-is" Then
 
-                                                    Dim checkLockSplit As String() = lockLength.Split(",")
-
-                                                    If checkLockSplit.Length = 5 Then
+                                                    If lockValue.Split(",").Length = 5 Then
 
                                                         'a unique way to lock a block "as-is" where we will keep all of it's existing properties and using it's existing lock end time (lockend is already a string)
-                                                        QuickStartFrozen("command", blockName, "-1", lockLength)
+                                                        QuickStartFrozen("command", blockName, "-1", lockValue)
                                                         PipeSettingsReloadMessage()
                                                         If secondInstance Then ForceSettingsReload()
 
@@ -1226,7 +1219,7 @@ Partial Public Class ZenriDex
 
                 End Select
 
-                If windowHide Then
+                If endProcess Then
                     SendKeys.SendWait("{ENTER}")
                     DisposeOpenObjects()
                     End
@@ -1246,7 +1239,7 @@ Partial Public Class ZenriDex
 
         End Try
 
-        If windowSet = True Then
+        If showApp = True Then
 
             OpenWindow(False)
 
