@@ -15,13 +15,13 @@ Partial Public Class ZenriDex
         'colors
         Dim chartColors() As String = New String() {"#EF4444", "#EAB308", "#65A30D", "#3b82f6", "#8b5cf6", "#ec4899",
                                                     "#bf3636", "#bb8f06", "#50820a", "#2f68c4"}
-        Dim chartColors2() As String = New String() {"rgba(212, 212, 216, 1.0)", "rgba(212, 212, 216, 1.0)"}
+        Dim greyColors() As String = New String() {"rgba(212, 212, 216, 1.0)", "rgba(212, 212, 216, 1.0)"}
         ' An alpha of 0.0 makes the hover highlight fully transparent.
         Dim highlightColor As String = "rgba(0, 0, 0, 0.0)"
-        ' "system" follows lastTheme. Both entries of chartColors2 are the same grey; index 0
+        ' "system" follows lastTheme. Both entries of greyColors are the same grey; index 0
         ' fills the bars and index 1 outlines the remainder series.
         If settings.Options.Theme = "dark" OrElse (settings.Options.Theme = "system" AndAlso lastTheme = "dark") Then
-            chartColors2 = New String() {"rgba(66, 66, 71, 1.0)", "rgba(66, 66, 71, 1.0)"}
+            greyColors = New String() {"rgba(66, 66, 71, 1.0)", "rgba(66, 66, 71, 1.0)"}
         End If
 
         Dim chartSeriesList As New List(Of Series)
@@ -52,7 +52,7 @@ Partial Public Class ZenriDex
                 Case "web-app-blocked-time"
 
                     Try
-                        Dim blocked As New Series
+                        Dim seriesBlockNoBreak As New Series
 
                         Dim tempDay As Double
                         ' Creates one zero point per day from start to end inclusive, so days with
@@ -60,160 +60,155 @@ Partial Public Class ZenriDex
                         ' before start, no points are made and every row is dropped. x is in
                         ' milliseconds.
                         For tempDay = startDateInLocal To endDateInLocal Step 86400
-                            blocked.Data.Add(New Double() {tempDay * 1000, 0})
+                            seriesBlockNoBreak.Data.Add(New Double() {tempDay * 1000, 0})
                         Next
 
                         ' SELECT date is a bare column in a grouped query, so SQLite returns the
                         ' date of some row in that day. Any row of the day truncates to the same
                         ' bucket, so which row it picks does not matter. Each of the three series
                         ' has its own Try, so a failed query drops only that series.
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsBlockedTime WHERE (date >= " & startDate & " AND date <= " & endDate & ") AND break = 0 GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsBlockedTime WHERE (date >= " & startDate & " AND date <= " & endDate & ") AND break = 0 GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
                             ' Truncating to a multiple of 86400 gives the same day as the strftime
                             ' grouping on 'unixepoch'. Example: date 172950 gives 172950 - 150 =
                             ' 172800, which is point x 172800000. A row finds its point only when
                             ' startDateInLocal is itself a multiple of 86400. Otherwise FindIndex
                             ' returns -1 and that day stays 0. Both sides are whole numbers times
                             ' 1000, so the exact Double comparison holds.
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
-                            Dim i As Integer = blocked.Data.FindIndex(Function(x) x(0) = day * 1000)
+                            Dim i As Integer = seriesBlockNoBreak.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
                                 ' Seconds summed per day are charted as minutes rounded to 2
                                 ' places, so 95 seconds becomes 1.58.
-                                blocked.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                seriesBlockNoBreak.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
 
-                        blocked.Label = "blocked with no breaks"
-                        blocked.Color = chartColors(3)
-                        blocked.Bars.FillColor = chartColors(3)
-                        blocked.HighlightColor = highlightColor
-                        chartSeriesList.Add(blocked)
+                        seriesBlockNoBreak.Label = "blocked with no breaks"
+                        seriesBlockNoBreak.Color = chartColors(3)
+                        seriesBlockNoBreak.Bars.FillColor = chartColors(3)
+                        seriesBlockNoBreak.HighlightColor = highlightColor
+                        chartSeriesList.Add(seriesBlockNoBreak)
                     Catch ex As Exception
                     End Try
 
                     Try
-                        Dim blocked2 As New Series
+                        Dim seriesBlockBreak As New Series
 
                         Dim tempDay As Double
                         For tempDay = startDateInLocal To endDateInLocal Step 86400
-                            blocked2.Data.Add(New Double() {tempDay * 1000, 0})
+                            seriesBlockBreak.Data.Add(New Double() {tempDay * 1000, 0})
                         Next
 
-                        Dim cmd2 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsBlockedTime WHERE (date >= " & startDate & " AND date <= " & endDate & ") AND break = 1 GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row2 As SqliteDataReader = cmd2
-                        While row2.Read()
-                            Dim day As Double = Convert.ToDouble(row2("date")) - Convert.ToDouble(row2("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsBlockedTime WHERE (date >= " & startDate & " AND date <= " & endDate & ") AND break = 1 GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
-                            Dim i As Integer = blocked2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                            Dim i As Integer = seriesBlockBreak.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                blocked2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row2("fsum")) / 60, 2)}
+                                seriesBlockBreak.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row2.Close()
+                        reader.Close()
 
 
-                        blocked2.Label = "blocked with breaks"
-                        blocked2.Color = chartColors(9)
-                        blocked2.Bars.FillColor = chartColors(9)
-                        blocked2.HighlightColor = highlightColor
-                        chartSeriesList.Add(blocked2)
+                        seriesBlockBreak.Label = "blocked with breaks"
+                        seriesBlockBreak.Color = chartColors(9)
+                        seriesBlockBreak.Bars.FillColor = chartColors(9)
+                        seriesBlockBreak.HighlightColor = highlightColor
+                        chartSeriesList.Add(seriesBlockBreak)
                     Catch ex As Exception
                     End Try
 
                     Try
-                        Dim blocked3 As New Series
+                        Dim seriesNoBlock As New Series
 
                         Dim tempDay As Double
                         For tempDay = startDateInLocal To endDateInLocal Step 86400
-                            blocked3.Data.Add(New Double() {tempDay * 1000, 0})
+                            seriesNoBlock.Data.Add(New Double() {tempDay * 1000, 0})
                         Next
 
-                        Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsBlockedTime WHERE (date >= " & startDate & " AND date <= " & endDate & ") AND break = 3 GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row3 As SqliteDataReader = cmd3
-                        While row3.Read()
-                            Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsBlockedTime WHERE (date >= " & startDate & " AND date <= " & endDate & ") AND break = 3 GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
-                            Dim i As Integer = blocked3.Data.FindIndex(Function(x) x(0) = day * 1000)
+                            Dim i As Integer = seriesNoBlock.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                blocked3.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                                seriesNoBlock.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row3.Close()
+                        reader.Close()
 
 
-                        blocked3.Label = "no blocks"
-                        blocked3.Color = chartColors2(1)
-                        blocked3.Bars.FillColor = chartColors2(0)
-                        blocked3.Bars.LineWidth = 1
-                        blocked3.HighlightColor = highlightColor
-                        chartSeriesList.Add(blocked3)
+                        seriesNoBlock.Label = "no blocks"
+                        seriesNoBlock.Color = greyColors(1)
+                        seriesNoBlock.Bars.FillColor = greyColors(0)
+                        seriesNoBlock.Bars.LineWidth = 1
+                        seriesNoBlock.HighlightColor = highlightColor
+                        chartSeriesList.Add(seriesNoBlock)
                     Catch ex As Exception
                     End Try
 
                 ' Two count series per day: blocked websites first, then blocked apps.
                 Case "web-app-blocked"
-                    Dim series1 As New Series
+                    Dim websiteSeries As New Series
                     Dim tempDay As Double
                     For tempDay = startDateInLocal To endDateInLocal Step 86400
-                        series1.Data.Add(New Double() {tempDay * 1000, 0})
+                        websiteSeries.Data.Add(New Double() {tempDay * 1000, 0})
                     Next
 
                     ' The website and app counts read a table of the same name from two databases,
                     ' dbBrowser and dbHelper. Values are row counts per day, not minutes. Neither
                     ' query has its own Try, so a failure in the first also skips the apps series,
                     ' and the outer Catch returns an empty list.
-                    Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startDate & " AND date <= " & endDate & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
-                    Dim row As SqliteDataReader = cmd
-                    While row.Read()
-                        Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                    Dim websiteReader As SqliteDataReader = New SqliteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startDate & " AND date <= " & endDate & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                    While websiteReader.Read()
+                        Dim day As Double = Convert.ToDouble(websiteReader("date")) - Convert.ToDouble(websiteReader("date")) Mod 86400
 
-                        Dim i As Integer = series1.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = websiteSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
                             ' The count is read by the column name "COUNT(*)", so renaming the
                             ' expression in the SELECT needs the same change here.
-                            series1.Data(i) = New Double() {day * 1000, Convert.ToDouble(row("COUNT(*)"))}
+                            websiteSeries.Data(i) = New Double() {day * 1000, Convert.ToDouble(websiteReader("COUNT(*)"))}
                         End If
                     End While
-                    row.Close()
+                    websiteReader.Close()
 
-                    series1.Label = "websites blocked"
-                    series1.Color = chartColors(0)
-                    series1.Bars.FillColor = chartColors(0)
-                    series1.HighlightColor = highlightColor
-                    chartSeriesList.Add(series1)
+                    websiteSeries.Label = "websites blocked"
+                    websiteSeries.Color = chartColors(0)
+                    websiteSeries.Bars.FillColor = chartColors(0)
+                    websiteSeries.HighlightColor = highlightColor
+                    chartSeriesList.Add(websiteSeries)
 
-                    Dim series3 As New Series
+                    Dim appSeries As New Series
                     For tempDay = startDateInLocal To endDateInLocal Step 86400
-                        series3.Data.Add(New Double() {tempDay * 1000, 0})
+                        appSeries.Data.Add(New Double() {tempDay * 1000, 0})
                     Next
 
-                    Dim cmd2 As SqliteDataReader = New SqliteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startDate & " AND date <= " & endDate & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                    Dim row2 As SqliteDataReader = cmd2
-                    While row2.Read()
-                        Dim day As Double = Convert.ToDouble(row2("date")) - Convert.ToDouble(row2("date")) Mod 86400
+                    Dim appReader As SqliteDataReader = New SqliteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startDate & " AND date <= " & endDate & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                    While appReader.Read()
+                        Dim day As Double = Convert.ToDouble(appReader("date")) - Convert.ToDouble(appReader("date")) Mod 86400
 
-                        Dim i As Integer = series3.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = appSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series3.Data(i) = New Double() {day * 1000, Convert.ToDouble(row2("COUNT(*)"))}
+                            appSeries.Data(i) = New Double() {day * 1000, Convert.ToDouble(appReader("COUNT(*)"))}
                         End If
                     End While
-                    row2.Close()
+                    appReader.Close()
 
-                    series3.Label = "apps blocked"
-                    series3.Color = chartColors(6)
-                    series3.Bars.FillColor = chartColors(6)
-                    series3.HighlightColor = highlightColor
-                    chartSeriesList.Add(series3)
+                    appSeries.Label = "apps blocked"
+                    appSeries.Color = chartColors(6)
+                    appSeries.Bars.FillColor = chartColors(6)
+                    appSeries.HighlightColor = highlightColor
+                    chartSeriesList.Add(appSeries)
 
 
                 ' Takes the top 5 domains by total seconds in the range and builds one daily
@@ -245,12 +240,11 @@ Partial Public Class ZenriDex
                     ' INSTR gives 12 and the result is the 11 characters "example.com". With no
                     ' '/', NULLIF turns 0 into NULL and LENGTH+1 keeps the whole string. SQLite
                     ' lets WHERE refer to the fdomain alias, which optionsClause relies on.
-                    Dim top5cmd As SqliteDataReader = New SqliteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 5", dbBrowser).ExecuteReader()
-                    Dim top5row As SqliteDataReader = top5cmd
-                    While top5row.Read()
-                        topList.Add(top5row("fdomain").ToString)
+                    Dim topListReader As SqliteDataReader = New SqliteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 5", dbBrowser).ExecuteReader()
+                    While topListReader.Read()
+                        topList.Add(topListReader("fdomain").ToString)
                     End While
-                    top5row.Close()
+                    topListReader.Close()
 
                     For Each website As String In topList
                         Dim series As New Series
@@ -263,18 +257,17 @@ Partial Public Class ZenriDex
 
                         ' This must use the same SUBSTR expression as the top query, or the names
                         ' from topList will not match.
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
                         series.Label = website
                         ' The palette has 10 entries, which matches the largest LIMIT of 10; a
@@ -286,35 +279,34 @@ Partial Public Class ZenriDex
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
                     ' NOT IN removes the top entries to leave the remainder. With an empty top
                     ' list this becomes NOT IN (''), so the remainder is every non-empty name.
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other websites"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other websites"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
                 ' Same as "web-top5" but with up to 10 domains, which uses every palette colour.
                 Case "web-top10"
@@ -333,12 +325,11 @@ Partial Public Class ZenriDex
                     End If
 
                     Dim topList As New List(Of String)
-                    Dim top5cmd As SqliteDataReader = New SqliteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser).ExecuteReader()
-                    Dim top5row As SqliteDataReader = top5cmd
-                    While top5row.Read()
-                        topList.Add(top5row("fdomain").ToString)
+                    Dim topListReader As SqliteDataReader = New SqliteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser).ExecuteReader()
+                    While topListReader.Read()
+                        topList.Add(topListReader("fdomain").ToString)
                     End While
-                    top5row.Close()
+                    topListReader.Close()
 
                     For Each website As String In topList
                         Dim series As New Series
@@ -349,18 +340,17 @@ Partial Public Class ZenriDex
                             series.Data.Add(New Double() {tempDay2 * 1000, 0})
                         Next
 
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
                         series.Label = website
                         series.Color = chartColors(topList.IndexOf(website))
@@ -369,33 +359,32 @@ Partial Public Class ZenriDex
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other websites"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other websites"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
 
                 ' Up to 10 domains containing the search text, each charted by day, plus the
@@ -454,17 +443,17 @@ Partial Public Class ZenriDex
                         Else
                             cmd = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser)
                         End If
-                        Dim row As SqliteDataReader = cmd.ExecuteReader()
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = cmd.ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
                         series.Label = website
                         series.Color = chartColors(topList.IndexOf(website))
@@ -473,35 +462,34 @@ Partial Public Class ZenriDex
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
                     ' The catch-all compares names in the form the top list picked them:
                     ' whole domains for a file:// search, host parts otherwise.
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND " & If(chartOptions.ToLower.StartsWith("file://"), "domain", "SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1))") & " NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND " & If(chartOptions.ToLower.StartsWith("file://"), "domain", "SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1))") & " NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other websites"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other websites"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
                 ' Top 5 apps by the file name after the last '/', from statsApp in dbHelper. The
                 ' block list filter only chooses the top apps; the remainder series does not use
@@ -530,12 +518,11 @@ Partial Public Class ZenriDex
                     ' trailing characters from that set back to "c:/apps/", and removing that
                     ' prefix leaves "tool.exe". With no '/', RTRIM strips everything, and REPLACE
                     ' with an empty pattern returns the file unchanged.
-                    Dim top5cmd As SqliteDataReader = New SqliteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 5", dbHelper).ExecuteReader()
-                    Dim top5row As SqliteDataReader = top5cmd
-                    While top5row.Read()
-                        topList.Add(top5row("ffile").ToString)
+                    Dim topListReader As SqliteDataReader = New SqliteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 5", dbHelper).ExecuteReader()
+                    While topListReader.Read()
+                        topList.Add(topListReader("ffile").ToString)
                     End While
-                    top5row.Close()
+                    topListReader.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -548,18 +535,17 @@ Partial Public Class ZenriDex
 
                         ' This must use the same file-name expression as the top query, or the
                         ' names from topList will not match.
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -568,33 +554,32 @@ Partial Public Class ZenriDex
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other apps"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other apps"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
                 ' Same as "app-top5" but with up to 10 apps.
                 Case "app-top10"
@@ -612,12 +597,11 @@ Partial Public Class ZenriDex
                     End If
 
                     Dim topList As New List(Of String)
-                    Dim top5cmd As SqliteDataReader = New SqliteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader()
-                    Dim top5row As SqliteDataReader = top5cmd
-                    While top5row.Read()
-                        topList.Add(top5row("ffile").ToString)
+                    Dim topListReader As SqliteDataReader = New SqliteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & optionsClause & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader()
+                    While topListReader.Read()
+                        topList.Add(topListReader("ffile").ToString)
                     End While
-                    top5row.Close()
+                    topListReader.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -628,18 +612,17 @@ Partial Public Class ZenriDex
                             series.Data.Add(New Double() {tempDay * 1000, 0})
                         Next
 
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -648,33 +631,32 @@ Partial Public Class ZenriDex
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other apps"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other apps"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
                 ' Up to 10 app file names containing the search text, plus the remainder.
                 Case "app-search-name"
@@ -696,12 +678,12 @@ Partial Public Class ZenriDex
                     End If
 
                     Dim topList As New List(Of String)
-                    Dim topListCommand As SqliteDataReader = New SqliteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND ffile LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader()
+                    Dim topListReader As SqliteDataReader = New SqliteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND ffile LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader()
 
-                    While topListCommand.Read()
-                        topList.Add(topListCommand("ffile").ToString)
+                    While topListReader.Read()
+                        topList.Add(topListReader("ffile").ToString)
                     End While
-                    topListCommand.Close()
+                    topListReader.Close()
 
                     For Each app As String In topList
                         Dim series As New Series
@@ -712,18 +694,17 @@ Partial Public Class ZenriDex
                             series.Data.Add(New Double() {tempDay2 * 1000, 0})
                         Next
 
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
                         series.Label = app
                         series.Color = chartColors(topList.IndexOf(app))
@@ -732,33 +713,32 @@ Partial Public Class ZenriDex
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other apps"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other apps"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
                 ' Up to 10 window titles from statsTitle containing the search text, plus the
                 ' remainder. Titles are matched whole, with no path cutting.
@@ -781,14 +761,14 @@ Partial Public Class ZenriDex
                     End If
 
                     Dim topList As New List(Of String)
-                    Dim topListCommand As SqliteDataReader = New SqliteCommand("SELECT title FROM statsTitle WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND title LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY title ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader()
+                    Dim topListReader As SqliteDataReader = New SqliteCommand("SELECT title FROM statsTitle WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND title LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY title ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader()
 
-                    While topListCommand.Read()
-                        topList.Add(topListCommand("title").ToString)
+                    While topListReader.Read()
+                        topList.Add(topListReader("title").ToString)
                     End While
-                    topListCommand.Close()
+                    topListReader.Close()
 
-                    For Each app As String In topList
+                    For Each title As String In topList
                         Dim series As New Series
 
                         'clean data
@@ -797,53 +777,51 @@ Partial Public Class ZenriDex
                             series.Data.Add(New Double() {tempDay2 * 1000, 0})
                         Next
 
-                        Dim cmd As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsTitle WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND title = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                        Dim row As SqliteDataReader = cmd
-                        While row.Read()
-                            Dim day As Double = Convert.ToDouble(row("date")) - Convert.ToDouble(row("date")) Mod 86400
+                        Dim reader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsTitle WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND title = '" & title.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                        While reader.Read()
+                            Dim day As Double = Convert.ToDouble(reader("date")) - Convert.ToDouble(reader("date")) Mod 86400
 
                             Dim i As Integer = series.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                             If i >= 0 Then
-                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row("fsum")) / 60, 2)}
+                                series.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(reader("fsum")) / 60, 2)}
                             End If
                         End While
-                        row.Close()
+                        reader.Close()
 
-                        series.Label = app
-                        series.Color = chartColors(topList.IndexOf(app))
-                        series.Bars.FillColor = chartColors(topList.IndexOf(app))
+                        series.Label = title
+                        series.Color = chartColors(topList.IndexOf(title))
+                        series.Bars.FillColor = chartColors(topList.IndexOf(title))
                         series.HighlightColor = highlightColor
                         chartSeriesList.Add(series)
                     Next
 
-                    Dim series2 As New Series
+                    Dim otherSeries As New Series
 
                     'clean data
                     Dim tempDay3 As Double
                     For tempDay3 = startDateInLocal To endDateInLocal Step 86400
-                        series2.Data.Add(New Double() {tempDay3 * 1000, 0})
+                        otherSeries.Data.Add(New Double() {tempDay3 * 1000, 0})
                     Next
 
-                    Dim cmd3 As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsTitle WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND title NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
-                    Dim row3 As SqliteDataReader = cmd3
-                    While row3.Read()
-                        Dim day As Double = Convert.ToDouble(row3("date")) - Convert.ToDouble(row3("date")) Mod 86400
+                    Dim otherReader As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) AS fsum FROM statsTitle WHERE (date >= " & startDate & " AND date <= " & endDate & ")" & userClause & " AND title NOT IN ('" & String.Join("','", From x In topList Select x.Replace("'", "''")) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader()
+                    While otherReader.Read()
+                        Dim day As Double = Convert.ToDouble(otherReader("date")) - Convert.ToDouble(otherReader("date")) Mod 86400
 
-                        Dim i As Integer = series2.Data.FindIndex(Function(x) x(0) = day * 1000)
+                        Dim i As Integer = otherSeries.Data.FindIndex(Function(x) x(0) = day * 1000)
 
                         If i >= 0 Then
-                            series2.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(row3("fsum")) / 60, 2)}
+                            otherSeries.Data(i) = New Double() {day * 1000, Math.Round(Convert.ToDouble(otherReader("fsum")) / 60, 2)}
                         End If
                     End While
-                    row3.Close()
+                    otherReader.Close()
 
-                    series2.Label = "all other apps"
-                    series2.Color = chartColors2(1)
-                    series2.Bars.FillColor = chartColors2(0)
-                    series2.HighlightColor = highlightColor
-                    series2.Bars.LineWidth = 1
-                    chartSeriesList.Add(series2)
+                    otherSeries.Label = "all other apps"
+                    otherSeries.Color = greyColors(1)
+                    otherSeries.Bars.FillColor = greyColors(0)
+                    otherSeries.HighlightColor = highlightColor
+                    otherSeries.Bars.LineWidth = 1
+                    chartSeriesList.Add(otherSeries)
 
             End Select
         Catch ex As Exception

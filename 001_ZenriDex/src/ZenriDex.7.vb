@@ -16,13 +16,13 @@ Partial Public Class ZenriDex
         Dim chartColors As String() = {"#EF4444", "#EAB308", "#65A30D", "#3b82f6", "#8b5cf6", "#ec4899", "#bf3636", "#bb8f06", "#50820a", "#2f68c4"}
         ' Two neutral greys for the catch-all and "no blocks" series. Element 0 is the bar fill
         ' and element 1 is the series colour, drawn as a one-pixel outline where LineWidth is set.
-        Dim chartOpacities As String() = {"rgba(235, 235, 235, 1.0)", "rgba(212, 212, 216, 1.0)"}
+        Dim greyColors As String() = {"rgba(235, 235, 235, 1.0)", "rgba(212, 212, 216, 1.0)"}
         ' The alpha is zero, so hovering a bar adds no visible highlight colour.
         Dim chartHighlightColor = "rgba(0, 0, 0, 0.0)"
         ' The dark greys apply when the theme is "dark", or when it is "system" and lastTheme is
         ' "dark". Any other value keeps the light greys.
         If settings.Options.Theme = "dark" OrElse (settings.Options.Theme = "system" AndAlso lastTheme = "dark") Then
-            chartOpacities = {"rgba(52, 52, 56, 1.0)", "rgba(66, 66, 71, 1.0)"}
+            greyColors = {"rgba(52, 52, 56, 1.0)", "rgba(66, 66, 71, 1.0)"}
         End If
         ' Series are appended in query order, and that order is kept in the serialized JSON array.
         Dim chartSeries As New List(Of Series)
@@ -34,13 +34,13 @@ Partial Public Class ZenriDex
         ' scale. Example at UTC+2: local midnight is 1641600000 - 7200, and adding 7200 gives
         ' 1641600000, an exact multiple of 86400. The offset is looked up separately for the end
         ' date, so each end of the range gets the offset in force on its own day.
-        Dim startDateOffset As Double = startDateIn + TimeZoneInfo.Local.GetUtcOffset(startDate).TotalSeconds
+        Dim startDateInLocal As Double = startDateIn + TimeZoneInfo.Local.GetUtcOffset(startDate).TotalSeconds
         Dim endDate As Date = New DateTime(1970, 1, 1, 0, 0, 0, 0, System.DateTimeKind.Utc).AddSeconds(endDateIn)
-        Dim endDateOffset As Double = endDateIn + TimeZoneInfo.Local.GetUtcOffset(endDate).TotalSeconds
+        Dim endDateInLocal As Double = endDateIn + TimeZoneInfo.Local.GetUtcOffset(endDate).TotalSeconds
         ' "F0" gives a whole number with no decimal point, so the value can be placed directly
         ' into the SQL text as a numeric literal. The end bound is inclusive in every query below.
-        Dim startString As String = startDateOffset.ToString("F0")
-        Dim endString As String = endDateOffset.ToString("F0")
+        Dim startString As String = startDateInLocal.ToString("F0")
+        Dim endString As String = endDateInLocal.ToString("F0")
 
         ' A failure in any case other than blocked time ends all work. The Catch below is empty,
         ' so the JSON still holds whatever series were added before the failure.
@@ -58,7 +58,7 @@ Partial Public Class ZenriDex
                         ' Example: start S and end S + 6*86400 give 7 points. If end is less than
                         ' start, the loop adds nothing, every later FindIndex returns -1, and the
                         ' series stays empty.
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesBlockNoBreak.Data.Add({i * 1000, 0})
                         Next
                         ' Rows are grouped by the UTC calendar day of date. Because dates share
@@ -71,11 +71,11 @@ Partial Public Class ZenriDex
                             Dim chartDate As Double = Convert.ToDouble(readerBlockNoBreak("date"))
                             ' Removing the remainder snaps the timestamp to the start of its day.
                             ' Example: 1641645000 Mod 86400 = 45000, giving 1641600000, which can
-                            ' match a grid point built from a day-aligned startDateOffset.
+                            ' match a grid point built from a day-aligned startDateInLocal.
                             chartDate = chartDate - (chartDate Mod 86400)
                             ' The match uses exact floating-point equality. Both sides are
                             ' whole-second multiples of 86400 times 1000, so a match happens only
-                            ' when startDateOffset lies on a day boundary. Any group whose day
+                            ' when startDateInLocal lies on a day boundary. Any group whose day
                             ' falls outside the grid gets -1 and is skipped.
                             Dim index As Integer = seriesBlockNoBreak.Data.FindIndex(Function(x) x(0) = chartDate * 1000)
                             If index >= 0 Then
@@ -97,7 +97,7 @@ Partial Public Class ZenriDex
 
                     Try
                         Dim seriesBlockBreak As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesBlockBreak.Data.Add({i * 1000, 0})
                         Next
                         ' This uses the same query and snapping as the no-break series, but only
@@ -123,7 +123,7 @@ Partial Public Class ZenriDex
 
                     Try
                         Dim seriesNoBlock As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesNoBlock.Data.Add({i * 1000, 0})
                         Next
                         ' Rows with break = 3 feed the "no blocks" series. Only the values 0, 1
@@ -138,10 +138,10 @@ Partial Public Class ZenriDex
                             End If
                         Loop
                         seriesNoBlock.Label = "no blocks"
-                        seriesNoBlock.Color = chartOpacities(1)
-                        seriesNoBlock.Bars.FillColor = chartOpacities(0)
-                        ' A one-pixel border is drawn in chartOpacities(1) around the
-                        ' chartOpacities(0) fill, outlining the grey bars.
+                        seriesNoBlock.Color = greyColors(1)
+                        seriesNoBlock.Bars.FillColor = greyColors(0)
+                        ' A one-pixel border is drawn in greyColors(1) around the
+                        ' greyColors(0) fill, outlining the grey bars.
                         seriesNoBlock.Bars.LineWidth = 1
                         seriesNoBlock.HighlightColor = chartHighlightColor
                         chartSeries.Add(seriesNoBlock)
@@ -153,47 +153,47 @@ Partial Public Class ZenriDex
                 ' inner Try, so a failure in the first query also skips the second series.
                 Case "web-app-blocked"
 
-                    Dim seriesW As New Series
-                    For i As Double = startDateOffset To endDateOffset Step 86400
-                        seriesW.Data.Add({i * 1000, 0})
+                    Dim seriesWebsitesBlocked As New Series
+                    For i As Double = startDateInLocal To endDateInLocal Step 86400
+                        seriesWebsitesBlocked.Data.Add({i * 1000, 0})
                     Next
                     ' The column has no alias, so the reader looks up the literal name "COUNT(*)".
                     ' The count is used as is, with no division by 60.
-                    Dim readerW As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startString & " AND date <= " & endString & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
-                    Do While readerW.Read
-                        Dim chartDate As Double = Convert.ToDouble(readerW("date"))
+                    Dim readerWebsitesBlocked As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startString & " AND date <= " & endString & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
+                    Do While readerWebsitesBlocked.Read
+                        Dim chartDate As Double = Convert.ToDouble(readerWebsitesBlocked("date"))
                         chartDate = chartDate - (chartDate Mod 86400)
-                        Dim index As Integer = seriesW.Data.FindIndex(Function(x) x(0) = chartDate * 1000)
+                        Dim index As Integer = seriesWebsitesBlocked.Data.FindIndex(Function(x) x(0) = chartDate * 1000)
                         If index >= 0 Then
-                            seriesW.Data(index) = {chartDate * 1000, Convert.ToDouble(readerW("COUNT(*)"))}
+                            seriesWebsitesBlocked.Data(index) = {chartDate * 1000, Convert.ToDouble(readerWebsitesBlocked("COUNT(*)"))}
                         End If
                     Loop
-                    seriesW.Label = "websites blocked"
-                    seriesW.Color = chartColors(0)
-                    seriesW.Bars.FillColor = chartColors(0)
-                    seriesW.HighlightColor = chartHighlightColor
-                    chartSeries.Add(seriesW)
+                    seriesWebsitesBlocked.Label = "websites blocked"
+                    seriesWebsitesBlocked.Color = chartColors(0)
+                    seriesWebsitesBlocked.Bars.FillColor = chartColors(0)
+                    seriesWebsitesBlocked.HighlightColor = chartHighlightColor
+                    chartSeries.Add(seriesWebsitesBlocked)
 
-                    Dim seriesA As New Series
-                    For i As Double = startDateOffset To endDateOffset Step 86400
-                        seriesA.Data.Add({i * 1000, 0})
+                    Dim seriesAppsBlocked As New Series
+                    For i As Double = startDateInLocal To endDateInLocal Step 86400
+                        seriesAppsBlocked.Data.Add({i * 1000, 0})
                     Next
                     ' Only the connection differs from the website query above. The count for each
                     ' day therefore comes from the dbHelper copy of statsBlocked.
-                    Dim readerA As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startString & " AND date <= " & endString & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
-                    Do While readerA.Read
-                        Dim chartDate As Double = Convert.ToDouble(readerA("date"))
+                    Dim readerAppsBlocked As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, COUNT(*) FROM statsBlocked WHERE (date >= " & startString & " AND date <= " & endString & ") GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
+                    Do While readerAppsBlocked.Read
+                        Dim chartDate As Double = Convert.ToDouble(readerAppsBlocked("date"))
                         chartDate = chartDate - (chartDate Mod 86400)
-                        Dim index As Integer = seriesA.Data.FindIndex(Function(x) x(0) = chartDate * 1000)
+                        Dim index As Integer = seriesAppsBlocked.Data.FindIndex(Function(x) x(0) = chartDate * 1000)
                         If index >= 0 Then
-                            seriesA.Data(index) = {chartDate * 1000, Convert.ToDouble(readerA("COUNT(*)"))}
+                            seriesAppsBlocked.Data(index) = {chartDate * 1000, Convert.ToDouble(readerAppsBlocked("COUNT(*)"))}
                         End If
                     Loop
-                    seriesA.Label = "apps blocked"
-                    seriesA.Color = chartColors(6)
-                    seriesA.Bars.FillColor = chartColors(6)
-                    seriesA.HighlightColor = chartHighlightColor
-                    chartSeries.Add(seriesA)
+                    seriesAppsBlocked.Label = "apps blocked"
+                    seriesAppsBlocked.Color = chartColors(6)
+                    seriesAppsBlocked.Bars.FillColor = chartColors(6)
+                    seriesAppsBlocked.HighlightColor = chartHighlightColor
+                    chartSeries.Add(seriesAppsBlocked)
 
                 ' First the five domains with the most total seconds in range are picked. Each
                 ' then gets its own per-day series, and one more series sums every other domain.
@@ -217,24 +217,24 @@ Partial Public Class ZenriDex
                         chartOptionsFilter = " AND fdomain IN ('" & String.Join("','", options).ToLower & "')"
                     End If
 
-                    Dim readerTop5Websites As List(Of String) = New List(Of String)
+                    Dim topList As List(Of String) = New List(Of String)
                     ' The SUBSTR expression keeps the text before the first '/'. With no '/',
                     ' INSTR gives 0, NULLIF turns it into NULL, and IFNULL falls back to LENGTH+1.
                     ' Starting at position 0 returns one character fewer than the length. So
                     ' "example.com/a" gives SUBSTR(x,0,12) = "example.com", and "example.com"
                     ' gives SUBSTR(x,0,12) = the full 11 characters. SQLite lets WHERE refer to
                     ' the fdomain alias, which is what the options filter relies on.
-                    Dim readerSelect5 As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 5", dbBrowser).ExecuteReader
-                    Do While readerSelect5.Read
-                        readerTop5Websites.Add(readerSelect5("fdomain").ToString)
+                    Dim topListReader As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 5", dbBrowser).ExecuteReader
+                    Do While topListReader.Read
+                        topList.Add(topListReader("fdomain").ToString)
                     Loop
 
                     ' Each selected domain is queried again for its daily totals, with only the
                     ' user filter applied. The domain was already chosen within the options
                     ' filter.
-                    For Each website As String In readerTop5Websites
+                    For Each website As String In topList
                         Dim seriesWebsite As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesWebsite.Data.Add({i * 1000, 0})
                         Next
                         ' The same host-part expression is compared with the selected name, so
@@ -251,21 +251,21 @@ Partial Public Class ZenriDex
                         seriesWebsite.Label = website
                         ' The rank in the list chooses the colour. GROUP BY yields distinct names,
                         ' so IndexOf returns this item's own position, at most 4 here.
-                        seriesWebsite.Color = chartColors(readerTop5Websites.IndexOf(website))
-                        seriesWebsite.Bars.FillColor = chartColors(readerTop5Websites.IndexOf(website))
+                        seriesWebsite.Color = chartColors(topList.IndexOf(website))
+                        seriesWebsite.Bars.FillColor = chartColors(topList.IndexOf(website))
                         seriesWebsite.HighlightColor = chartHighlightColor
                         chartSeries.Add(seriesWebsite)
                     Next
 
                     Dim seriesWebOther As New Series
-                    For i As Double = startDateOffset To endDateOffset Step 86400
+                    For i As Double = startDateInLocal To endDateInLocal Step 86400
                         seriesWebOther.Data.Add({i * 1000, 0})
                     Next
                     ' The catch-all sums every host not in the top list, applying the user filter
                     ' but not the options filter. It therefore also counts domains outside the
                     ' chosen block. With an empty top list the clause is NOT IN (''), which counts
                     ' every non-empty host.
-                    Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", readerTop5Websites.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
+                    Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
                     Do While readerWebOther.Read
                         Dim chartDate As Double = Convert.ToDouble(readerWebOther("date"))
                         chartDate = chartDate - (chartDate Mod 86400)
@@ -275,8 +275,8 @@ Partial Public Class ZenriDex
                         End If
                     Loop
                     seriesWebOther.Label = "all other websites"
-                    seriesWebOther.Color = chartOpacities(1)
-                    seriesWebOther.Bars.FillColor = chartOpacities(0)
+                    seriesWebOther.Color = greyColors(1)
+                    seriesWebOther.Bars.FillColor = greyColors(0)
                     seriesWebOther.HighlightColor = chartHighlightColor
                     ' The catch-all uses the grey pair with an outline, the same as the "no
                     ' blocks" series.
@@ -297,17 +297,17 @@ Partial Public Class ZenriDex
                         chartOptionsFilter = " AND fdomain IN ('" & String.Join("','", options).ToLower & "')"
                     End If
 
-                    Dim readerTop10Websites As List(Of String) = New List(Of String)
+                    Dim topList As List(Of String) = New List(Of String)
                     ' Ranking by SUM(seconds) over the whole range means a site with one long day
                     ' can outrank a site used a little every day.
-                    Dim readerSelect10 As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser).ExecuteReader
-                    Do While readerSelect10.Read
-                        readerTop10Websites.Add(readerSelect10("fdomain").ToString)
+                    Dim topListReader As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser).ExecuteReader
+                    Do While topListReader.Read
+                        topList.Add(topListReader("fdomain").ToString)
                     Loop
 
-                    For Each website As String In readerTop10Websites
+                    For Each website As String In topList
                         Dim seriesWebsite As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesWebsite.Data.Add({i * 1000, 0})
                         Next
                         Dim readerWebsite As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) = '" & website.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
@@ -320,19 +320,19 @@ Partial Public Class ZenriDex
                             End If
                         Loop
                         seriesWebsite.Label = website
-                        seriesWebsite.Color = chartColors(readerTop10Websites.IndexOf(website))
-                        seriesWebsite.Bars.FillColor = chartColors(readerTop10Websites.IndexOf(website))
+                        seriesWebsite.Color = chartColors(topList.IndexOf(website))
+                        seriesWebsite.Bars.FillColor = chartColors(topList.IndexOf(website))
                         seriesWebsite.HighlightColor = chartHighlightColor
                         chartSeries.Add(seriesWebsite)
                     Next
 
                     Dim seriesWebOther As New Series
-                    For i As Double = startDateOffset To endDateOffset Step 86400
+                    For i As Double = startDateInLocal To endDateInLocal Step 86400
                         seriesWebOther.Data.Add({i * 1000, 0})
                     Next
                     ' The catch-all is built the same way as for the top five, but it excludes up
                     ' to ten names.
-                    Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", readerTop10Websites.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
+                    Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
                     Do While readerWebOther.Read
                         Dim chartDate As Double = Convert.ToDouble(readerWebOther("date"))
                         chartDate = chartDate - (chartDate Mod 86400)
@@ -342,8 +342,8 @@ Partial Public Class ZenriDex
                         End If
                     Loop
                     seriesWebOther.Label = "all other websites"
-                    seriesWebOther.Color = chartOpacities(1)
-                    seriesWebOther.Bars.FillColor = chartOpacities(0)
+                    seriesWebOther.Color = greyColors(1)
+                    seriesWebOther.Bars.FillColor = greyColors(0)
                     seriesWebOther.HighlightColor = chartHighlightColor
                     seriesWebOther.Bars.LineWidth = 1
                     chartSeries.Add(seriesWebOther)
@@ -360,32 +360,32 @@ Partial Public Class ZenriDex
                     ' With no search text, a single zero series with an empty label is returned.
                     ' The chart then still gets one day grid to draw.
                     If chartOptions Is Nothing OrElse chartOptions = "" Then
-                        Dim seriesWebOther As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
-                            seriesWebOther.Data.Add({i * 1000, 0})
+                        Dim zeroSeries As New Series
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
+                            zeroSeries.Data.Add({i * 1000, 0})
                         Next
-                        seriesWebOther.Label = ""
-                        chartSeries.Add(seriesWebOther)
+                        zeroSeries.Label = ""
+                        chartSeries.Add(zeroSeries)
                     Else
 
-                        Dim readerWebsites As List(Of String) = New List(Of String)
-                        Dim readerSelect As SQLite.SQLiteCommand = Nothing
+                        Dim topList As List(Of String) = New List(Of String)
+                        Dim topListCommand As SQLite.SQLiteCommand = Nothing
                         If chartOptions.ToLower.StartsWith("file://") Then
-                            readerSelect = New SQLite.SQLiteCommand("SELECT domain as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND fdomain LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser)
+                            topListCommand = New SQLite.SQLiteCommand("SELECT domain as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND fdomain LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser)
                         Else
                             ' The search is wrapped in '%' on both sides, so it matches anywhere
                             ' in the host. SQLite's default LIKE ignores ASCII letter case.
-                            readerSelect = New SQLite.SQLiteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND fdomain LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser)
+                            topListCommand = New SQLite.SQLiteCommand("SELECT SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1)) as fdomain FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND fdomain LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY fdomain ORDER BY SUM(seconds) DESC LIMIT 10", dbBrowser)
                         End If
 
-                        Dim readerWebsitesRows As SQLite.SQLiteDataReader = readerSelect.ExecuteReader
-                        Do While readerWebsitesRows.Read
-                            readerWebsites.Add(readerWebsitesRows("fdomain").ToString)
+                        Dim topListReader As SQLite.SQLiteDataReader = topListCommand.ExecuteReader
+                        Do While topListReader.Read
+                            topList.Add(topListReader("fdomain").ToString)
                         Loop
 
-                        For Each website As String In readerWebsites
+                        For Each website As String In topList
                             Dim seriesWebsite As New Series
-                            For i As Double = startDateOffset To endDateOffset Step 86400
+                            For i As Double = startDateInLocal To endDateInLocal Step 86400
                                 seriesWebsite.Data.Add({i * 1000, 0})
                             Next
 
@@ -408,19 +408,19 @@ Partial Public Class ZenriDex
                                 End If
                             Loop
                             seriesWebsite.Label = website
-                            seriesWebsite.Color = chartColors(readerWebsites.IndexOf(website))
-                            seriesWebsite.Bars.FillColor = chartColors(readerWebsites.IndexOf(website))
+                            seriesWebsite.Color = chartColors(topList.IndexOf(website))
+                            seriesWebsite.Bars.FillColor = chartColors(topList.IndexOf(website))
                             seriesWebsite.HighlightColor = chartHighlightColor
                             chartSeries.Add(seriesWebsite)
                         Next
 
                         Dim seriesWebOther As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesWebOther.Data.Add({i * 1000, 0})
                         Next
                         ' The catch-all compares names in the form the top list picked them:
                         ' whole domains for a file:// search, host parts otherwise.
-                        Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND " & If(chartOptions.ToLower.StartsWith("file://"), "domain", "SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1))") & " NOT IN ('" & String.Join("','", readerWebsites.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
+                        Dim readerWebOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM stats WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND " & If(chartOptions.ToLower.StartsWith("file://"), "domain", "SUBSTR(domain, 0, IFNULL(NULLIF(INSTR(domain, '/'),0),LENGTH(domain)+1))") & " NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbBrowser).ExecuteReader
                         Do While readerWebOther.Read
                             Dim chartDate As Double = Convert.ToDouble(readerWebOther("date"))
                             chartDate = chartDate - (chartDate Mod 86400)
@@ -430,8 +430,8 @@ Partial Public Class ZenriDex
                             End If
                         Loop
                         seriesWebOther.Label = "all other websites"
-                        seriesWebOther.Color = chartOpacities(1)
-                        seriesWebOther.Bars.FillColor = chartOpacities(0)
+                        seriesWebOther.Color = greyColors(1)
+                        seriesWebOther.Bars.FillColor = greyColors(0)
                         seriesWebOther.HighlightColor = chartHighlightColor
                         seriesWebOther.Bars.LineWidth = 1
                         chartSeries.Add(seriesWebOther)
@@ -456,20 +456,20 @@ Partial Public Class ZenriDex
                         chartOptionsFilter = " AND ffile IN ('" & String.Join("','", options).ToLower & "')"
                     End If
 
-                    Dim readerTop10Apps As List(Of String) = New List(Of String)
+                    Dim topList As List(Of String) = New List(Of String)
                     ' The nested REPLACE/RTRIM keeps the last path segment. REPLACE(file,'/','')
                     ' lists every non-slash character. RTRIM strips those from the right until it
                     ' reaches the last '/'. The outer REPLACE then removes that prefix. For
                     ' "C:/Apps/tool.exe" the prefix is "C:/Apps/" and "tool.exe" remains. With no
                     ' '/', RTRIM leaves an empty string and SQLite returns the file unchanged.
-                    Dim readerSelect5 As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 5", dbHelper).ExecuteReader
-                    Do While readerSelect5.Read
-                        readerTop10Apps.Add(readerSelect5("ffile").ToString)
+                    Dim topListReader As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 5", dbHelper).ExecuteReader
+                    Do While topListReader.Read
+                        topList.Add(topListReader("ffile").ToString)
                     Loop
 
-                    For Each app As String In readerTop10Apps
+                    For Each app As String In topList
                         Dim seriesApp As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesApp.Data.Add({i * 1000, 0})
                         Next
                         ' Daily totals are matched on the same last-segment expression. Apps with
@@ -487,19 +487,19 @@ Partial Public Class ZenriDex
                         seriesApp.Label = app
                         ' Colour comes from the rank, at most index 4 in this case because of
                         ' LIMIT 5.
-                        seriesApp.Color = chartColors(readerTop10Apps.IndexOf(app))
-                        seriesApp.Bars.FillColor = chartColors(readerTop10Apps.IndexOf(app))
+                        seriesApp.Color = chartColors(topList.IndexOf(app))
+                        seriesApp.Bars.FillColor = chartColors(topList.IndexOf(app))
                         seriesApp.HighlightColor = chartHighlightColor
                         chartSeries.Add(seriesApp)
                     Next
 
                     Dim seriesAppOther As New Series
-                    For i As Double = startDateOffset To endDateOffset Step 86400
+                    For i As Double = startDateInLocal To endDateInLocal Step 86400
                         seriesAppOther.Data.Add({i * 1000, 0})
                     Next
                     ' The catch-all sums every file name outside the top list, applying the user
                     ' filter but not the block filter.
-                    Dim readerAppOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", readerTop10Apps.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
+                    Dim readerAppOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
                     Do While readerAppOther.Read
                         Dim chartDate As Double = Convert.ToDouble(readerAppOther("date"))
                         chartDate = chartDate - (chartDate Mod 86400)
@@ -509,8 +509,8 @@ Partial Public Class ZenriDex
                         End If
                     Loop
                     seriesAppOther.Label = "all other apps"
-                    seriesAppOther.Color = chartOpacities(1)
-                    seriesAppOther.Bars.FillColor = chartOpacities(0)
+                    seriesAppOther.Color = greyColors(1)
+                    seriesAppOther.Bars.FillColor = greyColors(0)
                     seriesAppOther.HighlightColor = chartHighlightColor
                     seriesAppOther.Bars.LineWidth = 1
                     chartSeries.Add(seriesAppOther)
@@ -529,16 +529,16 @@ Partial Public Class ZenriDex
                         chartOptionsFilter = " AND ffile IN ('" & String.Join("','", options).ToLower & "')"
                     End If
 
-                    Dim readerTop10Apps As List(Of String) = New List(Of String)
+                    Dim topList As List(Of String) = New List(Of String)
                     ' The only change from the top-five query is the LIMIT 10.
-                    Dim readerSelect5 As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader
-                    Do While readerSelect5.Read
-                        readerTop10Apps.Add(readerSelect5("ffile").ToString)
+                    Dim topListReader As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & chartOptionsFilter & " GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader
+                    Do While topListReader.Read
+                        topList.Add(topListReader("ffile").ToString)
                     Loop
 
-                    For Each app As String In readerTop10Apps
+                    For Each app As String In topList
                         Dim seriesApp As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesApp.Data.Add({i * 1000, 0})
                         Next
                         Dim readerAppCommand As SQLite.SQLiteCommand = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper)
@@ -552,19 +552,19 @@ Partial Public Class ZenriDex
                             End If
                         Loop
                         seriesApp.Label = app
-                        seriesApp.Color = chartColors(readerTop10Apps.IndexOf(app))
-                        seriesApp.Bars.FillColor = chartColors(readerTop10Apps.IndexOf(app))
+                        seriesApp.Color = chartColors(topList.IndexOf(app))
+                        seriesApp.Bars.FillColor = chartColors(topList.IndexOf(app))
                         seriesApp.HighlightColor = chartHighlightColor
                         chartSeries.Add(seriesApp)
                     Next
 
                     Dim seriesAppOther As New Series
-                    For i As Double = startDateOffset To endDateOffset Step 86400
+                    For i As Double = startDateInLocal To endDateInLocal Step 86400
                         seriesAppOther.Data.Add({i * 1000, 0})
                     Next
                     ' The catch-all excludes up to ten file names, compared on the same
                     ' last-segment expression.
-                    Dim readerAppOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", readerTop10Apps.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
+                    Dim readerAppOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
                     Do While readerAppOther.Read
                         Dim chartDate As Double = Convert.ToDouble(readerAppOther("date"))
                         chartDate = chartDate - (chartDate Mod 86400)
@@ -574,8 +574,8 @@ Partial Public Class ZenriDex
                         End If
                     Loop
                     seriesAppOther.Label = "all other apps"
-                    seriesAppOther.Color = chartOpacities(1)
-                    seriesAppOther.Bars.FillColor = chartOpacities(0)
+                    seriesAppOther.Color = greyColors(1)
+                    seriesAppOther.Bars.FillColor = greyColors(0)
                     seriesAppOther.HighlightColor = chartHighlightColor
                     seriesAppOther.Bars.LineWidth = 1
                     chartSeries.Add(seriesAppOther)
@@ -589,25 +589,25 @@ Partial Public Class ZenriDex
                         chartUsersFilter = " AND user = '" & chartUsers.Replace("'", "''") & "'"
                     End If
                     If chartOptions Is Nothing OrElse chartOptions = "" Then
-                        Dim seriesWebOther As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
-                            seriesWebOther.Data.Add({i * 1000, 0})
+                        Dim zeroSeries As New Series
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
+                            zeroSeries.Data.Add({i * 1000, 0})
                         Next
-                        seriesWebOther.Label = ""
-                        chartSeries.Add(seriesWebOther)
+                        zeroSeries.Label = ""
+                        chartSeries.Add(zeroSeries)
                     Else
 
-                        Dim readerApps As List(Of String) = New List(Of String)
+                        Dim topList As List(Of String) = New List(Of String)
                         ' The LIKE runs against the ffile alias, so only the file name, not its
                         ' folder, is searched.
-                        Dim readerAppsRows As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND ffile LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader
-                        Do While readerAppsRows.Read
-                            readerApps.Add(readerAppsRows("ffile").ToString)
+                        Dim topListReader As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') AS ffile FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND ffile LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY ffile ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader
+                        Do While topListReader.Read
+                            topList.Add(topListReader("ffile").ToString)
                         Loop
 
-                        For Each app As String In readerApps
+                        For Each app As String In topList
                             Dim seriesApp As New Series
-                            For i As Double = startDateOffset To endDateOffset Step 86400
+                            For i As Double = startDateInLocal To endDateInLocal Step 86400
                                 seriesApp.Data.Add({i * 1000, 0})
                             Next
                             Dim readerAppCommand As SQLite.SQLiteCommand = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') = '" & app.Replace("'", "''") & "' GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper)
@@ -623,19 +623,19 @@ Partial Public Class ZenriDex
                             seriesApp.Label = app
                             ' At most ten names come back, so the rank index always falls inside
                             ' the ten-colour palette.
-                            seriesApp.Color = chartColors(readerApps.IndexOf(app))
-                            seriesApp.Bars.FillColor = chartColors(readerApps.IndexOf(app))
+                            seriesApp.Color = chartColors(topList.IndexOf(app))
+                            seriesApp.Bars.FillColor = chartColors(topList.IndexOf(app))
                             seriesApp.HighlightColor = chartHighlightColor
                             chartSeries.Add(seriesApp)
                         Next
 
                         Dim seriesAppOther As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesAppOther.Data.Add({i * 1000, 0})
                         Next
                         ' Every app file name outside the matched set goes into the catch-all,
                         ' including those that matched the search but fell outside the top ten.
-                        Dim readerAppOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", readerApps.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
+                        Dim readerAppOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsApp WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND REPLACE(file, RTRIM(file, REPLACE(file, '/', '')), '') NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
                         Do While readerAppOther.Read
                             Dim chartDate As Double = Convert.ToDouble(readerAppOther("date"))
                             chartDate = chartDate - (chartDate Mod 86400)
@@ -645,8 +645,8 @@ Partial Public Class ZenriDex
                             End If
                         Loop
                         seriesAppOther.Label = "all other apps"
-                        seriesAppOther.Color = chartOpacities(1)
-                        seriesAppOther.Bars.FillColor = chartOpacities(0)
+                        seriesAppOther.Color = greyColors(1)
+                        seriesAppOther.Bars.FillColor = greyColors(0)
                         seriesAppOther.HighlightColor = chartHighlightColor
                         seriesAppOther.Bars.LineWidth = 1
                         chartSeries.Add(seriesAppOther)
@@ -662,25 +662,25 @@ Partial Public Class ZenriDex
                         chartUsersFilter = " AND user = '" & chartUsers.Replace("'", "''") & "'"
                     End If
                     If chartOptions Is Nothing OrElse chartOptions = "" Then
-                        Dim seriesWebOther As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
-                            seriesWebOther.Data.Add({i * 1000, 0})
+                        Dim zeroSeries As New Series
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
+                            zeroSeries.Data.Add({i * 1000, 0})
                         Next
-                        seriesWebOther.Label = ""
-                        chartSeries.Add(seriesWebOther)
+                        zeroSeries.Label = ""
+                        chartSeries.Add(zeroSeries)
                     Else
 
-                        Dim readerTitles As List(Of String) = New List(Of String)
+                        Dim topList As List(Of String) = New List(Of String)
                         ' Titles are grouped and later compared by exact text. Titles that differ
                         ' only in case or spacing are separate items.
-                        Dim readerTitlesRows As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT title FROM statsTitle WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND title LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY title ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader
-                        Do While readerTitlesRows.Read
-                            readerTitles.Add(readerTitlesRows("title").ToString)
+                        Dim topListReader As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT title FROM statsTitle WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND title LIKE '%" & chartOptions.Replace("'", "''").ToLower & "%' GROUP BY title ORDER BY SUM(seconds) DESC LIMIT 10", dbHelper).ExecuteReader
+                        Do While topListReader.Read
+                            topList.Add(topListReader("title").ToString)
                         Loop
 
-                        For Each title As String In readerTitles
+                        For Each title As String In topList
                             Dim seriesTitle As New Series
-                            For i As Double = startDateOffset To endDateOffset Step 86400
+                            For i As Double = startDateInLocal To endDateInLocal Step 86400
                                 seriesTitle.Data.Add({i * 1000, 0})
                             Next
                             ' Daily totals for one title use an exact string comparison, with
@@ -696,19 +696,19 @@ Partial Public Class ZenriDex
                                 End If
                             Loop
                             seriesTitle.Label = title
-                            seriesTitle.Color = chartColors(readerTitles.IndexOf(title))
-                            seriesTitle.Bars.FillColor = chartColors(readerTitles.IndexOf(title))
+                            seriesTitle.Color = chartColors(topList.IndexOf(title))
+                            seriesTitle.Bars.FillColor = chartColors(topList.IndexOf(title))
                             seriesTitle.HighlightColor = chartHighlightColor
                             chartSeries.Add(seriesTitle)
                         Next
 
                         Dim seriesTitleOther As New Series
-                        For i As Double = startDateOffset To endDateOffset Step 86400
+                        For i As Double = startDateInLocal To endDateInLocal Step 86400
                             seriesTitleOther.Data.Add({i * 1000, 0})
                         Next
                         ' The catch-all sums all other titles in range. It carries the same "all
                         ' other apps" label as the app charts.
-                        Dim readerTitleOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsTitle WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND title NOT IN ('" & String.Join("','", readerTitles.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
+                        Dim readerTitleOther As SQLite.SQLiteDataReader = New SQLite.SQLiteCommand("SELECT date, SUM(seconds) AS fsum FROM statsTitle WHERE (date >= " & startString & " AND date <= " & endString & ")" & chartUsersFilter & " AND title NOT IN ('" & String.Join("','", topList.Select(Function(x) x.Replace("'", "''"))) & "') GROUP BY strftime('%Y-%m-%d', date, 'unixepoch')", dbHelper).ExecuteReader
                         Do While readerTitleOther.Read
                             Dim chartDate As Double = Convert.ToDouble(readerTitleOther("date"))
                             chartDate = chartDate - (chartDate Mod 86400)
@@ -718,8 +718,8 @@ Partial Public Class ZenriDex
                             End If
                         Loop
                         seriesTitleOther.Label = "all other apps"
-                        seriesTitleOther.Color = chartOpacities(1)
-                        seriesTitleOther.Bars.FillColor = chartOpacities(0)
+                        seriesTitleOther.Color = greyColors(1)
+                        seriesTitleOther.Bars.FillColor = greyColors(0)
                         seriesTitleOther.HighlightColor = chartHighlightColor
                         seriesTitleOther.Bars.LineWidth = 1
                         chartSeries.Add(seriesTitleOther)
