@@ -164,7 +164,7 @@ Partial Public Class ZenriDex
         Select Case type
             Case "file"
                 Dim appfiles As New List(Of String)()
-                Dim ofd1 = New CommonOpenFileDialog With {
+                Dim exeDialog = New CommonOpenFileDialog With {
                     .Title = "Add exe file to block...",
                     .IsFolderPicker = False,
                     .Multiselect = True,
@@ -173,9 +173,9 @@ Partial Public Class ZenriDex
                     .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
                 }
 
-                ofd1.Filters.Add(New CommonFileDialogFilter("Executable files (*.exe, *.bin, *.com)", "*.exe;*.bin;*.com"))
-                If ofd1.ShowDialog() = CommonFileDialogResult.Ok Then
-                    For Each filename As String In ofd1.FileNames
+                exeDialog.Filters.Add(New CommonFileDialogFilter("Executable files (*.exe, *.bin, *.com)", "*.exe;*.bin;*.com"))
+                If exeDialog.ShowDialog() = CommonFileDialogResult.Ok Then
+                    For Each filename As String In exeDialog.FileNames
                         ' Paths are stored with forward slashes and a "file:" prefix, e.g.
                         ' C:\Apps\x.exe becomes "file:C:/Apps/x.exe". Several picks are joined
                         ' with "::". Cancelling returns "".
@@ -185,7 +185,7 @@ Partial Public Class ZenriDex
                 Return String.Join("::", appfiles)
             Case Else
                 Dim appfolders As New List(Of String)()
-                Dim ofd2 = New CommonOpenFileDialog With {
+                Dim folderDialog = New CommonOpenFileDialog With {
                     .Title = "Add folder to block...",
                     .IsFolderPicker = True,
                     .Multiselect = True,
@@ -194,8 +194,8 @@ Partial Public Class ZenriDex
                     .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
                 }
 
-                If ofd2.ShowDialog() = CommonFileDialogResult.Ok Then
-                    For Each foldername As String In ofd2.FileNames
+                If folderDialog.ShowDialog() = CommonFileDialogResult.Ok Then
+                    For Each foldername As String In folderDialog.FileNames
                         ' A trailing slash is trimmed, so a drive root D:\ becomes "folder:D:".
                         appfolders.Add("folder:" & Regex.Replace(foldername, "\\", "/").TrimEnd("/"c))
                     Next
@@ -210,8 +210,8 @@ Partial Public Class ZenriDex
     ''' </summary>
     Public Function ImportUrlsFromFile() As String
         ' Cancelling the dialog returns this empty array unchanged.
-        Dim url_data As String = "[]"
-        Dim ofd1 = New CommonOpenFileDialog With {
+        Dim urlsJson As String = "[]"
+        Dim importFileDialog = New CommonOpenFileDialog With {
             .Title = "Import URLs from file...",
             .IsFolderPicker = False,
             .Multiselect = False,
@@ -219,18 +219,18 @@ Partial Public Class ZenriDex
             .EnsureFileExists = True,
             .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
         }
-        ofd1.Filters.Add(New CommonFileDialogFilter("Text file (*.txt)", "*.txt"))
+        importFileDialog.Filters.Add(New CommonFileDialogFilter("Text file (*.txt)", "*.txt"))
 
-        If ofd1.ShowDialog() = CommonFileDialogResult.Ok Then
+        If importFileDialog.ShowDialog() = CommonFileDialogResult.Ok Then
             Try
-                If File.Exists(ofd1.FileName) Then
+                If File.Exists(importFileDialog.FileName) Then
                     'OK CONTINUE PARSING THE FILE HERE
                     Dim lines As String() = {""}
                     Dim finalLines As New List(Of String)
-                    lines = File.ReadAllLines(ofd1.FileName)
+                    lines = File.ReadAllLines(importFileDialog.FileName)
                     'NEED TO LIMIT TO 5000 LINES TOTAL IN A FILE
                     If lines.Count() > 5000 Then
-                        url_data = "[""error:list-too-large""]"
+                        urlsJson = "[""error:list-too-large""]"
                     Else
                         'REMOVE TABS AND NEWLINES WITH SCRUFFY REGEX NOW
                         For Each line In lines
@@ -248,19 +248,19 @@ Partial Public Class ZenriDex
                         Next
                         If finalLines.Count > 0 Then
                             'JOIN WITH COMMA
-                            url_data = String.Join(""",""", finalLines)
+                            urlsJson = String.Join(""",""", finalLines)
                             'Add brackets to get stringified array
-                            url_data = "[""" & url_data & """]"
+                            urlsJson = "[""" & urlsJson & """]"
                         End If
                     End If
                 End If
             Catch ex As Exception
                 ' Any read failure is returned as this error token, not thrown, so the caller
                 ' always gets an array string.
-                url_data = "[""error:list-invalid""]"
+                urlsJson = "[""error:list-invalid""]"
             End Try
         End If
-        Return url_data
+        Return urlsJson
     End Function
 
     ''' <summary>
@@ -268,8 +268,8 @@ Partial Public Class ZenriDex
     ''' array form as the URL import.
     ''' </summary>
     Public Function ImportApplicationsFromFile() As String
-        Dim url_data As String = "[]"
-        Dim ofd1 = New CommonOpenFileDialog With {
+        Dim applicationsJson As String = "[]"
+        Dim importFileDialog = New CommonOpenFileDialog With {
             .Title = "Import applications from file...",
             .IsFolderPicker = False,
             .Multiselect = False,
@@ -277,17 +277,17 @@ Partial Public Class ZenriDex
             .EnsureFileExists = True,
             .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
         }
-        ofd1.Filters.Add(New CommonFileDialogFilter("ZenriDex Blocker application list (*.ctbal)", "*.ctbal"))
+        importFileDialog.Filters.Add(New CommonFileDialogFilter("ZenriDex Blocker application list (*.ctbal)", "*.ctbal"))
 
-        If ofd1.ShowDialog() = CommonFileDialogResult.Ok Then
+        If importFileDialog.ShowDialog() = CommonFileDialogResult.Ok Then
             Try
-                If File.Exists(ofd1.FileName) Then
+                If File.Exists(importFileDialog.FileName) Then
                     'OK CONTINUE PARSING THE FILE HERE
-                    Dim lines As String() = File.ReadAllLines(ofd1.FileName)
+                    Dim lines As String() = File.ReadAllLines(importFileDialog.FileName)
                     Dim finalLines As New List(Of String)
                     'NEED TO LIMIT TO 5000 LINES TOTAL IN A FILE
                     If lines.Count() > 5000 Then
-                        url_data = "[""error:list-too-large""]"
+                        applicationsJson = "[""error:list-too-large""]"
                     Else
                         For Each line In lines
                             ' Lines of only whitespace also fail the prefix check below and are
@@ -303,17 +303,17 @@ Partial Public Class ZenriDex
                         Next
                         If finalLines.Count > 0 Then
                             'JOIN WITH COMMA
-                            url_data = String.Join(""",""", finalLines)
+                            applicationsJson = String.Join(""",""", finalLines)
                             'Add brackets to get stringified array
-                            url_data = "[""" & url_data & """]"
+                            applicationsJson = "[""" & applicationsJson & """]"
                         End If
                     End If
                 End If
             Catch ex As Exception
-                url_data = "[""error:list-invalid""]"
+                applicationsJson = "[""error:list-invalid""]"
             End Try
         End If
-        Return url_data
+        Return applicationsJson
     End Function
 
     Public Sub ExportList(listTab As String, blockTitle As String, data As String)
@@ -321,31 +321,31 @@ Partial Public Class ZenriDex
         ' en-US culture makes the result independent of the user's locale. Example: "my WORK
         ' block" becomes "My Work Block".
         Dim safeTitle As String = New CultureInfo("en-US", False).TextInfo.ToTitleCase(blockTitle.ToLowerInvariant())
-        Dim ofd1 As CommonSaveFileDialog
+        Dim exportFileDialog As CommonSaveFileDialog
 
         If listTab = "apps" Then
-            ofd1 = New CommonSaveFileDialog With {
+            exportFileDialog = New CommonSaveFileDialog With {
                 .Title = "Export applications to file...",
                 .DefaultExtension = "ctbal",
                 .DefaultFileName = safeTitle & " Applications List",
                 .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
             }
-            ofd1.Filters.Add(New CommonFileDialogFilter("ZenriDex Blocker application list (*.ctbal)", "*.ctbal"))
+            exportFileDialog.Filters.Add(New CommonFileDialogFilter("ZenriDex Blocker application list (*.ctbal)", "*.ctbal"))
         Else
-            ofd1 = New CommonSaveFileDialog With {
+            exportFileDialog = New CommonSaveFileDialog With {
                 .Title = "Export URLs to file...",
                 .DefaultExtension = "txt",
                 .DefaultFileName = safeTitle & " " & listTab,
                 .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
             }
-            ofd1.Filters.Add(New CommonFileDialogFilter("Text file (*.txt)", "*.txt"))
+            exportFileDialog.Filters.Add(New CommonFileDialogFilter("Text file (*.txt)", "*.txt"))
         End If
 
-        If ofd1.ShowDialog() = CommonFileDialogResult.Ok Then
+        If exportFileDialog.ShowDialog() = CommonFileDialogResult.Ok Then
             Try
                 ' The data is written as given, and an existing file is overwritten. A write
                 ' failure only shows a message.
-                File.WriteAllText(ofd1.FileName, data)
+                File.WriteAllText(exportFileDialog.FileName, data)
             Catch ex As Exception
                 MsgBox("Error writing to the selected location. Please try saving somewhere else.")
             End Try
@@ -353,17 +353,17 @@ Partial Public Class ZenriDex
     End Sub
 
     Public Sub ExportBlocks(data As String)
-        Dim ofd1 = New CommonSaveFileDialog With {
+        Dim exportFileDialog = New CommonSaveFileDialog With {
             .Title = "Export all blocks to file...",
             .DefaultExtension = "ctbbl",
             .DefaultFileName = "Block Lists from " & Environment.MachineName,
             .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
         }
-        ofd1.Filters.Add(New CommonFileDialogFilter("ZenriDex Blocker block lists (*.ctbbl)", "*.ctbbl"))
+        exportFileDialog.Filters.Add(New CommonFileDialogFilter("ZenriDex Blocker block lists (*.ctbbl)", "*.ctbbl"))
 
-        If ofd1.ShowDialog() = CommonFileDialogResult.Ok Then
+        If exportFileDialog.ShowDialog() = CommonFileDialogResult.Ok Then
             Try
-                File.WriteAllText(ofd1.FileName, data)
+                File.WriteAllText(exportFileDialog.FileName, data)
             Catch ex As Exception
                 MsgBox("Error writing to the selected location. Please try saving somewhere else.")
             End Try

@@ -27,25 +27,21 @@ Partial Public Class ZenriDex
             }
         importFileDialog.Filters.Add(New Microsoft.WindowsAPICodePack.Dialogs.CommonFileDialogFilter("ZenriDex Blocker block lists (*.ctbbl)", "*.ctbbl"))
 
-        Dim importString As String
         If importFileDialog.ShowDialog() = Microsoft.WindowsAPICodePack.Dialogs.CommonFileDialogResult.Ok Then
             Try
                 If IO.File.Exists(importFileDialog.FileName) Then
                     Dim importedBlocks As String = ReadAllTextWithRetry(importFileDialog.FileName, 3, 500)
                     ' Leading whitespace before "{" also counts as invalid.
                     If importedBlocks.StartsWith("{") Then
-                        importString = importedBlocks
-                        Return importString
+                        Return importedBlocks
                     End If
                 End If
             Catch ex As Exception
-                importString = "error:blocks-invalid"
-                Return importString
+                Return "error:blocks-invalid"
             End Try
         End If
 
-        importString = "error:blocks-invalid"
-        Return importString
+        Return "error:blocks-invalid"
     End Function
 
     ''' <summary>
@@ -53,8 +49,6 @@ Partial Public Class ZenriDex
     ''' existing file replaces its contents.
     ''' </summary>
     Public Sub ExportStats(data As Object)
-        Dim cultureTextInfo As TextInfo = New CultureInfo("en-US", False).TextInfo
-
         Dim saveFileDialog As New Microsoft.WindowsAPICodePack.Dialogs.CommonSaveFileDialog With {
                 .Title = "Export statistics to file...",
                 .DefaultExtension = "csv",

@@ -18,17 +18,17 @@ Partial Public Class ZenriDex
         Select Case browser
             Case "msedge"
                 Try
-                    ' browserSuffix is the base help link shared by every edition of this browser
+                    ' extensionUrl is the base help link shared by every edition of this browser
                     ' family. It is the prefix of the launch argument. It is also the exact text
                     ' copied to the clipboard when none of the probed executables exists, without
                     ' any dictionary entry appended.
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/edge/"
-                    ' override stays empty when openExtInstallPage is False. Process.Start then
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/edge/"
+                    ' launchArguments stays empty when openExtInstallPage is False. Process.Start then
                     ' launches the browser with an empty argument string, so it opens on its own
                     ' start page and the help link is not shown.
-                    Dim override As String = ""
+                    Dim launchArguments As String = ""
                     ' Only this flag decides whether a URL goes onto the command line. It does not
-                    ' affect the fallback further down, which copies browserSuffix either way.
+                    ' affect the fallback further down, which copies extensionUrl either way.
                     If openExtInstallPage Then
                         ' startBrowserSuffix is looked up with the same key that selected this
                         ' Case. ContainsKey is tested first because reading Item with a missing
@@ -36,15 +36,15 @@ Partial Public Class ZenriDex
                         ' and skip the launch entirely.
                         If startBrowserSuffix.ContainsKey(browser) Then
                             ' Worked example: if startBrowserSuffix mapped "msedge" to "install",
-                            ' override becomes ".../support/extensions/edge/install". The base
+                            ' launchArguments becomes ".../support/extensions/edge/install". The base
                             ' already ends in a slash, so an entry that starts with "/" would
                             ' produce a doubled slash in the URL.
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
                             ' Without a dictionary entry, the launched browser opens the bare
                             ' family link. That is the same text the not-found path copies to the
                             ' clipboard.
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
@@ -52,29 +52,29 @@ Partial Public Class ZenriDex
                     ' inaccessible path. Each probe is therefore a plain test; in this chain only
                     ' Process.Start and Clipboard.SetText can raise.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge\Application\msedge.exe") Then
-                        ' Process.Start(path, arguments) hands override to the browser as its
+                        ' Process.Start(path, arguments) hands launchArguments to the browser as its
                         ' whole command line. A URL there is opened as a page, and an empty string
                         ' adds nothing. The method does not wait for the browser process and
                         ' ignores the returned Process.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge\Application\msedge.exe") Then
                         ' ApplicationData is the roaming profile folder. It is tried only when the
                         ' per-user local folder had no copy.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge\Application\msedge.exe") Then
                         ' In a 32-bit process, ProgramFiles and ProgramFilesX86 resolve to the
                         ' same folder. These last two probes only look at different folders when
                         ' the app runs as a 64-bit process.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge\Application\msedge.exe") Then
                         ' This is the final probe for this edition. If it also fails, control
                         ' drops into the clipboard fallback below.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge\Application\msedge.exe", launchArguments)
                     Else
                         ' Reached only when all four paths are missing. The link is copied before
                         ' the notification is queued, so the clipboard already holds it when the
                         ' message appears.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' Task.Factory.StartNew runs showNotification on a thread-pool thread, so
@@ -101,32 +101,32 @@ Partial Public Class ZenriDex
                 Try
                     ' This shares its base link with "msedge". Only a dictionary entry stored
                     ' under "msedgebeta" can make its launch URL differ.
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/edge/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/edge/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The lookup uses the edition key, not the family key. An entry stored
                         ' only under "msedge" is not applied here, and this edition falls back to
                         ' the bare link.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
                     ' The per-user local folder is tried first, so a user-level install of this
                     ' edition wins over a machine-wide one.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge Beta\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge Beta\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge Beta\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge Beta\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge Beta\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge Beta\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge Beta\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge Beta\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge Beta\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge Beta\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge Beta\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge Beta\Application\msedge.exe", launchArguments)
                     Else
-                        ' The fallback copies the Edge base link, not override, even if a
+                        ' The fallback copies the Edge base link, not launchArguments, even if a
                         ' dictionary entry exists for this edition.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' The notification is queued on the thread pool exactly as in the stable
@@ -147,31 +147,31 @@ Partial Public Class ZenriDex
             Case "msedgedev"
                 Try
                     ' The base link is identical for all three Edge keys.
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/edge/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/edge/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
-                        ' A missing "msedgedev" entry leaves override as the bare family link when
+                        ' A missing "msedgedev" entry leaves launchArguments as the bare family link when
                         ' the flag is set.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Probe order is local, roaming, ProgramFilesX86, then ProgramFiles; the first
                     ' existing file is launched and the rest are not checked.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge Dev\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge Dev\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Edge Dev\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge Dev\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge Dev\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Edge Dev\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge Dev\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge Dev\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Microsoft\Edge Dev\Application\msedge.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge Dev\Application\msedge.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge Dev\Application\msedge.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Microsoft\Edge Dev\Application\msedge.exe", launchArguments)
                     Else
                         ' Only reached after all four probes fail.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' Fire-and-forget: the method continues immediately and returns while the
@@ -192,34 +192,34 @@ Partial Public Class ZenriDex
                 Try
                     ' This family has its own base link. Changing it changes both the launch URL
                     ' and the clipboard text for all three keys in this family.
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/chrome/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/chrome/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The dictionary is read only when openExtInstallPage is True. When the
                         ' flag is False, a malformed entry has no effect.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' A per-user copy in LocalApplicationData takes precedence over any
                     ' machine-wide install.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome\Application\chrome.exe") Then
                         ' This is the machine-wide 32-bit location. It is checked before
                         ' ProgramFiles in this family's order.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome\Application\chrome.exe", launchArguments)
                     Else
                         ' Fallback for "chrome": the family base link goes to the clipboard
                         ' unchanged.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' The notification is sent off the calling thread, so showNotification
@@ -239,32 +239,32 @@ Partial Public Class ZenriDex
             ' "chrome".
             Case "chromebeta"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/chrome/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/chrome/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' Only an entry under "chromebeta" is used; an entry under "chrome" is
                         ' ignored here.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Probe order matches the stable edition: local, roaming, X86, then
                     ' ProgramFiles.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome Beta\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome Beta\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome Beta\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome Beta\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome Beta\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome Beta\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome Beta\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome Beta\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome Beta\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome Beta\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome Beta\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome Beta\Application\chrome.exe", launchArguments)
                     Else
                         ' The copied text is this family's base link, the same for all three keys
                         ' in the family.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -279,33 +279,33 @@ Partial Public Class ZenriDex
             ' its own folder.
             Case "chromedev"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/chrome/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/chrome/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         If startBrowserSuffix.ContainsKey(browser) Then
                             ' Concatenation is plain string joining with no separator. The
                             ' dictionary value is appended directly after the trailing slash of
                             ' the base link.
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
                     ' Like the other editions, the first existing path wins and later ones are not
                     ' probed.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome Dev\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome Dev\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Google\Chrome Dev\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome Dev\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome Dev\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google\Chrome Dev\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome Dev\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome Dev\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Google\Chrome Dev\Application\chrome.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome Dev\Application\chrome.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome Dev\Application\chrome.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Google\Chrome Dev\Application\chrome.exe", launchArguments)
                     Else
-                        ' The clipboard receives browserSuffix regardless of openExtInstallPage.
+                        ' The clipboard receives extensionUrl regardless of openExtInstallPage.
                         ' Even a caller that asked for no install page gets the link copied when
                         ' the browser is missing.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -322,33 +322,33 @@ Partial Public Class ZenriDex
             Case "brave"
                 Try
                     ' This family's base link is shared by its stable, beta and nightly keys.
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/brave/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/brave/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' The direct local-folder layout is checked before the Programs-subfolder
                     ' layout. A copy in both places launches from the direct one.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser\Application\brave.exe", launchArguments)
                     Else
                         ' Only reached after all six probes miss.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' The notification runs on a pool thread. Any exception from
@@ -367,33 +367,33 @@ Partial Public Class ZenriDex
             ' "bravebeta" uses the six-probe order of "brave" under the Beta-suffixed folder name.
             Case "bravebeta"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/brave/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/brave/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The edition key selects its own dictionary entry, if one exists.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' First probe: the per-user local folder for the beta edition.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Beta\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Beta\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser-Beta\Application\brave.exe", launchArguments)
                     Else
                         ' Fallback copies the shared base link for this family.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -406,35 +406,35 @@ Partial Public Class ZenriDex
             ' "bravenightly" follows the same six-probe order with the Nightly-suffixed folder.
             Case "bravenightly"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/brave/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/brave/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' If present, the entry for "bravenightly" is appended to the shared base
                         ' link.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Direct local install first, then roaming, then the Programs variants, then
                     ' machine-wide.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\BraveSoftware\Brave-Browser-Nightly\Application\brave.exe", launchArguments)
                     Else
                         ' Copied only after every probe for this edition fails.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -451,15 +451,15 @@ Partial Public Class ZenriDex
             Case "firefox"
                 Try
                     ' This base link is shared with the other keys of this family.
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/firefox/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/firefox/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The entry for "firefox" is looked up here. Its result is also what the
                         ' store branch later copies to the clipboard.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
@@ -467,19 +467,19 @@ Partial Public Class ZenriDex
                     ' The executable sits directly in the product folder here, with no Application
                     ' subfolder as in the Chromium-style cases.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Mozilla Firefox\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Mozilla Firefox\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Mozilla Firefox\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mozilla Firefox\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mozilla Firefox\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mozilla Firefox\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Mozilla Firefox\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Mozilla Firefox\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Mozilla Firefox\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Mozilla Firefox\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Mozilla Firefox\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Mozilla Firefox\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Mozilla Firefox\firefox.exe") Then
                         ' In this family the native ProgramFiles folder is probed before
                         ' ProgramFilesX86, the reverse of the Edge, Chrome, Brave and Opera cases.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Mozilla Firefox\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Mozilla Firefox\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Mozilla Firefox\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Mozilla Firefox\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Mozilla Firefox\firefox.exe", launchArguments)
                     Else
                         ' StoreAppInstalled is asked about a package family name. Only when it
                         ' returns True is the packaged copy activated; otherwise control goes to
@@ -506,11 +506,11 @@ Partial Public Class ZenriDex
                                 ' When the flag is False, the store copy is opened but nothing is
                                 ' copied and no notification appears.
                                 If openExtInstallPage Then
-                                    ' override cannot be empty here because it was filled under
+                                    ' launchArguments cannot be empty here because it was filled under
                                     ' the same openExtInstallPage condition. Unlike the
-                                    ' browserSuffix fallbacks, this copy includes the dictionary
+                                    ' extensionUrl fallbacks, this copy includes the dictionary
                                     ' entry when one exists.
-                                    Clipboard.SetText(override)
+                                    Clipboard.SetText(launchArguments)
 
 
                                     ' Copying happens before the notification is queued, so the
@@ -527,7 +527,7 @@ Partial Public Class ZenriDex
                         Else
                             ' Reached when neither a file nor the store package was found. The
                             ' bare base link is copied whatever the flag says.
-                            Clipboard.SetText(browserSuffix)
+                            Clipboard.SetText(extensionUrl)
 
                             ' This notification is queued on the thread pool like the others.
                             Task.Factory.StartNew(Sub()
@@ -549,34 +549,34 @@ Partial Public Class ZenriDex
             ' has no store fallback. A miss goes straight to copy-and-notify.
             Case "firefoxdev"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/firefox/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/firefox/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The entry for "firefoxdev" is independent of the one for "firefox".
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Local folder first, then roaming, then the Programs variants, then
                     ' ProgramFiles before X86.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Firefox Developer Edition\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Firefox Developer Edition\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Firefox Developer Edition\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Firefox Developer Edition\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Firefox Developer Edition\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Firefox Developer Edition\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Firefox Developer Edition\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Firefox Developer Edition\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Firefox Developer Edition\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Firefox Developer Edition\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Firefox Developer Edition\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Firefox Developer Edition\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Firefox Developer Edition\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Firefox Developer Edition\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Firefox Developer Edition\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Firefox Developer Edition\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Firefox Developer Edition\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Firefox Developer Edition\firefox.exe", launchArguments)
                     Else
                         ' No store check in this edition; the base link is copied immediately.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' The notification is fired off without waiting for it.
@@ -594,35 +594,35 @@ Partial Public Class ZenriDex
             ' "firefoxnightly" mirrors "firefoxdev": six file probes, no store fallback.
             Case "firefoxnightly"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/firefox/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/firefox/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' Appends the nightly edition's dictionary entry, when it has one, to the
                         ' shared base link.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Same order as the other editions in this family, with the nightly product
                     ' folder.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Firefox Nightly\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Firefox Nightly\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Firefox Nightly\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Firefox Nightly\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Firefox Nightly\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Firefox Nightly\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Firefox Nightly\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Firefox Nightly\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Firefox Nightly\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Firefox Nightly\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Firefox Nightly\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Firefox Nightly\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Firefox Nightly\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Firefox Nightly\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Firefox Nightly\firefox.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Firefox Nightly\firefox.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Firefox Nightly\firefox.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Firefox Nightly\firefox.exe", launchArguments)
                     Else
                         ' Only reached if all six probes miss.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -642,35 +642,35 @@ Partial Public Class ZenriDex
                 Try
                     ' The base link is shared by the four keys of this family: "opera",
                     ' "operabeta", "operadev" and "operagx".
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/opera/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/opera/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' Each of the four keys has its own optional dictionary entry.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' The executable sits directly in the product folder, as in the Firefox-family
                     ' paths.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera\opera.exe") Then
                         ' Machine-wide probes come last, with the 32-bit folder first.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera\opera.exe", launchArguments)
                     Else
                         ' The fallback copy is the same for all four keys in this family.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -686,33 +686,33 @@ Partial Public Class ZenriDex
             ' case-insensitive, so the casing does not change which folders are found.
             Case "operabeta"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/opera/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/opera/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The entry under "operabeta", if any, is appended.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Same six-probe order as "opera", using the beta folder.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera beta\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera beta\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera beta\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera beta\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera beta\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera beta\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera beta\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera beta\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera beta\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera beta\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera beta\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera beta\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera beta\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera beta\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera beta\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera beta\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera beta\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera beta\opera.exe", launchArguments)
                     Else
                         ' Reached only when every beta-edition probe fails.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -725,34 +725,34 @@ Partial Public Class ZenriDex
             ' "operadev" follows the same order with its own folder name.
             Case "operadev"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/opera/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/opera/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The edition-specific entry is looked up; absent one, the bare link is
                         ' used.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' The first existing file among the six wins.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera developer\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera developer\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera developer\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera developer\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera developer\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera developer\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera developer\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera developer\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera developer\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera developer\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera developer\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera developer\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera developer\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera developer\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera developer\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera developer\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera developer\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera developer\opera.exe", launchArguments)
                     Else
                         ' Copies the family base link.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -765,34 +765,34 @@ Partial Public Class ZenriDex
             ' "operagx" is a separate edition folder checked with the same six-probe order.
             Case "operagx"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/opera/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/opera/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' A dictionary entry under "operagx" gives this edition its own launch
                         ' URL.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Local folder first; a per-user install shadows any machine-wide copy.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera GX\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera GX\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Opera GX\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera GX\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera GX\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Opera GX\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera GX\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera GX\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Opera GX\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera GX\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera GX\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Opera GX\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera GX\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera GX\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Opera GX\opera.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera GX\opera.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera GX\opera.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Opera GX\opera.exe", launchArguments)
                     Else
                         ' Fallback when the GX executable is absent in all six places.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -807,37 +807,37 @@ Partial Public Class ZenriDex
             ' before ProgramFilesX86. The executable lives under an Application subfolder.
             Case "vivaldi"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/vivaldi/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/vivaldi/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The entry for "vivaldi" is optional; without it, the bare link is the
                         ' launch argument.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Direct local folder first, then roaming, then the Programs variants.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Vivaldi\Application\vivaldi.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Vivaldi\Application\vivaldi.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Vivaldi\Application\vivaldi.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Vivaldi\Application\vivaldi.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Vivaldi\Application\vivaldi.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Vivaldi\Application\vivaldi.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Vivaldi\Application\vivaldi.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Vivaldi\Application\vivaldi.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Vivaldi\Application\vivaldi.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Vivaldi\Application\vivaldi.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Vivaldi\Application\vivaldi.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Vivaldi\Application\vivaldi.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Vivaldi\Application\vivaldi.exe") Then
                         ' This is the reverse of the Chromium-style order used by Edge, Chrome,
                         ' Brave and Opera: the native Program Files folder is tried before the
                         ' 32-bit one.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Vivaldi\Application\vivaldi.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Vivaldi\Application\vivaldi.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Vivaldi\Application\vivaldi.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Vivaldi\Application\vivaldi.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Vivaldi\Application\vivaldi.exe", launchArguments)
                     Else
                         ' Copied only when all six probes miss.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -855,32 +855,32 @@ Partial Public Class ZenriDex
             ' variants, then ProgramFiles before X86.
             Case "sidekick"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/sidekick/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/sidekick/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' Only an entry stored under "sidekick" is appended.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
                     ' Probing stops at the first existing file.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Sidekick\Application\sidekick.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Sidekick\Application\sidekick.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Sidekick\Application\sidekick.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Sidekick\Application\sidekick.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Sidekick\Application\sidekick.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Sidekick\Application\sidekick.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Sidekick\Application\sidekick.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Sidekick\Application\sidekick.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Sidekick\Application\sidekick.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Sidekick\Application\sidekick.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Sidekick\Application\sidekick.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Sidekick\Application\sidekick.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Sidekick\Application\sidekick.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Sidekick\Application\sidekick.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Sidekick\Application\sidekick.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Sidekick\Application\sidekick.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Sidekick\Application\sidekick.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Sidekick\Application\sidekick.exe", launchArguments)
                     Else
                         ' The fallback copies this key's base link.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -897,14 +897,14 @@ Partial Public Class ZenriDex
             ' X86, then a Microsoft Store package check before the final copy-and-notify.
             Case "librewolf"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/librewolf/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/librewolf/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
-                        ' The same override computed here is what the store branch copies later.
+                        ' The same launchArguments computed here is what the store branch copies later.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
@@ -912,17 +912,17 @@ Partial Public Class ZenriDex
                     ' The product folder name is all lowercase. Because Windows path matching
                     ' ignores case, a differently cased folder is still found.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\librewolf\librewolf.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\librewolf\librewolf.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\librewolf\librewolf.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\librewolf\librewolf.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\librewolf\librewolf.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\librewolf\librewolf.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\librewolf\librewolf.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\librewolf\librewolf.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\librewolf\librewolf.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\librewolf\librewolf.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\librewolf\librewolf.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\librewolf\librewolf.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\librewolf\librewolf.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\librewolf\librewolf.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\librewolf\librewolf.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\librewolf\librewolf.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\librewolf\librewolf.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\librewolf\librewolf.exe", launchArguments)
                     Else
                         ' Only when StoreAppInstalled returns True for this package family name is
                         ' activation attempted.
@@ -941,9 +941,9 @@ Partial Public Class ZenriDex
                                 ' With the flag False, the packaged app is opened but nothing is
                                 ' copied and no message is shown.
                                 If openExtInstallPage Then
-                                    ' Copies override, which includes any "librewolf" dictionary
+                                    ' Copies launchArguments, which includes any "librewolf" dictionary
                                     ' entry, rather than the bare base link.
-                                    Clipboard.SetText(override)
+                                    Clipboard.SetText(launchArguments)
 
 
                                     Task.Factory.StartNew(Sub()
@@ -958,7 +958,7 @@ Partial Public Class ZenriDex
                         Else
                             ' Neither an executable nor the package was found; the bare link is
                             ' copied whatever the flag says.
-                            Clipboard.SetText(browserSuffix)
+                            Clipboard.SetText(extensionUrl)
                             ' The notification is queued to the thread pool.
                             Task.Factory.StartNew(Sub()
                                                       ShowNotification("Browser extension link copied", "Since this is the downloaded app from Microsoft's store, installing the browser extension manually is required. The link to the browser extension has been copied; manually paste it in your browser to install the extension.")
@@ -997,14 +997,14 @@ Partial Public Class ZenriDex
                 End Try
 
                 ' The link is built only after the activation attempt, outside any Try.
-                Dim browserSuffix As String = "https://extensions-help.example/support/extensions/arc/"
-                Dim override As String = ""
+                Dim extensionUrl As String = "https://extensions-help.example/support/extensions/arc/"
+                Dim launchArguments As String = ""
                 If openExtInstallPage Then
                     ' The entry under "arc", if any, is appended to this key's base link.
                     If startBrowserSuffix.ContainsKey(browser) Then
-                        override = browserSuffix & startBrowserSuffix.Item(browser)
+                        launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                     Else
-                        override = browserSuffix
+                        launchArguments = extensionUrl
                     End If
                 End If
 
@@ -1014,10 +1014,10 @@ Partial Public Class ZenriDex
                 If Not openExtInstallPage Then
                     Exit Sub
                 End If
-                ' override is non-empty here because the flag is True. This call is outside any
+                ' launchArguments is non-empty here because the flag is True. This call is outside any
                 ' Try, so an exception from Clipboard.SetText propagates to StartBrowser's caller
                 ' instead of going to WriteError.
-                Clipboard.SetText(override)
+                Clipboard.SetText(launchArguments)
 
                 ' The notification is queued on the thread pool and the Case ends without waiting
                 ' for it.
@@ -1029,34 +1029,34 @@ Partial Public Class ZenriDex
             ' Programs variants. A machine-wide install therefore wins over a per-user one.
             Case "zen"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/zen/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/zen/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The optional entry under "zen" is appended to this key's base link.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' The native ProgramFiles folder is the first probe for this key.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Zen Browser\zen.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Zen Browser\zen.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Zen Browser\zen.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Zen Browser\zen.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Zen Browser\zen.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Zen Browser\zen.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Zen Browser\zen.exe") Then
                         ' Per-user folders are only consulted after both machine-wide probes miss.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Zen Browser\zen.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Zen Browser\zen.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Zen Browser\zen.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Zen Browser\zen.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Zen Browser\zen.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Zen Browser\zen.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Zen Browser\zen.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Zen Browser\zen.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Zen Browser\zen.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Zen Browser\zen.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Zen Browser\zen.exe", launchArguments)
                     Else
                         ' Copied only when all six probes miss.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -1072,34 +1072,34 @@ Partial Public Class ZenriDex
             ' ProgramFilesX86, then the two Programs variants last.
             Case "ecosia"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/ecosia/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/ecosia/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The entry for "ecosia" is used only if the dictionary has one.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' Per-user folders first, then machine-wide, with the Programs subfolder
                     ' layout tried last.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\EcosiaBrowser\Application\ecosiabrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\EcosiaBrowser\Application\ecosiabrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\EcosiaBrowser\Application\ecosiabrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\EcosiaBrowser\Application\ecosiabrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\EcosiaBrowser\Application\ecosiabrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\EcosiaBrowser\Application\ecosiabrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\EcosiaBrowser\Application\ecosiabrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\EcosiaBrowser\Application\ecosiabrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\EcosiaBrowser\Application\ecosiabrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\EcosiaBrowser\Application\ecosiabrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\EcosiaBrowser\Application\ecosiabrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\EcosiaBrowser\Application\ecosiabrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\EcosiaBrowser\Application\ecosiabrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\EcosiaBrowser\Application\ecosiabrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\EcosiaBrowser\Application\ecosiabrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\EcosiaBrowser\Application\ecosiabrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\EcosiaBrowser\Application\ecosiabrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\EcosiaBrowser\Application\ecosiabrowser.exe", launchArguments)
                     Else
                         ' The fallback copies this key's base link.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -1118,33 +1118,33 @@ Partial Public Class ZenriDex
             ' deep under an Application folder.
             Case "comet"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/comet/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/comet/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' Appends the "comet" entry, if present.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' The first existing path of the six is launched.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Perplexity\Comet\Application\comet.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Perplexity\Comet\Application\comet.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Perplexity\Comet\Application\comet.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Perplexity\Comet\Application\comet.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Perplexity\Comet\Application\comet.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Perplexity\Comet\Application\comet.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Perplexity\Comet\Application\comet.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Perplexity\Comet\Application\comet.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Perplexity\Comet\Application\comet.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Perplexity\Comet\Application\comet.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Perplexity\Comet\Application\comet.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Perplexity\Comet\Application\comet.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Perplexity\Comet\Application\comet.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Perplexity\Comet\Application\comet.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Perplexity\Comet\Application\comet.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Perplexity\Comet\Application\comet.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Perplexity\Comet\Application\comet.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Perplexity\Comet\Application\comet.exe", launchArguments)
                     Else
                         ' Reached only after all six probes fail.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -1160,36 +1160,36 @@ Partial Public Class ZenriDex
             ' profile folders, then the Programs variants.
             Case "floorp"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/floorp/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/floorp/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' The optional "floorp" entry is appended.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' These paths are joined with + instead of &. With two String operands, +
                     ' concatenates exactly like &.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + "\Ablaze Floorp\floorp.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + "\Ablaze Floorp\floorp.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + "\Ablaze Floorp\floorp.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\Ablaze Floorp\floorp.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\Ablaze Floorp\floorp.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\Ablaze Floorp\floorp.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Ablaze Floorp\floorp.exe") Then
                         ' Per-user locations are checked only after both machine-wide folders
                         ' miss.
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Ablaze Floorp\floorp.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Ablaze Floorp\floorp.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\Ablaze Floorp\floorp.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\Ablaze Floorp\floorp.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\Ablaze Floorp\floorp.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Programs\Ablaze Floorp\floorp.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Programs\Ablaze Floorp\floorp.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Programs\Ablaze Floorp\floorp.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\Programs\Ablaze Floorp\floorp.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\Programs\Ablaze Floorp\floorp.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\Programs\Ablaze Floorp\floorp.exe", launchArguments)
                     Else
                         ' Copies this key's base link when nothing was found.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         Task.Factory.StartNew(Sub()
@@ -1204,34 +1204,34 @@ Partial Public Class ZenriDex
             ' then the Programs variants. The executable lies under a nested Release folder.
             Case "mullvad"
                 Try
-                    Dim browserSuffix As String = "https://extensions-help.example/support/extensions/mullvad/"
-                    Dim override As String = ""
+                    Dim extensionUrl As String = "https://extensions-help.example/support/extensions/mullvad/"
+                    Dim launchArguments As String = ""
                     If openExtInstallPage Then
                         ' Appends the "mullvad" entry when one exists.
                         If startBrowserSuffix.ContainsKey(browser) Then
-                            override = browserSuffix & startBrowserSuffix.Item(browser)
+                            launchArguments = extensionUrl & startBrowserSuffix.Item(browser)
                         Else
-                            override = browserSuffix
+                            launchArguments = extensionUrl
                         End If
                     End If
 
                     ' A per-user local install is found first.
                     If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Programs\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", launchArguments)
                     ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe") Then
-                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", override)
+                        Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Programs\Mullvad\MullvadBrowser\Release\mullvadbrowser.exe", launchArguments)
                     Else
                         ' This is the last fallback in the method. After it, as after every Case,
                         ' control falls out of the Select and the Sub ends.
-                        Clipboard.SetText(browserSuffix)
+                        Clipboard.SetText(extensionUrl)
 
 
                         ' The notification is fired without waiting, the same as in all the other
