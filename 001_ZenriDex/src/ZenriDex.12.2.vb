@@ -129,8 +129,7 @@ Partial Public Class ZenriDex
     End Sub
 
     Private Sub WebPreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles web.PreviewKeyDown
-        Dim code = e.KeyData
-        Select Case code
+        Select Case e.KeyData
             Case Keys.A Or Keys.Control
                 web.WebBrowserShortcutsEnabled = True
                 Task.Delay(50).ContinueWith(Sub() web.WebBrowserShortcutsEnabled = False, TaskScheduler.FromCurrentSynchronizationContext())
@@ -369,8 +368,8 @@ Partial Public Class ZenriDex
     Private Function StoreAppInstalled(ByVal id As String) As Boolean
         Try
             Dim manager = New Windows.Management.Deployment.PackageManager()
-            Dim package = manager.FindPackagesForUser("", id)
-            Return package IsNot Nothing AndAlso package.Any()
+            Dim installedPackages = manager.FindPackagesForUser("", id)
+            Return installedPackages IsNot Nothing AndAlso installedPackages.Any()
         Catch e As Exception
         End Try
         Return False

@@ -260,15 +260,15 @@ Partial Public Class ZenriDex
     ' Gets a registry key located under the LOCAL_MACHINE hive
     Private Shared Function GetLMRegistryKey(ByVal keyPath As String, Optional writeAccess As Boolean = False) As RegistryKey
 
-        Dim x64regview As RegistryView
+        Dim newView As RegistryView
 
         If Environment.Is64BitOperatingSystem Then
-            x64regview = RegistryView.Registry64
+            newView = RegistryView.Registry64
         Else
-            x64regview = RegistryView.Registry32
+            newView = RegistryView.Registry32
         End If
 
-        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, x64regview)
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, newView)
             Return baseKey.OpenSubKey(keyPath, writeAccess)
         End Using
     End Function
@@ -276,15 +276,15 @@ Partial Public Class ZenriDex
     ' Gets a registry key located under the CURRENT_USER hive
     Private Shared Function GetCURegistryKey(ByVal keyPath As String, writeAccess As Boolean) As RegistryKey
 
-        Dim x64regview As RegistryView
+        Dim newView As RegistryView
 
         If Environment.Is64BitOperatingSystem Then
-            x64regview = RegistryView.Registry64
+            newView = RegistryView.Registry64
         Else
-            x64regview = RegistryView.Registry32
+            newView = RegistryView.Registry32
         End If
 
-        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, x64regview)
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, newView)
             Return baseKey.CreateSubKey(keyPath, writeAccess)
         End Using
     End Function
@@ -429,9 +429,9 @@ Partial Public Class ZenriDex
         Try
             If (Not GetCURegistryKey("SOFTWARE\Policies\Google\Chrome", False) Is Nothing) Then
 
-                Dim test As Object = GetCURegistryKey("SOFTWARE\Policies\Google\Chrome", False).GetValue("UserDataDir")
-                If Not test Is Nothing Then
-                    Return test
+                Dim policyPath As Object = GetCURegistryKey("SOFTWARE\Policies\Google\Chrome", False).GetValue("UserDataDir")
+                If Not policyPath Is Nothing Then
+                    Return policyPath
                 End If
             End If
         Catch ex As Exception
@@ -442,9 +442,9 @@ Partial Public Class ZenriDex
         Try
             If (Not GetLMRegistryKey("SOFTWARE\Policies\Google\Chrome") Is Nothing) Then
 
-                Dim test As Object = GetLMRegistryKey("SOFTWARE\Policies\Google\Chrome").GetValue("UserDataDir")
-                If Not test Is Nothing Then
-                    Return test
+                Dim policyPath As Object = GetLMRegistryKey("SOFTWARE\Policies\Google\Chrome").GetValue("UserDataDir")
+                If Not policyPath Is Nothing Then
+                    Return policyPath
                 End If
             End If
         Catch ex As Exception
@@ -460,9 +460,9 @@ Partial Public Class ZenriDex
         ' try the CURRENT_USER first because that takes priority
         Try
             If (Not GetCURegistryKey("SOFTWARE\Policies\BraveSoftware\Brave", False) Is Nothing) Then
-                Dim test As Object = GetCURegistryKey("SOFTWARE\Policies\BraveSoftware\Brave", False).GetValue("UserDataDir")
-                If Not test Is Nothing Then
-                    Return test
+                Dim policyPath As Object = GetCURegistryKey("SOFTWARE\Policies\BraveSoftware\Brave", False).GetValue("UserDataDir")
+                If Not policyPath Is Nothing Then
+                    Return policyPath
                 End If
             End If
         Catch ex As Exception
@@ -472,9 +472,9 @@ Partial Public Class ZenriDex
         ' try the LOCAL_MACHINE
         Try
             If (Not GetLMRegistryKey("SOFTWARE\Policies\BraveSoftware\Brave") Is Nothing) Then
-                Dim test As Object = GetLMRegistryKey("SOFTWARE\Policies\BraveSoftware\Brave").GetValue("UserDataDir")
-                If Not test Is Nothing Then
-                    Return test
+                Dim policyPath As Object = GetLMRegistryKey("SOFTWARE\Policies\BraveSoftware\Brave").GetValue("UserDataDir")
+                If Not policyPath Is Nothing Then
+                    Return policyPath
                 End If
             End If
         Catch ex As Exception
@@ -490,9 +490,9 @@ Partial Public Class ZenriDex
         ' try the CURRENT_USER first because that takes priority
         Try
             If (Not GetCURegistryKey("SOFTWARE\Policies\Microsoft\Edge", False) Is Nothing) Then
-                Dim test As Object = GetCURegistryKey("SOFTWARE\Policies\Microsoft\Edge", False).GetValue("UserDataDir")
-                If Not test Is Nothing Then
-                    Return test
+                Dim policyPath As Object = GetCURegistryKey("SOFTWARE\Policies\Microsoft\Edge", False).GetValue("UserDataDir")
+                If Not policyPath Is Nothing Then
+                    Return policyPath
                 End If
             End If
         Catch ex As Exception
@@ -502,9 +502,9 @@ Partial Public Class ZenriDex
         ' try the LOCAL_MACHINE
         Try
             If (Not GetLMRegistryKey("SOFTWARE\Policies\Microsoft\Edge") Is Nothing) Then
-                Dim test As Object = GetLMRegistryKey("SOFTWARE\Policies\Microsoft\Edge").GetValue("UserDataDir")
-                If Not test Is Nothing Then
-                    Return test
+                Dim policyPath As Object = GetLMRegistryKey("SOFTWARE\Policies\Microsoft\Edge").GetValue("UserDataDir")
+                If Not policyPath Is Nothing Then
+                    Return policyPath
                 End If
             End If
         Catch ex As Exception
@@ -543,7 +543,7 @@ Partial Public Class ZenriDex
                     If Not json("profile")("info_cache") Is Nothing Then
                         For Each kvp As JProperty In json("profile")("info_cache")
                             If Not kvp.Value("name") Is Nothing AndAlso Not exclude.Contains(kvp.Value("name").ToString) Then
-                                Dim active_time As Double = 00
+                                Dim active_time As Double = 0
 
                                 If Not kvp.Value("active_time") Is Nothing Then
                                     active_time = kvp.Value("active_time").Value(Of Double)()
@@ -557,18 +557,18 @@ Partial Public Class ZenriDex
 
                     ' take highest priority to "last_used"
                     If Not json("profile")("last_used") Is Nothing Then
-                        Dim test As String = json("profile")("last_used").ToString
-                        If profiles.ContainsKey(test) Then
-                            Return test
+                        Dim lastUsed As String = json("profile")("last_used").ToString
+                        If profiles.ContainsKey(lastUsed) Then
+                            Return lastUsed
                         End If
                     End If
 
                     ' take second priority to "last_active_profiles"
                     If Not json("profile")("last_active_profiles") Is Nothing Then
                         For Each token As JToken In json("profile")("last_active_profiles")
-                            Dim test As String = token.ToString
-                            If profiles.ContainsKey(test) Then
-                                Return test
+                            Dim lastActiveProfile As String = token.ToString
+                            If profiles.ContainsKey(lastActiveProfile) Then
+                                Return lastActiveProfile
                             End If
                         Next
                     End If

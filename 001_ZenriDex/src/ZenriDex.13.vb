@@ -127,15 +127,15 @@ Partial Public Class ZenriDex
     ''' </summary>
     Private Sub CalculateAllowancesTimer_Tick(sender As Object, e As EventArgs) Handles calculateAllowancesTimer.Tick
 
-        Dim currentTimeSeconds As Integer = Now.Minute
+        Dim currentMinute As Integer = Now.Minute
 
-        If currentTimeSeconds = lastMinuteChecked Then
+        If currentMinute = lastMinuteChecked Then
             Return
         End If
 
         'Wait for minute to expire
         If Now.Second >= 3 Then
-            lastMinuteChecked = currentTimeSeconds
+            lastMinuteChecked = currentMinute
             CalculateAllowances()
         End If
 
