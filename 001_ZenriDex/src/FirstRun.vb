@@ -32,13 +32,13 @@ Public Class FirstRun
         Dim desktop As IntPtr = screenGraphics.GetHdc()
         Dim LogicalScreenHeight As Integer = GetDeviceCaps(desktop, DeviceCap.VERTRES)
         Dim PhysicalScreenHeight As Integer = GetDeviceCaps(desktop, DeviceCap.DESKTOPVERTRES)
-        Dim screenScaleFactor As Integer = GetDeviceCaps(desktop, DeviceCap.LOGPIXELSY)
-        Dim screenScale1 As Single = Convert.ToSingle(PhysicalScreenHeight) / Convert.ToSingle(LogicalScreenHeight)
-        Dim screenScale2 As Single = Convert.ToSingle(screenScaleFactor / 96.0F)
+        Dim logicalDpiY As Integer = GetDeviceCaps(desktop, DeviceCap.LOGPIXELSY)
+        Dim heightScale As Single = Convert.ToSingle(PhysicalScreenHeight) / Convert.ToSingle(LogicalScreenHeight)
+        Dim dpiScale As Single = logicalDpiY / 96.0F
         ' A physical/logical height ratio other than 1 means scaled output, e.g. 1080/720 = 1.5.
         ' Otherwise the DPI ratio is used, e.g. 144/96 = 1.5.
-        If screenScale1 <> 1.0 Then Return screenScale1
-        Return screenScale2
+        If heightScale <> 1.0 Then Return heightScale
+        Return dpiScale
     End Function
 
     Private Sub FirstRun_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load

@@ -45,11 +45,11 @@ Public Class SharedClass
         End Try
     End Sub
     Public Sub SendStatsData(ByVal redraw As String)
-        Dim d As String = "{""data1"": {""No Data"":[]},""data2"":{""No Data"":[]}}"
-        Dim utcUnix As Integer = Integer.Parse(statsStartDate) + TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalSeconds
-        Dim utcUnix2 As Integer = Integer.Parse(statsEndDate) + TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalSeconds
-        Dim azStartDate As Integer = utcUnix - (utcUnix Mod 86400)
-        Dim azEndDate As Integer = utcUnix2 - (utcUnix2 Mod 86400) + 86399
+        Dim statsJson As String = "{""data1"": {""No Data"":[]},""data2"":{""No Data"":[]}}"
+        Dim startDateInLocal As Integer = Integer.Parse(statsStartDate) + TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalSeconds
+        Dim endDateInLocal As Integer = Integer.Parse(statsEndDate) + TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalSeconds
+        Dim azStartDate As Integer = startDateInLocal - (startDateInLocal Mod 86400)
+        Dim azEndDate As Integer = endDateInLocal - (endDateInLocal Mod 86400) + 86399
         Dim sitesDic As Dictionary(Of String, Dictionary(Of Integer, Integer)) = New Dictionary(Of String, Dictionary(Of Integer, Integer))
         Dim appsDic As Dictionary(Of String, Dictionary(Of Integer, Integer)) = New Dictionary(Of String, Dictionary(Of Integer, Integer))
         If (StrComp("true", settings("settings").Item("statsEnabled").ToString()) = 0) Then
@@ -134,8 +134,8 @@ Public Class SharedClass
         Next
         appsData1 = appsData1.Trim(CChar(","))
 
-        d = "{""data1"":{" + appsData1 + "},""data2"":{" + sitesData2 + "}}"
-        ZenriDex.WebView1.QueueScriptCall("CT_getStats('" + d + "','" + redraw + "');")
+        statsJson = "{""data1"":{" + appsData1 + "},""data2"":{" + sitesData2 + "}}"
+        ZenriDex.WebView1.QueueScriptCall("CT_getStats('" + statsJson + "','" + redraw + "');")
     End Sub
     Public Sub RefreshBrowser(ByVal browser As String)
 
@@ -220,8 +220,7 @@ Public Class SharedClass
         End If
     End Sub
     Public Sub GetSettings(ByVal settingsInput As String)
-        Dim deserialized = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Newtonsoft.Json.Linq.JObject)(settingsInput)
-        settings = deserialized
+        settings = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Newtonsoft.Json.Linq.JObject)(settingsInput)
         ZenriDex.CalculateCurrentState(False)
         ZenriDex.SendDashboard()
         ZenriDex.WriteSettingsToDatabase()

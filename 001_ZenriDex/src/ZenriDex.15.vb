@@ -58,8 +58,7 @@ Partial Public Class ZenriDex
                 Dim logicalDpiY As Integer = GetDeviceCaps(hdc, DeviceCap.LOGPIXELSY)
                 Dim zoomFactor As Single = CSng(scaledHeight) / CSng(nativeHeight)
                 Dim dpiScalingFactor As Single = CSng(logicalDpiY) / 96.0!
-                Dim scalingFactor As Single = If(zoomFactor <> 1.0!, zoomFactor, dpiScalingFactor)
-                Return scalingFactor
+                Return If(zoomFactor <> 1.0!, zoomFactor, dpiScalingFactor)
             Finally
                 screenGraphics.ReleaseHdc(hdc)
             End Try
@@ -223,8 +222,7 @@ Partial Public Class ZenriDex
                 If Not File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-app.db") Then
                     ' An empty file is created so the retry has something to open. The stream is
                     ' disposed so its handle is released before Open.
-                    Dim stream As FileStream = File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-app.db")
-                    stream.Dispose()
+                    File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-app.db").Dispose()
                 End If
                 dbApp.Open()
             End Try
@@ -232,8 +230,7 @@ Partial Public Class ZenriDex
                 dbBrowser.Open()
             Catch ex As Exception
                 If Not File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-browser.db") Then
-                    Dim stream As FileStream = File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-browser.db")
-                    stream.Dispose()
+                    File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-browser.db").Dispose()
                 End If
                 dbBrowser.Open()
             End Try
@@ -241,8 +238,7 @@ Partial Public Class ZenriDex
                 dbHelper.Open()
             Catch ex As Exception
                 If Not File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-helper.db") Then
-                    Dim stream As FileStream = File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-helper.db")
-                    stream.Dispose()
+                    File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-helper.db").Dispose()
                 End If
                 dbHelper.Open()
             End Try
@@ -250,8 +246,7 @@ Partial Public Class ZenriDex
                 dbService.Open()
             Catch ex As Exception
                 If Not File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-service.db") Then
-                    Dim stream As FileStream = File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-service.db")
-                    stream.Dispose()
+                    File.Create(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZenriDex\data-service.db").Dispose()
                 End If
                 dbService.Open()
             End Try

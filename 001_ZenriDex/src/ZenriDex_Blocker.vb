@@ -112,7 +112,7 @@ Partial Public Class ZenriDex
     ''' Internet Properties or the process ends.
     ''' </summary>
     Private Sub CheckJSEnabled()
-        Dim js As Boolean = False
+        Dim runLMFallback As Boolean = False
 
         Try
             ' A nonzero value here is what the code treats as scripting being disabled. A zero
@@ -134,17 +134,17 @@ Partial Public Class ZenriDex
                     End
                 End If
             Else
-                js = True
+                runLMFallback = True
             End If
         Catch ex As Exception
             ' An error while reading the user-level value counts as passing and moves on to the
             ' machine-level check.
-            js = True
+            runLMFallback = True
         End Try
 
-        ' js stays False when the user had to enable scripting at user level, so in that path the
+        ' runLMFallback stays False when the user had to enable scripting at user level, so in that path the
         ' machine-level check is skipped.
-        If js Then
+        If runLMFallback Then
             Try
                 If CInt(GetLMRegistryKey("Software\Microsoft\Windows\CurrentVersion\Internet Settings\Zones\3").GetValue("1400")) <> 0 Then
                     If MsgBox("ZenriDex Blocker requires Javascript to be enabled in ""Internet Properties"" to display properly. Would you like to do this now?", MsgBoxStyle.YesNo, "ZenriDex Blocker - Javascript Required") = MsgBoxResult.Yes Then
