@@ -306,56 +306,56 @@ Partial Public Class ZenriDex
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                cd()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.A
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bo()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.C
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bq()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.F
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bs()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.V
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bw()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.X
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bu()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.Y
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bz()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.Z
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                cb()
+                                                DisableShortcutsAfterShortDelay()
                                             End Sub)
 
             Case Keys.Control Or Keys.Add
@@ -383,7 +383,7 @@ Partial Public Class ZenriDex
                 web.WebBrowserShortcutsEnabled = True
 
                 Task.Delay(50).ContinueWith(Sub()
-                                                bm()
+                                                DisableShortcutsAfterLongDelay()
                                             End Sub)
 
         End Select

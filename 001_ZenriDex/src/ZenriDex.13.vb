@@ -4,7 +4,7 @@ Imports Windows.UI.Notifications
 Partial Public Class ZenriDex
     Inherits Form
 
-#Region "New stats processing"
+#Region "Theme and notifications"
 
 #Region "View management"
 
@@ -40,7 +40,7 @@ Partial Public Class ZenriDex
 
 #End Region
 
-#Region "Tape processing A: Counting charts"
+#Region "Notifications"
 
     Private Sub ShowNotification(ByVal title As String, ByVal message As String)
         ' Major above 6, or 6 with minor 2 or more, takes the toast path. For example, 6.1

@@ -14,7 +14,7 @@ Partial Public Class ZenriDex
         ' Only a close started by the user can go to tray; any other close reason releases
         ' resources.
         If e.CloseReason = CloseReason.UserClosing Then
-            If settings.ia.CloseToTray = "true" Then
+            If settings.Options.CloseToTray = "true" Then
                 ' Cancelling keeps the form alive so it can be shown again later.
                 e.Cancel = True
                 ignoreFirstStatusMouseMove = True

@@ -69,8 +69,8 @@ Partial Public Class ZenriDex
                         Dim greenStart As String = Chr(27) & "[1;32m"
                         Dim greenEnd As String = Chr(27) & "[0m"
 
-                        If settings.ia.Password <> "" Then
-                            If settings.ia.PasswordStrict = "true" OrElse Tools.Split(settings.ia.PasswordStrict, {","}).Contains("overview") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, {","}).Contains("overview") Then
                                 Console.WriteLine("Error: Permission denied. Status of blocks is password protected." & vbCrLf)
                                 Exit Select
                             End If
@@ -106,8 +106,8 @@ Partial Public Class ZenriDex
 
                     Case "-status"
 
-                        If settings.ia.Password <> "" Then
-                            If settings.ia.PasswordStrict = "true" OrElse Tools.Split(settings.ia.PasswordStrict, {","}).Contains("overview") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, {","}).Contains("overview") Then
                                 Console.WriteLine("Error: Permission denied. Status of blocks is password protected." & vbCrLf)
                                 Exit Select
                             End If
@@ -149,8 +149,8 @@ Partial Public Class ZenriDex
 
                     Case "-add-block"
 
-                        If settings.ia.Password <> "" Then
-                            If settings.ia.PasswordStrict = "true" OrElse Tools.Split(settings.ia.PasswordStrict, {","}).Contains("newwebs") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, {","}).Contains("newwebs") Then
                                 Console.WriteLine("Error: Permission denied. Editing blocks is password protected." & vbCrLf)
                                 Exit Select
                             End If
@@ -205,8 +205,8 @@ Partial Public Class ZenriDex
 
                     Case "-add-device-block"
 
-                        If settings.ia.Password <> "" Then
-                            If settings.ia.PasswordStrict = "true" OrElse Tools.Split(settings.ia.PasswordStrict, {","}).Contains("newwebs") Then
+                        If settings.Options.Password <> "" Then
+                            If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, {","}).Contains("newwebs") Then
                                 Console.WriteLine("Error: Permission denied. Editing blocks is password protected." & vbCrLf)
                                 Exit Select
                             End If
@@ -459,7 +459,7 @@ Partial Public Class ZenriDex
 
                             Else
 
-                                If settings.ia.Password = "" OrElse (settings.ia.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.ia.PasswordStrict, {","}).Contains("newwebs")) Then
+                                If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, {","}).Contains("newwebs")) Then
 
                                     Dim selectedBlock As String = args(2)
 
@@ -614,7 +614,7 @@ Partial Public Class ZenriDex
                         Try
                             If args(2) = "CTMsgHostOrServiceHubHelper" Then
                                 If args(3) = "start" Then
-                                    If settings.ia.BlockCharity <> "true" Then
+                                    If settings.Options.BlockCharity <> "true" Then
 
                                         Dim pauseTime As DateTime = Now.AddMinutes(10)
 
@@ -660,8 +660,8 @@ Partial Public Class ZenriDex
                                     selectedBlock = selectedBlock.Substring(1)
                                 End If
 
-                                If Not ignoreStrict AndAlso settings.ia.Password <> "" Then
-                                    If settings.ia.PasswordStrict = "true" OrElse Tools.Split(settings.ia.PasswordStrict, {","}).Contains("newblocks") Then
+                                If Not ignoreStrict AndAlso settings.Options.Password <> "" Then
+                                    If settings.Options.PasswordStrict = "true" OrElse Tools.Split(settings.Options.PasswordStrict, {","}).Contains("newblocks") Then
                                         Console.WriteLine("Error: Permission denied. Starting blocks is password protected." & vbCrLf)
                                         Exit Select
                                     End If
@@ -1057,7 +1057,7 @@ Partial Public Class ZenriDex
 
                     Case "-add"
 
-                        If settings.ia.Password = "" OrElse (settings.ia.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.ia.PasswordStrict, {","}).Contains("newwebs")) Then
+                        If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, {","}).Contains("newwebs")) Then
 
                             Try
 
