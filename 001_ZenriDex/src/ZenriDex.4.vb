@@ -110,26 +110,26 @@ Partial Public Class ZenriDex
                                     Dim allowanceTemp() As String = Tools.Split(break.Substring(break.IndexOf(",") + 1), ",")
 
                                     Dim allowance As String = allowanceTemp(0)
-                                    Dim allowancePeriod As String = allowanceTemp(1)
+                                    Dim allowanceUnit As String = allowanceTemp(1)
                                     Dim allowanceReset As String = allowanceTemp(2)
                                     Dim weekday As String = allowanceTemp(3)
-                                    Dim time As String = allowanceTemp(4)
-                                    Dim [partial] As String = allowanceTemp(5)
+                                    Dim resetHour As String = allowanceTemp(4)
+                                    Dim resetMinute As String = allowanceTemp(5)
 
-                                    Dim allowanceHours As Integer = 0
+                                    Dim allowanceMinutes As Integer = 0
                                     Dim allowanceCooldown As Integer = 0
 
                                     ' A field that fails to parse leaves its value at 0. A word
                                     ' reset such as "day" therefore gives a cooldown of 0 and
                                     ' falls through to the named branches.
-                                    Integer.TryParse(allowance, allowanceHours)
+                                    Integer.TryParse(allowance, allowanceMinutes)
                                     Integer.TryParse(allowanceReset, allowanceCooldown)
 
                                     ' Unit "h" converts hours to minutes, and any other unit is
                                     ' taken as minutes. For example, "2" with "h" gives 120
                                     ' minutes, which is a 7200-second budget.
-                                    If allowancePeriod = "h" Then
-                                        allowanceHours *= 60
+                                    If allowanceUnit = "h" Then
+                                        allowanceMinutes *= 60
                                     End If
 
 
@@ -150,12 +150,12 @@ Partial Public Class ZenriDex
 
                                         endingDate = Now
                                     ElseIf allowanceReset = "day" Then
-                                        Dim partialHours As Integer = 0
-                                        Dim partialMinutes As Integer = 0
-                                        Integer.TryParse(time, partialHours)
-                                        Integer.TryParse([partial], partialMinutes)
+                                        Dim resetHourValue As Integer = 0
+                                        Dim resetMinuteValue As Integer = 0
+                                        Integer.TryParse(resetHour, resetHourValue)
+                                        Integer.TryParse(resetMinute, resetMinuteValue)
 
-                                        startingDate = New Date(Now.Year, Now.Month, Now.Day, partialHours, partialMinutes, 0)
+                                        startingDate = New Date(Now.Year, Now.Month, Now.Day, resetHourValue, resetMinuteValue, 0)
                                         If startingDate > Now Then
                                             startingDate = startingDate.AddDays(-1)
                                         End If
@@ -165,28 +165,28 @@ Partial Public Class ZenriDex
 
                                         endingDate = Now
                                     ElseIf allowanceReset = "week" Then
-                                        Dim partialDayOffset As Integer = 0
-                                        Dim partialHour As Integer = 0
-                                        Dim partialMinute As Integer = 0
-                                        Integer.TryParse(weekday, partialDayOffset)
-                                        Integer.TryParse(time, partialHour)
-                                        Integer.TryParse([partial], partialMinute)
+                                        Dim resetWeekdayValue As Integer = 0
+                                        Dim resetHourValue As Integer = 0
+                                        Dim resetMinuteValue As Integer = 0
+                                        Integer.TryParse(weekday, resetWeekdayValue)
+                                        Integer.TryParse(resetHour, resetHourValue)
+                                        Integer.TryParse(resetMinute, resetMinuteValue)
 
 
                                         ' Counts days back to the configured weekday. The added 7
                                         ' keeps the operand of Mod non-negative. For example,
                                         ' weekday 1 checked on a Wednesday (3) gives (7+3-1) Mod 7
                                         ' = 2, which lands on Monday.
-                                        Dim weekdayOffset As Integer = (7 + (CInt(Now.DayOfWeek) - partialDayOffset)) Mod 7
+                                        Dim weekdayOffset As Integer = (7 + (CInt(Now.DayOfWeek) - resetWeekdayValue)) Mod 7
                                         ' On the reset weekday itself, but before the reset time,
                                         ' the window goes back a full week instead of zero days.
-                                        If weekdayOffset = 0 AndAlso New Date(Now.Year, Now.Month, Now.Day, partialHour, partialMinute, 0) > Now Then
+                                        If weekdayOffset = 0 AndAlso New Date(Now.Year, Now.Month, Now.Day, resetHourValue, resetMinuteValue, 0) > Now Then
                                             weekdayOffset = 7
                                         End If
 
                                         ' Date drops the current time of day before the reset hour
                                         ' and minute are added.
-                                        startingDate = Now.AddDays(-weekdayOffset).Date.AddHours(partialHour).AddMinutes(partialMinute)
+                                        startingDate = Now.AddDays(-weekdayOffset).Date.AddHours(resetHourValue).AddMinutes(resetMinuteValue)
                                         If startingDate < blockBaseStartTime Then
                                             startingDate = blockBaseStartTime
                                         End If
@@ -211,7 +211,7 @@ Partial Public Class ZenriDex
                                     ' The budget in seconds, minus seconds recorded for this block
                                     ' in the window, floored at 0. For example, a 120-minute
                                     ' budget with 5000 s spent leaves 2200.
-                                    Dim remainingSeconds As Integer = allowanceHours * 60 - GetSecondsSpentOn(entry.Key, entry.Value.Users, startingDate, endingDate)
+                                    Dim remainingSeconds As Integer = allowanceMinutes * 60 - GetSecondsSpentOn(entry.Key, entry.Value.Users, startingDate, endingDate)
                                     If remainingSeconds < 0 Then
                                         remainingSeconds = 0
                                     End If
@@ -230,8 +230,8 @@ Partial Public Class ZenriDex
                                     Dim timeReward As String = rewardTemp(1)
                                     Dim resetDuration As String = rewardTemp(2)
                                     Dim weekday As String = rewardTemp(3)
-                                    Dim time As String = rewardTemp(4)
-                                    Dim [partial] As String = rewardTemp(5)
+                                    Dim resetHour As String = rewardTemp(4)
+                                    Dim resetMinute As String = rewardTemp(5)
 
                                     Dim timeNeededValue As Integer = 0
                                     Dim timeRewardValue As Integer = 0
@@ -240,12 +240,12 @@ Partial Public Class ZenriDex
                                     Integer.TryParse(timeReward, timeRewardValue)
 
                                     If resetDuration = "day" Then
-                                        Dim partialHours As Integer = 0
-                                        Dim partialMinutes As Integer = 0
-                                        Integer.TryParse(time, partialHours)
-                                        Integer.TryParse([partial], partialMinutes)
+                                        Dim resetHourValue As Integer = 0
+                                        Dim resetMinuteValue As Integer = 0
+                                        Integer.TryParse(resetHour, resetHourValue)
+                                        Integer.TryParse(resetMinute, resetMinuteValue)
 
-                                        startingDate = New Date(Now.Year, Now.Month, Now.Day, partialHours, partialMinutes, 0)
+                                        startingDate = New Date(Now.Year, Now.Month, Now.Day, resetHourValue, resetMinuteValue, 0)
                                         If startingDate > Now Then
                                             startingDate = startingDate.AddDays(-1)
                                         End If
@@ -255,18 +255,18 @@ Partial Public Class ZenriDex
 
                                         endingDate = Now
                                     ElseIf resetDuration = "week" Then
-                                        Dim partialDayOffset As Integer = 0
-                                        Dim partialHour As Integer = 0
-                                        Dim partialMinute As Integer = 0
-                                        Integer.TryParse(weekday, partialDayOffset)
-                                        Integer.TryParse(time, partialHour)
-                                        Integer.TryParse([partial], partialMinute)
-                                        Dim weekdayOffset As Integer = (7 + (CInt(Now.DayOfWeek) - partialDayOffset)) Mod 7
-                                        If weekdayOffset = 0 AndAlso New Date(Now.Year, Now.Month, Now.Day, partialHour, partialMinute, 0) > Now Then
+                                        Dim resetWeekdayValue As Integer = 0
+                                        Dim resetHourValue As Integer = 0
+                                        Dim resetMinuteValue As Integer = 0
+                                        Integer.TryParse(weekday, resetWeekdayValue)
+                                        Integer.TryParse(resetHour, resetHourValue)
+                                        Integer.TryParse(resetMinute, resetMinuteValue)
+                                        Dim weekdayOffset As Integer = (7 + (CInt(Now.DayOfWeek) - resetWeekdayValue)) Mod 7
+                                        If weekdayOffset = 0 AndAlso New Date(Now.Year, Now.Month, Now.Day, resetHourValue, resetMinuteValue, 0) > Now Then
                                             weekdayOffset = 7
                                         End If
 
-                                        startingDate = Now.AddDays(-weekdayOffset).Date.AddHours(partialHour).AddMinutes(partialMinute)
+                                        startingDate = Now.AddDays(-weekdayOffset).Date.AddHours(resetHourValue).AddMinutes(resetMinuteValue)
                                         If startingDate < blockBaseStartTime Then
                                             startingDate = blockBaseStartTime
                                         End If
@@ -310,7 +310,7 @@ Partial Public Class ZenriDex
                                     ' minus time spent earns the reward minutes, in seconds. For
                                     ' example, needed 30, reward 10, timeUsed 4000 and timeSpent
                                     ' 400 give floor(3600/1800) = 2, so 1200 s.
-                                    Dim totalRewardTime As Integer = Convert.ToInt32(Math.Floor(CDbl(Math.Max(0, timeUsed - timeSpent) / (timeNeededValue * 60))) * timeRewardValue * 60)
+                                    Dim totalRewardTime As Integer = Convert.ToInt32(Math.Floor(Math.Max(0, timeUsed - timeSpent) / (timeNeededValue * 60)) * timeRewardValue * 60)
                                     Dim rewardTime As Integer = 0
 
                                     ' A positive remainder is rounded up to a whole minute.
@@ -328,7 +328,7 @@ Partial Public Class ZenriDex
                                         ' needed 30, timeSpent 700 and timeUsed 1500 give penalty
                                         ' (1+1)*1800 = 3600. That yields -(3600-800) = -2800,
                                         ' which rounds down to -2820.
-                                        Dim penalty As Double = (Math.Floor(CDbl(timeSpent / (timeRewardValue * 60))) + 1) * (timeNeededValue * 60)
+                                        Dim penalty As Double = (Math.Floor(timeSpent / (timeRewardValue * 60)) + 1) * (timeNeededValue * 60)
                                         rewardTime = CInt(-(penalty - Math.Max(0, timeUsed - timeSpent)))
                                         rewardTime = Convert.ToInt32(Math.Floor(rewardTime / 60) * 60)
 
@@ -349,18 +349,18 @@ Partial Public Class ZenriDex
 
                                     Dim totalSessions As String = sessionsTemp(0)
                                     Dim cooldownDuration As String = sessionsTemp(1)
-                                    Dim resetDuration As String = sessionsTemp(2)
+                                    Dim maxSessionMinutes As String = sessionsTemp(2)
                                     Dim weekday As String = sessionsTemp(3)
-                                    Dim time As String = sessionsTemp(4)
-                                    Dim [partial] As String = sessionsTemp(5)
+                                    Dim resetHour As String = sessionsTemp(4)
+                                    Dim resetMinute As String = sessionsTemp(5)
 
                                     Dim totalSessionsValue As Integer = 0
                                     Dim cooldownValue As Integer = 0
-                                    Dim cooldownUnitValue As Integer = 0
+                                    Dim maxSessionMinutesValue As Integer = 0
 
                                     Integer.TryParse(totalSessions, totalSessionsValue)
                                     Integer.TryParse(cooldownDuration, cooldownValue)
-                                    Integer.TryParse(resetDuration, cooldownUnitValue)
+                                    Integer.TryParse(maxSessionMinutes, maxSessionMinutesValue)
 
                                     ' This uses the same rolling-window clamp as the allowance
                                     ' cooldown. A word in field 1 parses to 0, which selects the
@@ -376,12 +376,12 @@ Partial Public Class ZenriDex
                                         End If
                                         endingDate = Now
                                     ElseIf cooldownDuration = "day" Then
-                                        Dim partialHours As Integer = 0
-                                        Dim partialMinutes As Integer = 0
-                                        Integer.TryParse(time, partialHours)
-                                        Integer.TryParse([partial], partialMinutes)
+                                        Dim resetHourValue As Integer = 0
+                                        Dim resetMinuteValue As Integer = 0
+                                        Integer.TryParse(resetHour, resetHourValue)
+                                        Integer.TryParse(resetMinute, resetMinuteValue)
 
-                                        startingDate = New Date(Now.Year, Now.Month, Now.Day, partialHours, partialMinutes, 0)
+                                        startingDate = New Date(Now.Year, Now.Month, Now.Day, resetHourValue, resetMinuteValue, 0)
                                         If startingDate > Now Then
                                             startingDate = startingDate.AddDays(-1)
                                         End If
@@ -392,18 +392,18 @@ Partial Public Class ZenriDex
 
                                         endingDate = Now
                                     ElseIf cooldownDuration = "week" Then
-                                        Dim partialDayOffset As Integer = 0
-                                        Dim partialHour As Integer = 0
-                                        Dim partialMinute As Integer = 0
-                                        Integer.TryParse(weekday, partialDayOffset)
-                                        Integer.TryParse(time, partialHour)
-                                        Integer.TryParse([partial], partialMinute)
-                                        Dim weekdayOffset As Integer = (7 + (CInt(Now.DayOfWeek) - partialDayOffset)) Mod 7
-                                        If weekdayOffset = 0 AndAlso New Date(Now.Year, Now.Month, Now.Day, partialHour, partialMinute, 0) > Now Then
+                                        Dim resetWeekdayValue As Integer = 0
+                                        Dim resetHourValue As Integer = 0
+                                        Dim resetMinuteValue As Integer = 0
+                                        Integer.TryParse(weekday, resetWeekdayValue)
+                                        Integer.TryParse(resetHour, resetHourValue)
+                                        Integer.TryParse(resetMinute, resetMinuteValue)
+                                        Dim weekdayOffset As Integer = (7 + (CInt(Now.DayOfWeek) - resetWeekdayValue)) Mod 7
+                                        If weekdayOffset = 0 AndAlso New Date(Now.Year, Now.Month, Now.Day, resetHourValue, resetMinuteValue, 0) > Now Then
                                             weekdayOffset = 7
                                         End If
 
-                                        startingDate = Now.AddDays(-weekdayOffset).Date.AddHours(partialHour).AddMinutes(partialMinute)
+                                        startingDate = Now.AddDays(-weekdayOffset).Date.AddHours(resetHourValue).AddMinutes(resetMinuteValue)
                                         If startingDate < blockBaseStartTime Then
                                             startingDate = blockBaseStartTime
                                         End If
@@ -425,7 +425,7 @@ Partial Public Class ZenriDex
                                     ' subtracted from the total, floored at 0. For example, 3
                                     ' allowed with 1 counted stores "1" only if two were counted,
                                     ' and "2" here.
-                                    Dim remainingSessions = totalSessionsValue - GetSessionsFor(entry.Key, startingDate, endingDate, cooldownUnitValue)
+                                    Dim remainingSessions = totalSessionsValue - GetSessionsFor(entry.Key, startingDate, endingDate, maxSessionMinutesValue)
                                     If remainingSessions < 0 Then
                                         remainingSessions = 0
                                     End If

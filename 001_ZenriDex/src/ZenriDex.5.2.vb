@@ -85,7 +85,7 @@ Partial Public Class ZenriDex
                                     Dim allowanceDuration As String = breakParts(0)
                                     Dim allowanceDurationUnit As String = breakParts(1) '(m)inutes or (h)ours; convert the latter to minutes
                                     Dim periodOfTime As String = breakParts(2)
-                                    Dim customPeriodUnit As String = breakParts(3)
+                                    Dim dayOfWeek As String = breakParts(3)
                                     Dim customPeriodStartHour As String = breakParts(4)
                                     Dim customPeriodStartMinute As String = breakParts(5)
 
@@ -134,7 +134,7 @@ Partial Public Class ZenriDex
                                             Dim customPeriodDayOfTheWeek As Integer = 0
                                             Dim customPeriodHour As Integer = 0
                                             Dim customPeriodMinute As Integer = 0
-                                            Integer.TryParse(customPeriodUnit, customPeriodDayOfTheWeek)
+                                            Integer.TryParse(dayOfWeek, customPeriodDayOfTheWeek)
                                             Integer.TryParse(customPeriodStartHour, customPeriodHour)
                                             Integer.TryParse(customPeriodStartMinute, customPeriodMinute)
 

@@ -50,7 +50,7 @@ Partial Public Class ZenriDex
             Else
                 ' Collects the exception entries whose seconds are later subtracted from
                 ' blocked-site time.
-                Dim winApps As New List(Of String)
+                Dim exceptionDomains As New List(Of String)
 #Disable Warning IDE0028 ' Simplify collection initialization
                 ' Keys are values from the date column and values are seconds for that date. Main
                 ' buckets are capped at 60 as time is added; strict buckets are only clamped when
@@ -67,9 +67,9 @@ Partial Public Class ZenriDex
                 For Each webDomainToMatch As String In webDomains
                     For Each exceptionDomainToMatch As String In settings.Blocks(blockId).Exceptions.Distinct()
                         If exceptionDomainToMatch.Contains("*") Then
-                            winApps.Add(exceptionDomainToMatch)
+                            exceptionDomains.Add(exceptionDomainToMatch)
                         ElseIf Regex.IsMatch(exceptionDomainToMatch, "^(.*\.)?" + EscapeRegex(webDomainToMatch) + "(\/.*)?$") Or Regex.IsMatch(webDomainToMatch, "^(.*\.)?" + EscapeRegex(exceptionDomainToMatch) + "(\/.*)?$") Then
-                            winApps.Add(exceptionDomainToMatch)
+                            exceptionDomains.Add(exceptionDomainToMatch)
                         End If
                     Next
                 Next
@@ -105,7 +105,7 @@ Partial Public Class ZenriDex
                 ' Second pass: runs the same six-way match for each distinct collected exception
                 ' (one can be collected once per blocked domain) and subtracts its seconds once. It
                 ' must come after the first pass, since it only reduces buckets that already exist.
-                For Each exceptionDomainToMatch As String In winApps.Distinct()
+                For Each exceptionDomainToMatch As String In exceptionDomains.Distinct()
                     Dim formattedDomainToMatch As String = exceptionDomainToMatch.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim commandGetSecondsByDate As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " + startTimeEpoch + " AND date < " + endTimeEpoch + ")" + userSqlStr + " AND (domain LIKE '" + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "?%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "?%' ESCAPE '\') GROUP BY date", dbBrowser)
                     Dim readerGetSecondsByDate As SQLiteDataReader = commandGetSecondsByDate.ExecuteReader()
@@ -174,8 +174,8 @@ Partial Public Class ZenriDex
                 Next
 
                 'BOOKMARK: strict
-                If settings.ia.StatsStrict = "true" Then
-                    ' Runs only when ia.StatsStrict is the string "true". It repeats all three
+                If settings.Options.StatsStrict = "true" Then
+                    ' Runs only when Options.StatsStrict is the string "true". It repeats all three
                     ' passes against statsStrict, statsAppStrict and statsTitleStrict, collecting
                     ' into a separate dictionary.
                     For Each blockedDomainToMatch As String In settings.Blocks(blockId).Web.Distinct()
@@ -195,7 +195,7 @@ Partial Public Class ZenriDex
                         readerGetSecondsByDate.Close()
                     Next
 
-                    For Each exceptionDomainToMatch As String In winApps.Distinct()
+                    For Each exceptionDomainToMatch As String In exceptionDomains.Distinct()
                         Dim formattedDomainToMatch As String = exceptionDomainToMatch.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                         Dim commandGetSecondsByDate As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " + startTimeEpoch + " AND date < " + endTimeEpoch + ")" + userSqlStr + " AND (domain LIKE '" + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "?%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "?%' ESCAPE '\') GROUP BY date", dbBrowser)
                         Dim readerGetSecondsByDate As SQLiteDataReader = commandGetSecondsByDate.ExecuteReader()
@@ -285,7 +285,7 @@ Partial Public Class ZenriDex
 
         Try
             Dim getSecondsByDate As New Dictionary(Of Double, Double)()
-            Dim winApps As New List(Of String)
+            Dim exceptionDomains As New List(Of String)
 
             Dim startTimeEpoch As String = startTime.Subtract(New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
             Dim endTimeEpoch As String = endTime.Subtract(New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
@@ -327,9 +327,9 @@ Partial Public Class ZenriDex
                 For Each webDomainToMatch As String In webDomains
                     For Each exceptionDomainToMatch As String In settings.Blocks(blockId).Exceptions.Distinct()
                         If exceptionDomainToMatch.Contains("*") Then
-                            winApps.Add(exceptionDomainToMatch)
+                            exceptionDomains.Add(exceptionDomainToMatch)
                         ElseIf Regex.IsMatch(exceptionDomainToMatch, "^(.*\.)?" + EscapeRegex(webDomainToMatch) + "(\/.*)?$") OrElse Regex.IsMatch(webDomainToMatch, "^(.*\.)?" + EscapeRegex(exceptionDomainToMatch) + "(\/.*)?$") Then
-                            winApps.Add(exceptionDomainToMatch)
+                            exceptionDomains.Add(exceptionDomainToMatch)
                         End If
                     Next
                 Next
@@ -354,7 +354,7 @@ Partial Public Class ZenriDex
 
                 ' An exception can bring a date down to 0, and the walk below treats that date as
                 ' a break in the session.
-                For Each exceptionDomainToMatch As String In winApps.Distinct()
+                For Each exceptionDomainToMatch As String In exceptionDomains.Distinct()
                     Dim formattedDomainToMatch As String = exceptionDomainToMatch.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim commandGetSecondsByDate As SQLiteCommand = New SQLiteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " + startTimeEpoch + " AND date < " + endTimeEpoch + ")" + userSqlStr + " AND (domain LIKE '" + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "/%' ESCAPE '\' OR domain LIKE '" + formattedDomainToMatch + "?%' ESCAPE '\' OR domain LIKE '%." + formattedDomainToMatch + "?%' ESCAPE '\') GROUP BY date", dbBrowser)
                     Dim readerGetSecondsByDate As SQLiteDataReader = commandGetSecondsByDate.ExecuteReader()
@@ -409,10 +409,10 @@ Partial Public Class ZenriDex
             Dim timeFromSession As Integer = 0
 
             ' Sorting by date is needed because the walk compares each date with the one after it.
-            Dim keys As List(Of KeyValuePair(Of Double, Double)) = getSecondsByDate.OrderBy(Function(x) x.Key).ToList()
+            Dim sortedEntries As List(Of KeyValuePair(Of Double, Double)) = getSecondsByDate.OrderBy(Function(x) x.Key).ToList()
 
-            For i As Integer = 0 To keys.Count() - 1
-                Dim key As Double = keys(i).Key
+            For i As Integer = 0 To sortedEntries.Count() - 1
+                Dim key As Double = sortedEntries(i).Key
                 ' Example with maximum 0, dates 0, 60, 120 and 300 all positive, and the last date
                 ' long past. Date 0 opens session 1, and gaps of 60 keep it open through 120. The
                 ' gap of 180 closes it. Date 300 opens session 2, which closes because now is more
@@ -438,8 +438,8 @@ Partial Public Class ZenriDex
 
                 ' Dates at most 60 apart continue a session. For the last date, the session stays
                 ' open only if that date is within 90 seconds of now.
-                If i < keys.Count() - 1 Then
-                    If keys(i + 1).Key - key > 60 Then openSession = False
+                If i < sortedEntries.Count() - 1 Then
+                    If sortedEntries(i + 1).Key - key > 60 Then openSession = False
                 Else
                     If timeNowEpoch - key > 90 Then openSession = False
                 End If

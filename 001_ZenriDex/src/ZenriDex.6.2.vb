@@ -22,11 +22,11 @@ Partial Public Class ZenriDex
 
             ' Doubling single quotes keeps the name inside its SQL string literal, e.g. a'b
             ' becomes a''b.
-            Dim name = Environment.UserName.Replace("'", "''")
+            Dim userName = Environment.UserName.Replace("'", "''")
             Dim userString = ""
             ' Any value other than "all" limits the stats to the current Windows user.
             If users <> "all" Then
-                userString = " AND user = '" & name & "'"
+                userString = " AND user = '" & userName & "'"
             End If
 
             ' This block id counts all recorded app time in the range and ignores the block's web,
@@ -65,15 +65,15 @@ Partial Public Class ZenriDex
                     ' Each date row is one minute bucket, so the total is capped at 60 when
                     ' several blocked domains share a minute.
                     While stats.Read()
-                        Dim date1 = Convert.ToDouble(stats("date"))
-                        If webVisits.ContainsKey(date1) Then
-                            webVisits(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                        Dim dateKey = Convert.ToDouble(stats("date"))
+                        If webVisits.ContainsKey(dateKey) Then
+                            webVisits(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                         Else
-                            webVisits(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                            webVisits(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                         End If
 
-                        If webVisits(date1) > 60 Then
-                            webVisits(date1) = 60
+                        If webVisits(dateKey) > 60 Then
+                            webVisits(dateKey) = 60
                         End If
                     End While
                     stats.Close()
@@ -86,11 +86,11 @@ Partial Public Class ZenriDex
                     Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim exceptedStats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                     While exceptedStats.Read()
-                        Dim date1 = Convert.ToDouble(exceptedStats("date"))
-                        If webVisits.ContainsKey(date1) Then
-                            webVisits(date1) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
-                            If webVisits(date1) < 0 Then
-                                webVisits(date1) = 0
+                        Dim dateKey = Convert.ToDouble(exceptedStats("date"))
+                        If webVisits.ContainsKey(dateKey) Then
+                            webVisits(dateKey) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
+                            If webVisits(dateKey) < 0 Then
+                                webVisits(dateKey) = 0
                             End If
                         End If
                     End While
@@ -126,15 +126,15 @@ Partial Public Class ZenriDex
                     If sql IsNot Nothing Then
                         Dim stats As SqliteDataReader = New SqliteCommand(sql, dbHelper).ExecuteReader()
                         While stats.Read()
-                            Dim date1 = Convert.ToDouble(stats("date"))
-                            If webVisits.ContainsKey(date1) Then
-                                webVisits(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                            Dim dateKey = Convert.ToDouble(stats("date"))
+                            If webVisits.ContainsKey(dateKey) Then
+                                webVisits(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                             Else
-                                webVisits(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                                webVisits(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                             End If
 
-                            If webVisits(date1) > 60 Then
-                                webVisits(date1) = 60
+                            If webVisits(dateKey) > 60 Then
+                                webVisits(dateKey) = 60
                             End If
                         End While
                         stats.Close()
@@ -149,11 +149,11 @@ Partial Public Class ZenriDex
                         Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                         Dim stats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                         While stats.Read()
-                            Dim date1 = Convert.ToDouble(stats("date"))
-                            If webVisitsStrict.ContainsKey(date1) Then
-                                webVisitsStrict(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                            Dim dateKey = Convert.ToDouble(stats("date"))
+                            If webVisitsStrict.ContainsKey(dateKey) Then
+                                webVisitsStrict(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                             Else
-                                webVisitsStrict(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                                webVisitsStrict(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                             End If
                         End While
                         stats.Close()
@@ -163,9 +163,9 @@ Partial Public Class ZenriDex
                         Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                         Dim exceptedStats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM statsStrict WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                         While exceptedStats.Read()
-                            Dim date1 = Convert.ToDouble(exceptedStats("date"))
-                            If webVisitsStrict.ContainsKey(date1) Then
-                                webVisitsStrict(date1) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
+                            Dim dateKey = Convert.ToDouble(exceptedStats("date"))
+                            If webVisitsStrict.ContainsKey(dateKey) Then
+                                webVisitsStrict(dateKey) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
                             End If
                         End While
                         exceptedStats.Close()
@@ -194,11 +194,11 @@ Partial Public Class ZenriDex
                         If sql IsNot Nothing Then
                             Dim stats As SqliteDataReader = New SqliteCommand(sql, dbHelper).ExecuteReader()
                             While stats.Read()
-                                Dim date1 = Convert.ToDouble(stats("date"))
-                                If webVisitsStrict.ContainsKey(date1) Then
-                                    webVisitsStrict(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                                Dim dateKey = Convert.ToDouble(stats("date"))
+                                If webVisitsStrict.ContainsKey(dateKey) Then
+                                    webVisitsStrict(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                                 Else
-                                    webVisitsStrict(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                                    webVisitsStrict(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                                 End If
                             End While
                             stats.Close()
@@ -245,24 +245,24 @@ Partial Public Class ZenriDex
             ' stored minute keys.
             Dim nowUnix As Double = Convert.ToDouble((Now() - New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0"))
 
-            Dim name = Environment.UserName.Replace("'", "''")
+            Dim userName = Environment.UserName.Replace("'", "''")
             Dim userString = ""
             If settings.Blocks(blockId).Users <> "all" Then
-                userString = " AND user = '" & name & "'"
+                userString = " AND user = '" & userName & "'"
             End If
 
             If blockId = "Frozen Turkey" OrElse blockId.StartsWith("Frozen Turkey,") Then
                 Dim stats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM statsApp WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " GROUP BY date", dbHelper).ExecuteReader()
                 While stats.Read()
-                    Dim date1 = Convert.ToDouble(stats("date"))
-                    If secondsSpent.ContainsKey(date1) Then
-                        secondsSpent(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                    Dim dateKey = Convert.ToDouble(stats("date"))
+                    If secondsSpent.ContainsKey(dateKey) Then
+                        secondsSpent(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                     Else
-                        secondsSpent(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                        secondsSpent(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                     End If
 
-                    If secondsSpent(date1) > 60 Then
-                        secondsSpent(date1) = 60
+                    If secondsSpent(dateKey) > 60 Then
+                        secondsSpent(dateKey) = 60
                     End If
                 End While
                 stats.Close()
@@ -281,15 +281,15 @@ Partial Public Class ZenriDex
                     Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim stats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                     While stats.Read()
-                        Dim date1 = Convert.ToDouble(stats("date"))
-                        If secondsSpent.ContainsKey(date1) Then
-                            secondsSpent(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                        Dim dateKey = Convert.ToDouble(stats("date"))
+                        If secondsSpent.ContainsKey(dateKey) Then
+                            secondsSpent(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                         Else
-                            secondsSpent(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                            secondsSpent(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                         End If
 
-                        If secondsSpent(date1) > 60 Then
-                            secondsSpent(date1) = 60
+                        If secondsSpent(dateKey) > 60 Then
+                            secondsSpent(dateKey) = 60
                         End If
                     End While
                     stats.Close()
@@ -299,11 +299,11 @@ Partial Public Class ZenriDex
                     Dim domain = item.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
                     Dim exceptedStats As SqliteDataReader = New SqliteCommand("SELECT date, SUM(seconds) FROM stats WHERE (date >= " & startUnix & " AND date < " & endUnix & ")" & userString & " AND (domain LIKE '" & domain & "' ESCAPE '\' OR domain LIKE '%." & domain & "' ESCAPE '\' OR domain LIKE '" & domain & "/%' ESCAPE '\' OR domain LIKE '%." & domain & "/%' ESCAPE '\' OR domain LIKE '" & domain & "?%' ESCAPE '\' OR domain LIKE '%." & domain & "?%' ESCAPE '\') GROUP BY date", dbBrowser).ExecuteReader()
                     While exceptedStats.Read()
-                        Dim date1 = Convert.ToDouble(exceptedStats("date"))
-                        If secondsSpent.ContainsKey(date1) Then
-                            secondsSpent(date1) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
-                            If secondsSpent(date1) < 0 Then
-                                secondsSpent(date1) = 0
+                        Dim dateKey = Convert.ToDouble(exceptedStats("date"))
+                        If secondsSpent.ContainsKey(dateKey) Then
+                            secondsSpent(dateKey) -= Convert.ToDouble(exceptedStats("SUM(seconds)"))
+                            If secondsSpent(dateKey) < 0 Then
+                                secondsSpent(dateKey) = 0
                             End If
                         End If
                     End While
@@ -331,15 +331,15 @@ Partial Public Class ZenriDex
                     If sql IsNot Nothing Then
                         Dim stats As SqliteDataReader = New SqliteCommand(sql, dbHelper).ExecuteReader()
                         While stats.Read()
-                            Dim date1 = Convert.ToDouble(stats("date"))
-                            If secondsSpent.ContainsKey(date1) Then
-                                secondsSpent(date1) += Convert.ToDouble(stats("SUM(seconds)"))
+                            Dim dateKey = Convert.ToDouble(stats("date"))
+                            If secondsSpent.ContainsKey(dateKey) Then
+                                secondsSpent(dateKey) += Convert.ToDouble(stats("SUM(seconds)"))
                             Else
-                                secondsSpent(date1) = Convert.ToDouble(stats("SUM(seconds)"))
+                                secondsSpent(dateKey) = Convert.ToDouble(stats("SUM(seconds)"))
                             End If
 
-                            If secondsSpent(date1) > 60 Then
-                                secondsSpent(date1) = 60
+                            If secondsSpent(dateKey) > 60 Then
+                                secondsSpent(dateKey) = 60
                             End If
                         End While
                         stats.Close()
