@@ -182,15 +182,15 @@ Partial Public Class ZenriDex
         ' Expects at least 11 comma-separated fields; fewer throws, and the caller's Try logs it.
         ' Fields 0-3 and any past 10 are kept. For example, "delay,5,x,y,a,1,2,3,4,5,6" becomes
         ' "delay,5,x,y,none,0,0,0,0,0,0".
-        Dim retval = Tools.Split(input, ",")
-        retval(4) = "none"
-        retval(5) = "0"
-        retval(6) = "0"
-        retval(7) = "0"
-        retval(8) = "0"
-        retval(9) = "0"
-        retval(10) = "0"
-        Return String.Join(",", retval)
+        Dim pieces = Tools.Split(input, ",")
+        pieces(4) = "none"
+        pieces(5) = "0"
+        pieces(6) = "0"
+        pieces(7) = "0"
+        pieces(8) = "0"
+        pieces(9) = "0"
+        pieces(10) = "0"
+        Return String.Join(",", pieces)
     End Function
 
     ''' <summary>

@@ -97,14 +97,14 @@ Partial Public Class ZenriDex
             Dim selected As ToolStripMenuItem = CType(sender, ToolStripMenuItem)
             ' A top-level item has no OwnerItem, so reading its Name throws here, and the Catch
             ' below logs the error.
-            Dim parent As String = selected.OwnerItem.Name
+            Dim parentId As String = selected.OwnerItem.Name
 
-            If parent = "Frozen Turkey" OrElse parent.StartsWith("Frozen Turkey,") Then
+            If parentId = "Frozen Turkey" OrElse parentId.StartsWith("Frozen Turkey,") Then
                 If MsgBox("Are you sure you want to " & selected.Text & "?", vbYesNo, "Device Block Confirmation") = MsgBoxResult.Yes Then
-                    QuickStartFrozen("menu", parent, selected.Name, Nothing)
+                    QuickStartFrozen("menu", parentId, selected.Name, Nothing)
                 End If
             Else
-                QuickStart("menu", parent, selected.Name, Nothing)
+                QuickStart("menu", parentId, selected.Name, Nothing)
             End If
         Catch ex As Exception
             WriteError(ex)
@@ -147,7 +147,7 @@ Partial Public Class ZenriDex
                 ' lockDuration "90", currentTime is 14:37:00 and lockEnding is 16:07:00.
                 Dim currentTime As New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 Dim lockEnding As DateTime = currentTime.AddMinutes(numMinutes)
-                Dim unlockTime As String = ""
+                Dim actionPhrase As String = ""
 
                 settings.Blocks(blockId).Enabled = "true"
 
@@ -184,7 +184,7 @@ Partial Public Class ZenriDex
                     If settings.Blocks(blockId).Lock.StartsWith("delay,") Then
                         settings.Blocks(blockId).Lock = settings.Blocks(blockId).Lock.Replace("unlocked", "none")
                     End If
-                    unlockTime = """" & blockId & """ is now being blocked as-is."
+                    actionPhrase = """" & blockId & """ is now being blocked as-is."
                 ElseIf numMinutes = 0 Then
                     ' A scheduled block becomes continuous so that it blocks right away. Its break
                     ' is dropped, and a "schedule" autostart is cleared because the block is no
@@ -198,7 +198,7 @@ Partial Public Class ZenriDex
                     End If
                     ' Zero minutes means the block runs with no lock at all.
                     settings.Blocks(blockId).Lock = "none"
-                    unlockTime = """" & blockId & """ is now being blocked."
+                    actionPhrase = """" & blockId & """ is now being blocked."
                 Else
                     If settings.Blocks(blockId).Type = "scheduled" Then
                         settings.Blocks(blockId).Break = "none"
@@ -210,7 +210,7 @@ Partial Public Class ZenriDex
                     ' The lock holds the end time as year,month,day,hour,minute, unpadded, so the
                     ' example above gives an hour of 16 and a minute of 7.
                     settings.Blocks(blockId).Lock = lockEnding.Year.ToString(CultureInfo.InvariantCulture) + "," + lockEnding.Month.ToString(CultureInfo.InvariantCulture) + "," + lockEnding.Day.ToString(CultureInfo.InvariantCulture) + "," + lockEnding.Hour.ToString(CultureInfo.InvariantCulture) + "," + lockEnding.Minute.ToString(CultureInfo.InvariantCulture)
-                    unlockTime = """" & blockId & """ is now being blocked for " & lockDuration & " minutes."
+                    actionPhrase = """" & blockId & """ is now being blocked for " & lockDuration & " minutes."
                 End If
 
                 ' The settings are written to the database before the service is told to reload,
@@ -221,7 +221,7 @@ Partial Public Class ZenriDex
                 ' shows a notification; the command paths update silently.
                 If sender = "menu" Then
                     web.Document.InvokeScript("ForceSettingsUpdate", New Object() {SendSettings()})
-                    ShowNotification("Your block started!", unlockTime)
+                    ShowNotification("Your block started!", actionPhrase)
                 End If
             ElseIf sender = "command-password" Then
                 Dim currentTime As New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)

@@ -18,11 +18,11 @@ Partial Public Class ZenriDex
         ' exception, including a non-numeric duration, goes to WriteError and nothing is saved.
         Try
             If sender = "command" OrElse sender = "menu" Then
-                Dim remainingMinutes As Integer = Integer.Parse(lockDuration)
+                Dim durationMinutes As Integer = Integer.Parse(lockDuration)
                 ' Seconds are dropped so the timer ends on a whole minute. For example, 10:07:42
                 ' with 30 minutes gives an end of 10:38.
                 Dim start As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
-                Dim [end] As DateTime = start.AddMinutes(remainingMinutes)
+                Dim endTime As DateTime = start.AddMinutes(durationMinutes)
                 Dim message As String = ""
                 ' The "Frozen Turkey," prefix is removed only for the message text. Settings are
                 ' still looked up by the full blockId.
@@ -32,7 +32,7 @@ Partial Public Class ZenriDex
                 End If
                 ' A value of -1 starts the block as-is, and 0 only starts scheduled blocks. Any
                 ' other value sets a timer.
-                If remainingMinutes = -1 Then
+                If durationMinutes = -1 Then
                     'start frozen turkey as-is
                     If targetStartTime = Nothing Then
                         ' An enabled block that already has a start time keeps it. The start time
@@ -40,7 +40,7 @@ Partial Public Class ZenriDex
                         If settings.Blocks(blockId).StartTime = "" OrElse settings.Blocks(blockId).Enabled = "false" Then
                             ' Stored as "year,month,day,hour,minute" in invariant culture with no
                             ' zero padding, so a month of 3 is written as "3".
-                            settings.Blocks(blockId).StartTime = [Now].Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Minute.ToString(Globalization.CultureInfo.InvariantCulture)
+                            settings.Blocks(blockId).StartTime = Now.Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Minute.ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                     Else
                         settings.Blocks(blockId).StartTime = targetStartTime
@@ -55,11 +55,11 @@ Partial Public Class ZenriDex
                         settings.Blocks(blockId).Lock = settings.Blocks(blockId).Lock.Replace("unlocked", "none")
                     End If
                     message = """" & cleanBlockId & """ is now being blocked as-is."
-                ElseIf remainingMinutes = 0 Then
+                ElseIf durationMinutes = 0 Then
                     If settings.Blocks(blockId).Type = "scheduled" Then
                         If targetStartTime = Nothing Then
                             If settings.Blocks(blockId).StartTime = "" OrElse settings.Blocks(blockId).Enabled = "false" Then
-                                settings.Blocks(blockId).StartTime = [Now].Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Minute.ToString(Globalization.CultureInfo.InvariantCulture)
+                                settings.Blocks(blockId).StartTime = Now.Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Minute.ToString(Globalization.CultureInfo.InvariantCulture)
                             End If
                         Else
                             settings.Blocks(blockId).StartTime = targetStartTime
@@ -74,7 +74,7 @@ Partial Public Class ZenriDex
                 Else
                     If targetStartTime = Nothing Then
                         If settings.Blocks(blockId).StartTime = "" OrElse settings.Blocks(blockId).Enabled = "false" Then
-                            settings.Blocks(blockId).StartTime = [Now].Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Minute.ToString(Globalization.CultureInfo.InvariantCulture)
+                            settings.Blocks(blockId).StartTime = Now.Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Minute.ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                     Else
                         settings.Blocks(blockId).StartTime = targetStartTime
@@ -93,7 +93,7 @@ Partial Public Class ZenriDex
                             settings.Blocks(blockId).Autostart = "none"
                         End If
                     End If
-                    settings.Blocks(blockId).Timer = [end].Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [end].Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [end].Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [end].Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [end].Minute.ToString(Globalization.CultureInfo.InvariantCulture)
+                    settings.Blocks(blockId).Timer = endTime.Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & endTime.Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & endTime.Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & endTime.Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & endTime.Minute.ToString(Globalization.CultureInfo.InvariantCulture)
                     message = """" & cleanBlockId & """ is now active for " & lockDuration & " minutes."
                 End If
                 ' Settings are written before the reload message is piped, so the receiver reads
@@ -107,12 +107,12 @@ Partial Public Class ZenriDex
                     ShowNotification("Your device block started!", message)
                 End If
             ElseIf sender = "command-password" Then
-                Dim now2 As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
+                Dim currentTime As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 ' The password lock only applies to scheduled blocks. Any other type is left
                 ' unchanged and nothing is written.
                 If settings.Blocks(blockId).Type = "scheduled" Then
                     If settings.Blocks(blockId).StartTime = "" OrElse settings.Blocks(blockId).Enabled = "false" Then
-                        settings.Blocks(blockId).StartTime = [Now].Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Minute.ToString(Globalization.CultureInfo.InvariantCulture)
+                        settings.Blocks(blockId).StartTime = Now.Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Minute.ToString(Globalization.CultureInfo.InvariantCulture)
                     End If
                     settings.Blocks(blockId).Enabled = "true"
                     If settings.Blocks(blockId).Autostart.StartsWith("time,") Then
@@ -133,12 +133,12 @@ Partial Public Class ZenriDex
                     PipeSettingsReloadMessage()
                 End If
             ElseIf sender = "command-random" Then
-                Dim now2 As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
+                Dim currentTime As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 ' The random-text lock only applies to scheduled blocks. Any other type is left
                 ' unchanged.
                 If settings.Blocks(blockId).Type = "scheduled" Then
                     If settings.Blocks(blockId).StartTime = "" OrElse settings.Blocks(blockId).Enabled = "false" Then
-                        settings.Blocks(blockId).StartTime = [Now].Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & [Now].Minute.ToString(Globalization.CultureInfo.InvariantCulture)
+                        settings.Blocks(blockId).StartTime = Now.Year.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Month.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Day.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Hour.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Now.Minute.ToString(Globalization.CultureInfo.InvariantCulture)
                     End If
                     settings.Blocks(blockId).Enabled = "true"
                     If settings.Blocks(blockId).Autostart.StartsWith("time,") Then
@@ -177,8 +177,7 @@ Partial Public Class ZenriDex
                         initialStatusFormCursorPosition = Cursor.Position
                         ' Centers the popup on the cursor and places it 25 px above. For example,
                         ' a cursor at (800,1000) with a 200x40 popup gives (700,935).
-                        Dim newLocation As Point = New Point(initialStatusFormCursorPosition.X - statusForm.Width \ 2, initialStatusFormCursorPosition.Y - statusForm.Height - 25)
-                        statusForm.Location = newLocation
+                        statusForm.Location = New Point(initialStatusFormCursorPosition.X - statusForm.Width \ 2, initialStatusFormCursorPosition.Y - statusForm.Height - 25)
                         ' statusFormLoading stops a second delayed show from being queued while
                         ' one is pending.
                         If statusForm.Visible = False And statusFormLoading = False Then

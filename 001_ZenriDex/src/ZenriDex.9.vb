@@ -49,10 +49,10 @@ Partial Public Class ZenriDex
                 Dim currentTime = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 Dim targetTime = currentTime.AddMinutes(durationMinutes)
                 Dim notificationMessage = ""
-                Dim name = blockId
+                Dim cleanBlockId = blockId
                 ' Device-block keys carry a 14-character prefix, counting its comma. Removing it
                 ' leaves only the user's own name for the notification text.
-                If name.StartsWith("Frozen Turkey,") Then name = name.Remove(0, 14)
+                If cleanBlockId.StartsWith("Frozen Turkey,") Then cleanBlockId = cleanBlockId.Remove(0, 14)
                 If durationMinutes = -1 Then
                     settings.Blocks(blockId).Enabled = "true"
                     ' A time-based autostart is cleared because the block is being started by hand
@@ -75,7 +75,7 @@ Partial Public Class ZenriDex
                         settings.Blocks(blockId).Lock = settings.Blocks(blockId).Lock.Replace("unlocked", "none")
                     End If
 
-                    notificationMessage = """" & name & """ is now being blocked as-is."
+                    notificationMessage = """" & cleanBlockId & """ is now being blocked as-is."
                 ElseIf durationMinutes = 0 Then
                     ' Only a scheduled block is changed here. For any other type this branch makes
                     ' no edits, but the save and reload below still run.
@@ -93,7 +93,7 @@ Partial Public Class ZenriDex
                         ' A lock of "none" matches the menu's "Start with no lock" item, which
                         ' carries 0.
                         settings.Blocks(blockId).Lock = "none"
-                        notificationMessage = """" & name & """ is now being blocked."
+                        notificationMessage = """" & cleanBlockId & """ is now being blocked."
                     End If
                 Else
                     ' Every value other than -1 and 0 lands here. A negative count such as -5
@@ -124,7 +124,7 @@ Partial Public Class ZenriDex
                                              "," & targetTime.Minute.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     ' The message echoes the raw lockDuration text, so a one-day start reads as
                     ' "1440 minutes".
-                    notificationMessage = """" & name & """ is now active for " & lockDuration & " minutes."
+                    notificationMessage = """" & cleanBlockId & """ is now active for " & lockDuration & " minutes."
                 End If
 
                 ' The database write comes before the reload message, so the message never goes
@@ -222,21 +222,21 @@ Partial Public Class ZenriDex
     Private Sub TrayMenu_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles trayMenu.Opening
         Try
             Dim itemsAdded As Boolean = False
-            Dim ftSubmenu = New List(Of ToolStripMenuItem)
+            Dim regularSubmenu = New List(Of ToolStripMenuItem)
             Dim guardedFtSubmenu As List(Of ToolStripMenuItem) = New List(Of ToolStripMenuItem)
             ' The list is filled only when there is no settings password, or when the
             ' strict-password option is neither "true" nor lists "newblocks". Otherwise nothing is
             ' added and the submenu ends up disabled.
-            If settings.ia.Password = "" OrElse (settings.ia.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.ia.PasswordStrict, ",").Contains("newblocks")) Then
+            If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, ",").Contains("newblocks")) Then
                 For Each entry As KeyValuePair(Of String, Block) In settings.Blocks
                     ' Both the bare key and keys with the comma prefix are device blocks. They go
                     ' to a separate list instead of the regular one.
                     If entry.Key = "Frozen Turkey" OrElse entry.Key.StartsWith("Frozen Turkey,") Then
-                        Dim name = entry.Key
-                        If name.StartsWith("Frozen Turkey,") Then name = name.Remove(0, 14)
+                        Dim displayName = entry.Key
+                        If displayName.StartsWith("Frozen Turkey,") Then displayName = displayName.Remove(0, 14)
                         ' The parent entry starts disabled and gains options only when the block
                         ' is not running, so a running block appears as a greyed-out entry.
-                        Dim mainFrozenTurkey = New System.Windows.Forms.ToolStripMenuItem(name & "...", Nothing, Nothing, entry.Key) With {.Enabled = False}
+                        Dim mainFrozenTurkey = New ToolStripMenuItem(displayName & "...", Nothing, Nothing, entry.Key) With {.Enabled = False}
 
                         itemsAdded = True
 
@@ -246,27 +246,27 @@ Partial Public Class ZenriDex
                             ' Device blocks offer the same durations as regular blocks, from 1440
                             ' down to 5 minutes, but have no 0-minute entry.
                             Dim ftOptions = New List(Of ToolStripMenuItem) From {
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 1 day", Nothing, AddressOf Me.QuickStartParseFromMenu, "1440"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 18 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "1080"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 12 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "720"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 8 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "480"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 7 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "420"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 6 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "360"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 5 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "300"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 4 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "240"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 3 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "180"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 2 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "120"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 90 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "90"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 1 hour", Nothing, AddressOf Me.QuickStartParseFromMenu, "60"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 50 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "50"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 45 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "45"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 40 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "40"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 30 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "30"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 25 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "25"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 20 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "20"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 15 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "15"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 10 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "10"),
-                                New System.Windows.Forms.ToolStripMenuItem("Block this device for 5 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "5")
+                                New ToolStripMenuItem("Block this device for 1 day", Nothing, AddressOf Me.QuickStartParseFromMenu, "1440"),
+                                New ToolStripMenuItem("Block this device for 18 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "1080"),
+                                New ToolStripMenuItem("Block this device for 12 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "720"),
+                                New ToolStripMenuItem("Block this device for 8 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "480"),
+                                New ToolStripMenuItem("Block this device for 7 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "420"),
+                                New ToolStripMenuItem("Block this device for 6 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "360"),
+                                New ToolStripMenuItem("Block this device for 5 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "300"),
+                                New ToolStripMenuItem("Block this device for 4 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "240"),
+                                New ToolStripMenuItem("Block this device for 3 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "180"),
+                                New ToolStripMenuItem("Block this device for 2 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "120"),
+                                New ToolStripMenuItem("Block this device for 90 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "90"),
+                                New ToolStripMenuItem("Block this device for 1 hour", Nothing, AddressOf Me.QuickStartParseFromMenu, "60"),
+                                New ToolStripMenuItem("Block this device for 50 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "50"),
+                                New ToolStripMenuItem("Block this device for 45 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "45"),
+                                New ToolStripMenuItem("Block this device for 40 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "40"),
+                                New ToolStripMenuItem("Block this device for 30 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "30"),
+                                New ToolStripMenuItem("Block this device for 25 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "25"),
+                                New ToolStripMenuItem("Block this device for 20 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "20"),
+                                New ToolStripMenuItem("Block this device for 15 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "15"),
+                                New ToolStripMenuItem("Block this device for 10 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "10"),
+                                New ToolStripMenuItem("Block this device for 5 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "5")
                             }
                             mainFrozenTurkey.Enabled = True
                             mainFrozenTurkey.DropDownItems.AddRange(ftOptions.ToArray())
@@ -277,40 +277,40 @@ Partial Public Class ZenriDex
                         Continue For
                     End If
 
-                    Dim mainBlock As ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem(entry.Key & "...", Nothing, Nothing, entry.Key) With {.Enabled = False}
+                    Dim mainBlock As ToolStripMenuItem = New ToolStripMenuItem(entry.Key & "...", Nothing, Nothing, entry.Key) With {.Enabled = False}
 
                     itemsAdded = True
 
                     If entry.Value.Enabled = "false" Then
                         Dim blockOptions As List(Of ToolStripMenuItem) = New List(Of ToolStripMenuItem) From {
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 1 day", Nothing, AddressOf Me.QuickStartParseFromMenu, "1440"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 18 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "1080"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 12 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "720"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 8 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "480"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 7 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "420"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 6 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "360"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 5 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "300"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 4 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "240"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 3 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "180"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 2 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "120"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 90 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "90"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 1 hour", Nothing, AddressOf Me.QuickStartParseFromMenu, "60"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 50 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "50"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 45 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "45"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 40 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "40"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 30 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "30"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 25 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "25"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 20 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "20"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 15 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "15"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 10 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "10"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start and lock for 5 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "5"),
-                                New System.Windows.Forms.ToolStripMenuItem("Start with no lock", Nothing, AddressOf Me.QuickStartParseFromMenu, "0")
+                                New ToolStripMenuItem("Start and lock for 1 day", Nothing, AddressOf Me.QuickStartParseFromMenu, "1440"),
+                                New ToolStripMenuItem("Start and lock for 18 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "1080"),
+                                New ToolStripMenuItem("Start and lock for 12 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "720"),
+                                New ToolStripMenuItem("Start and lock for 8 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "480"),
+                                New ToolStripMenuItem("Start and lock for 7 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "420"),
+                                New ToolStripMenuItem("Start and lock for 6 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "360"),
+                                New ToolStripMenuItem("Start and lock for 5 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "300"),
+                                New ToolStripMenuItem("Start and lock for 4 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "240"),
+                                New ToolStripMenuItem("Start and lock for 3 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "180"),
+                                New ToolStripMenuItem("Start and lock for 2 hours", Nothing, AddressOf Me.QuickStartParseFromMenu, "120"),
+                                New ToolStripMenuItem("Start and lock for 90 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "90"),
+                                New ToolStripMenuItem("Start and lock for 1 hour", Nothing, AddressOf Me.QuickStartParseFromMenu, "60"),
+                                New ToolStripMenuItem("Start and lock for 50 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "50"),
+                                New ToolStripMenuItem("Start and lock for 45 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "45"),
+                                New ToolStripMenuItem("Start and lock for 40 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "40"),
+                                New ToolStripMenuItem("Start and lock for 30 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "30"),
+                                New ToolStripMenuItem("Start and lock for 25 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "25"),
+                                New ToolStripMenuItem("Start and lock for 20 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "20"),
+                                New ToolStripMenuItem("Start and lock for 15 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "15"),
+                                New ToolStripMenuItem("Start and lock for 10 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "10"),
+                                New ToolStripMenuItem("Start and lock for 5 minutes", Nothing, AddressOf Me.QuickStartParseFromMenu, "5"),
+                                New ToolStripMenuItem("Start with no lock", Nothing, AddressOf Me.QuickStartParseFromMenu, "0")
                         }
                         mainBlock.Enabled = True
                         mainBlock.DropDownItems.AddRange(blockOptions.ToArray())
                     End If
 
-                    ftSubmenu.Add(mainBlock)
+                    regularSubmenu.Add(mainBlock)
                 Next
             End If
 
@@ -324,11 +324,11 @@ Partial Public Class ZenriDex
                 startTimerList.Enabled = True
                 ' Entries are sorted by their shown text, trailing "..." included, so regular
                 ' blocks appear in alphabetical order.
-                startTimerList.DropDownItems.AddRange(ftSubmenu.OrderBy(Function(x) x.Text).ToArray)
+                startTimerList.DropDownItems.AddRange(regularSubmenu.OrderBy(Function(x) x.Text).ToArray)
                 ' Device blocks appear below a separator only when the device-block mode option is
                 ' "true". Otherwise they are built but never shown.
-                If settings.ia.FrozenTurkeyMode = "true" Then
-                    startTimerList.DropDownItems.Add(New System.Windows.Forms.ToolStripSeparator())
+                If settings.Options.FrozenTurkeyMode = "true" Then
+                    startTimerList.DropDownItems.Add(New ToolStripSeparator())
                     startTimerList.DropDownItems.AddRange(guardedFtSubmenu.OrderBy(Function(x) x.Text).ToArray)
                 End If
             Else
@@ -349,7 +349,7 @@ Partial Public Class ZenriDex
     Private Sub tray_MouseMove(sender As Object, e As MouseEventArgs) Handles tray.MouseMove
         Try
             If Not statusFormDisplayed AndAlso Not trayMenuOpened Then
-                If settings.ia.Password = "" OrElse (settings.ia.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.ia.PasswordStrict, ",").Contains("overview")) Then
+                If settings.Options.Password = "" OrElse (settings.Options.PasswordStrict <> "true" AndAlso Not Tools.Split(settings.Options.PasswordStrict, ",").Contains("overview")) Then
                     If ignoreFirstStatusMouseMove Then
                         ignoreFirstStatusMouseMove = False
                         Return
@@ -359,9 +359,7 @@ Partial Public Class ZenriDex
                     ' The popup is centred horizontally on the cursor, with its bottom edge 25
                     ' pixels above it. For example, with the cursor at (1000, 1050) and a 200 by
                     ' 40 popup, it lands at (900, 985).
-                    Dim statusFormLocation As New Point(initialStatusFormCursorPosition.X - statusForm.Width \ 2, initialStatusFormCursorPosition.Y - statusForm.Height - 25)
-
-                    statusForm.Location = statusFormLocation
+                    statusForm.Location = New Point(initialStatusFormCursorPosition.X - statusForm.Width \ 2, initialStatusFormCursorPosition.Y - statusForm.Height - 25)
 
                     ' Showing is deferred through ShowStatusAfterDelay(100) and is skipped while
                     ' the popup is visible or statusFormLoading is set.
@@ -392,7 +390,7 @@ Partial Public Class ZenriDex
         ' because the width changes with the text.
         statusFormClose.Location = New Point(statusForm.ClientSize.Width - statusFormClose.Width - 2, 5)
 
-        Dim currentTheme = settings.ia.Theme
+        Dim currentTheme = settings.Options.Theme
 
         ' "system" is resolved to lastTheme, so the popup follows the last theme that was
         ' determined.
