@@ -27,14 +27,14 @@ Partial Public Class ZenriDex
 
         If settings.Blocks(blockId).Autostart.StartsWith("time,") Then
 
-            ' Everything after the first comma is split, so sd(0) is the year and sd(4) the
+            ' Everything after the first comma is split, so autostartFields(0) is the year and autostartFields(4) the
             ' minute; fewer than five fields raises IndexOutOfRangeException.
-            Dim sd() = Split(settings.Blocks(blockId).Autostart.Substring(settings.Blocks(blockId).Autostart.IndexOf(",") + 1), ",")
-            Dim vYear As String = sd(0)
-            Dim vMonth As String = sd(1)
-            Dim vDay As String = sd(2)
-            Dim vHour As String = sd(3)
-            Dim vMinute As String = sd(4)
+            Dim autostartFields() = Split(settings.Blocks(blockId).Autostart.Substring(settings.Blocks(blockId).Autostart.IndexOf(",") + 1), ",")
+            Dim vYear As String = autostartFields(0)
+            Dim vMonth As String = autostartFields(1)
+            Dim vDay As String = autostartFields(2)
+            Dim vHour As String = autostartFields(3)
+            Dim vMinute As String = autostartFields(4)
 
             Dim iYear As Integer = 0
             Dim iMonth As Integer = 0
@@ -68,12 +68,12 @@ Partial Public Class ZenriDex
         Try
             If settings.Blocks(blockId).Lock.StartsWith("delay,") Then
 
-                ' st(0..2) are start, unit and length; whatever state and time fields followed
+                ' lockFields(0..2) are start, unit and length; whatever state and time fields followed
                 ' them are dropped and rebuilt below.
-                Dim st() = Split(settings.Blocks(blockId).Lock.Substring(settings.Blocks(blockId).Lock.IndexOf(",") + 1), ",")
-                Dim start As String = st(0)
-                Dim unit As String = st(1)
-                Dim length As String = st(2)
+                Dim lockFields() = Split(settings.Blocks(blockId).Lock.Substring(settings.Blocks(blockId).Lock.IndexOf(",") + 1), ",")
+                Dim start As String = lockFields(0)
+                Dim unit As String = lockFields(1)
+                Dim length As String = lockFields(2)
 
                 ' Produces eleven fields, e.g. "delay,5,m,30,unlocked,0,0,0,0,0,0" for a lock
                 ' whose start, unit and length were 5, m and 30.
@@ -108,17 +108,17 @@ Partial Public Class ZenriDex
                     ' After "randomText," the layout is start, length, case, mode, six end-time
                     ' fields (indices 4 to 9), then reverse length, interval and units (10 to 12);
                     ' the split stops at 13 pieces.
-                    Dim bars() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 13)
-                    Dim start As String = bars(0)
-                    Dim tlength As String = bars(1)
-                    Dim tcase As String = bars(2)
-                    Dim tmode As String = bars(3)
+                    Dim breakFields() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 13)
+                    Dim start As String = breakFields(0)
+                    Dim tlength As String = breakFields(1)
+                    Dim tcase As String = breakFields(2)
+                    Dim tmode As String = breakFields(3)
 
                     ' Indices 4 to 9 are not read because the rebuilt string overwrites them with
                     ' zeros.
-                    Dim reverseLength As String = bars(10)
-                    Dim reverseInterval As String = bars(11)
-                    Dim reverseUnits As String = bars(12)
+                    Dim reverseLength As String = breakFields(10)
+                    Dim reverseInterval As String = breakFields(11)
+                    Dim reverseUnits As String = breakFields(12)
 
                     Dim breakString As String = "randomText," & start & "," & tlength & "," & tcase & ",none,0,0,0,0,0,0," & reverseLength & "," & reverseInterval & "," & reverseUnits
                     settings.Blocks(blockId).Break = breakString
@@ -147,7 +147,7 @@ Partial Public Class ZenriDex
                         Dim schedHour As Integer = Integer.Parse(schedEnd(1))
                         Dim schedMinute As Integer = Integer.Parse(schedEnd(2))
 
-                        Dim schedSat As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
+                        Dim schedStartTime As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
                         Dim schedEnds As Date = New Date(Now.Year, Now.Month, Now.Day, schedHour, schedMinute, 0, 0)
 
                         ' An end of 0:00 means midnight at the close of the day. For example, a
@@ -160,18 +160,18 @@ Partial Public Class ZenriDex
 
                         ' The window is half-open: at exactly the end minute the entry no longer
                         ' matches.
-                        If (schedSat <= Now AndAlso Now < schedEnds) Then
+                        If (schedStartTime <= Now AndAlso Now < schedEnds) Then
 
                             If sched.Break.StartsWith("randomText,") Then
-                                Dim bars() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 13)
-                                Dim start As String = bars(0)
-                                Dim tlength As String = bars(1)
-                                Dim tcase As String = bars(2)
-                                Dim tmode As String = bars(3)
+                                Dim breakFields() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 13)
+                                Dim start As String = breakFields(0)
+                                Dim tlength As String = breakFields(1)
+                                Dim tcase As String = breakFields(2)
+                                Dim tmode As String = breakFields(3)
 
-                                Dim reverseLength As String = bars(10)
-                                Dim reverseInterval As String = bars(11)
-                                Dim reverseUnits As String = bars(12)
+                                Dim reverseLength As String = breakFields(10)
+                                Dim reverseInterval As String = breakFields(11)
+                                Dim reverseUnits As String = breakFields(12)
 
                                 Dim breakString As String = "randomText," & start & "," & tlength & "," & tcase & ",none,0,0,0,0,0,0," & reverseLength & "," & reverseInterval & "," & reverseUnits
                                 sched.Break = breakString
@@ -190,7 +190,7 @@ Partial Public Class ZenriDex
                 Next
 
             End If
-        Catch expMessage As Exception
+        Catch ex As Exception
 
         End Try
 
@@ -211,15 +211,15 @@ Partial Public Class ZenriDex
                 'handle continuous block
 
                 If settings.Blocks(blockId).Break.StartsWith("randomText,") Then
-                    Dim bars() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 13)
-                    Dim vStart As String = bars(0)
-                    Dim vTextLength As String = bars(1)
-                    Dim vTextCase As String = bars(2)
-                    Dim vMode As String = bars(3)
+                    Dim breakFields() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 13)
+                    Dim vStart As String = breakFields(0)
+                    Dim vTextLength As String = breakFields(1)
+                    Dim vTextCase As String = breakFields(2)
+                    Dim vMode As String = breakFields(3)
 
-                    Dim vReverseLength As String = bars(10)
-                    Dim vReverseInterval As String = bars(11)
-                    Dim vReverseUnits As String = bars(12)
+                    Dim vReverseLength As String = breakFields(10)
+                    Dim vReverseInterval As String = breakFields(11)
+                    Dim vReverseUnits As String = breakFields(12)
                     Dim dLength As Integer = 0
                     ' A length that fails to parse stays 0, so the break gets an end time equal to
                     ' now.
@@ -254,25 +254,25 @@ Partial Public Class ZenriDex
                         Dim schedHour As Integer = Integer.Parse(schedEnd(1))
                         Dim schedMinute As Integer = Integer.Parse(schedEnd(2))
 
-                        Dim schedSat As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
+                        Dim schedStartTime As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
                         Dim schedEnds As Date = New Date(Now.Year, Now.Month, Now.Day, schedHour, schedMinute, 0, 0)
 
                         If (schedHour = 0 AndAlso schedMinute = 0) Then
                             schedEnds = schedEnds.AddDays(1)
                         End If
 
-                        If (schedSat <= Now AndAlso Now < schedEnds) Then
+                        If (schedStartTime <= Now AndAlso Now < schedEnds) Then
 
                             If sched.Break.StartsWith("randomText,") Then
-                                Dim bars() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 13)
-                                Dim vStart As String = bars(0)
-                                Dim vTextLength As String = bars(1)
-                                Dim vTextCase As String = bars(2)
-                                Dim vMode As String = bars(3)
+                                Dim breakFields() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 13)
+                                Dim vStart As String = breakFields(0)
+                                Dim vTextLength As String = breakFields(1)
+                                Dim vTextCase As String = breakFields(2)
+                                Dim vMode As String = breakFields(3)
 
-                                Dim vReverseLength As String = bars(10)
-                                Dim vReverseInterval As String = bars(11)
-                                Dim vReverseUnits As String = bars(12)
+                                Dim vReverseLength As String = breakFields(10)
+                                Dim vReverseInterval As String = breakFields(11)
+                                Dim vReverseUnits As String = breakFields(12)
                                 Dim dLength As Integer = 0
                                 Integer.TryParse(vTextLength, dLength)
 
@@ -296,7 +296,7 @@ Partial Public Class ZenriDex
                 Next
 
             End If
-        Catch expMessage As Exception
+        Catch ex As Exception
 
         End Try
 
@@ -319,11 +319,11 @@ Partial Public Class ZenriDex
 
                     ' A delayed break has ten fields after the prefix, so a limit of 12 pieces
                     ' keeps them all apart.
-                    Dim bars() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 12)
-                    Dim start As String = bars(0)
-                    Dim unit As String = bars(1)
-                    Dim length As String = bars(2)
-                    Dim mode As String = bars(3)
+                    Dim breakFields() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 12)
+                    Dim start As String = breakFields(0)
+                    Dim unit As String = breakFields(1)
+                    Dim length As String = breakFields(2)
+                    Dim mode As String = breakFields(3)
 
                     ' Example: start 5, unit m, length 15 gives "delay,5,m,15,none,0,0,0,0,0,0".
                     Dim breakString As String = "delay," & start & "," & unit & "," & length & ",none,0,0,0,0,0,0"
@@ -349,21 +349,21 @@ Partial Public Class ZenriDex
                         Dim schedHour As Integer = Integer.Parse(schedEnd(1))
                         Dim schedMinute As Integer = Integer.Parse(schedEnd(2))
 
-                        Dim schedSat As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
+                        Dim schedStartTime As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
                         Dim schedEnds As Date = New Date(Now.Year, Now.Month, Now.Day, schedHour, schedMinute, 0, 0)
 
                         If (schedHour = 0 AndAlso schedMinute = 0) Then
                             schedEnds = schedEnds.AddDays(1)
                         End If
 
-                        If (schedSat <= Now AndAlso Now < schedEnds) Then
+                        If (schedStartTime <= Now AndAlso Now < schedEnds) Then
                             If (sched.Break.StartsWith("delay,")) Then
 
-                                Dim bars() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 12)
-                                Dim start As String = bars(0)
-                                Dim unit As String = bars(1)
-                                Dim length As String = bars(2)
-                                Dim mode As String = bars(3)
+                                Dim breakFields() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 12)
+                                Dim start As String = breakFields(0)
+                                Dim unit As String = breakFields(1)
+                                Dim length As String = breakFields(2)
+                                Dim mode As String = breakFields(3)
 
                                 Dim breakString As String = "delay," & start & "," & unit & "," & length & ",none,0,0,0,0,0,0"
                                 sched.Break = breakString
@@ -380,7 +380,7 @@ Partial Public Class ZenriDex
                 Next
 
             End If
-        Catch expMessage As Exception
+        Catch ex As Exception
 
 
         End Try
@@ -403,10 +403,10 @@ Partial Public Class ZenriDex
 
                 If (settings.Blocks(blockId).Break.StartsWith("delay,")) Then
 
-                    Dim bars() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 12)
-                    Dim sStart As String = bars(0)
-                    Dim sUnit As String = bars(1)
-                    Dim sLength As String = bars(2)
+                    Dim breakFields() = settings.Blocks(blockId).Break.Substring((settings.Blocks(blockId).Break.IndexOf(",") + 1)).Split(",", 12)
+                    Dim sStart As String = breakFields(0)
+                    Dim sUnit As String = breakFields(1)
+                    Dim sLength As String = breakFields(2)
 
                     Dim iStart As Integer = 0
                     Dim iLength As Integer = 0
@@ -424,10 +424,10 @@ Partial Public Class ZenriDex
                         iStart = iStart * 60 * 60
                     End If
 
-                    Dim stime As Date = Now.AddSeconds(iStart)
+                    Dim tEnd As Date = Now.AddSeconds(iStart)
                     ' The length is always added as minutes, whatever the unit of the start delay.
-                    stime = stime.AddMinutes(iLength)
-                    Dim tEndString As String = stime.Year.ToString() & "," & stime.Month.ToString() & "," & stime.Day.ToString() & "," & stime.Hour.ToString() & "," & stime.Minute.ToString() & "," & stime.Second.ToString()
+                    tEnd = tEnd.AddMinutes(iLength)
+                    Dim tEndString As String = tEnd.Year.ToString() & "," & tEnd.Month.ToString() & "," & tEnd.Day.ToString() & "," & tEnd.Hour.ToString() & "," & tEnd.Minute.ToString() & "," & tEnd.Second.ToString()
 
                     ' The stored string has ten fields after the prefix: start, unit, length,
                     ' "delay" and the six end-time fields.
@@ -454,20 +454,20 @@ Partial Public Class ZenriDex
                         Dim schedHour As Integer = Integer.Parse(schedEnd(1))
                         Dim schedMinute As Integer = Integer.Parse(schedEnd(2))
 
-                        Dim schedSat As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
+                        Dim schedStartTime As Date = New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(schedStart(1)), Integer.Parse(schedStart(2)), 0, 0)
                         Dim schedEnds As Date = New Date(Now.Year, Now.Month, Now.Day, schedHour, schedMinute, 0, 0)
 
                         If (schedHour = 0 AndAlso schedMinute = 0) Then
                             schedEnds = schedEnds.AddDays(1)
                         End If
 
-                        If (schedSat <= Now AndAlso Now < schedEnds) Then
+                        If (schedStartTime <= Now AndAlso Now < schedEnds) Then
                             If (sched.Break.StartsWith("delay,")) Then
 
-                                Dim bars() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 12)
-                                Dim sStart As String = bars(0)
-                                Dim sUnit As String = bars(1)
-                                Dim sLength As String = bars(2)
+                                Dim breakFields() = sched.Break.Substring((sched.Break.IndexOf(",") + 1)).Split(",", 12)
+                                Dim sStart As String = breakFields(0)
+                                Dim sUnit As String = breakFields(1)
+                                Dim sLength As String = breakFields(2)
 
                                 Dim iStart As Integer = 0
                                 Dim iLength As Integer = 0
@@ -481,9 +481,9 @@ Partial Public Class ZenriDex
                                     iStart = iStart * 60 * 60
                                 End If
 
-                                Dim stime As Date = Now.AddSeconds(iStart)
-                                stime = stime.AddMinutes(iLength)
-                                Dim tEndString As String = stime.Year.ToString() & "," & stime.Month.ToString() & "," & stime.Day.ToString() & "," & stime.Hour.ToString() & "," & stime.Minute.ToString() & "," & stime.Second.ToString()
+                                Dim tEnd As Date = Now.AddSeconds(iStart)
+                                tEnd = tEnd.AddMinutes(iLength)
+                                Dim tEndString As String = tEnd.Year.ToString() & "," & tEnd.Month.ToString() & "," & tEnd.Day.ToString() & "," & tEnd.Hour.ToString() & "," & tEnd.Minute.ToString() & "," & tEnd.Second.ToString()
 
                                 ' The same layout as the continuous case, so StopDelayBreak can
                                 ' parse either one.
@@ -502,7 +502,7 @@ Partial Public Class ZenriDex
                 Next
 
             End If
-        Catch expMessage As Exception
+        Catch ex As Exception
 
         End Try
 
@@ -600,8 +600,7 @@ Partial Public Class ZenriDex
     ''' Encodes the text as UTF-8 and then Base64; e.g. "hi" becomes "aGk=".
     ''' </summary>
     Function ToBase64(input As String) As String
-        Dim byteArr = System.Text.Encoding.UTF8.GetBytes(input)
-        Return Convert.ToBase64String(byteArr)
+        Return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(input))
     End Function
 
     Private Sub LoadSettings()
@@ -609,8 +608,7 @@ Partial Public Class ZenriDex
         Try
 
             Dim versionCommand = New SQLiteCommand("PRAGMA user_version", dbHelper)
-            Dim result = versionCommand.ExecuteScalar()
-            Dim version As Integer = CType(result, Integer)
+            Dim version As Integer = CType(versionCommand.ExecuteScalar(), Integer)
 
             If version <= 3 Then
                 ' End stops the whole process straight away, so nothing after this call runs.

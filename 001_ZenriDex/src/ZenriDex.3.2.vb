@@ -41,13 +41,13 @@ Partial Public Class ZenriDex
     Public Sub StopDelayLock(ByVal blockId As String)
         Try
             If settings.Blocks(blockId).Lock.StartsWith("delay,") Then ' If it does start with a delay lock
-                Dim DL As String() = Tools.Split(settings.Blocks(blockId).Lock.Substring(settings.Blocks(blockId).Lock.IndexOf(",") + 1), ",") ' We split it to get the values we need and strip the word "delay"
-                Dim dlType As String = DL(0)
-                Dim dlLength As String = DL(1)
-                Dim dlUnit As String = DL(2)
-                ' This keeps the delay type, length and unit, forces the state back to "unlocked"
+                Dim lockFields As String() = Tools.Split(settings.Blocks(blockId).Lock.Substring(settings.Blocks(blockId).Lock.IndexOf(",") + 1), ",") ' We split it to get the values we need and strip the word "delay"
+                Dim lockStart As String = lockFields(0)
+                Dim lockUnit As String = lockFields(1)
+                Dim lockLength As String = lockFields(2)
+                ' This keeps the delay start, unit and length, forces the state back to "unlocked"
                 ' and zeroes the six time fields.
-                Dim delayString As String = "delay," + dlType + "," + dlLength + "," + dlUnit + ",unlocked,0,0,0,0,0,0" ' We rebuild the delay to remove the state (like break) and set the block back to unlocked
+                Dim delayString As String = "delay," + lockStart + "," + lockUnit + "," + lockLength + ",unlocked,0,0,0,0,0,0" ' We rebuild the delay to remove the state (like break) and set the block back to unlocked
 
                 settings.Blocks(blockId).Lock = delayString
                 settings.Blocks(blockId).Timer = ""
@@ -65,22 +65,22 @@ Partial Public Class ZenriDex
         Try
             If settings.Blocks(blockId).Type = "continuous" Then
                 If settings.Blocks(blockId).Break.StartsWith("randomText,") Then ' If it does start with a random text break,
-                    Dim lowBreak As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                    Dim breakValue As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
                     ' The limit of 13 keeps any commas after the twelfth comma inside
                     ' breakArr(12). Index 3 holds the state and indexes 4 to 9 hold the end time,
                     ' so both are rewritten while 0 to 2 and 10 to 12 are carried over.
-                    Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 13)
+                    Dim breakArr As String() = breakValue.Split(New Char() {","c}, 13)
                     Dim textLength As String = breakArr(0)
                     Dim breakLength As String = breakArr(1)
-                    Dim startTypedTextSequence As String = breakArr(2)
-                    Dim savePasswordBreak As String = breakArr(3)
-                    Dim savepasswordTypedTextSequence As String = breakArr(10)
-                    Dim startPasswordBreak As String = breakArr(11)
-                    Dim passwordTypedTextSequence As String = breakArr(12)
+                    Dim textCase As String = breakArr(2)
+                    Dim breakState As String = breakArr(3)
+                    Dim reverseLength As String = breakArr(10)
+                    Dim reverseInterval As String = breakArr(11)
+                    Dim reverseUnits As String = breakArr(12)
 
-                    Dim delayString = "randomText," + textLength + "," + breakLength + "," + startTypedTextSequence + ",none,0,0,0,0,0,0," + savepasswordTypedTextSequence + "," + startPasswordBreak + "," + passwordTypedTextSequence 'We set the break status back to none
+                    Dim breakString = "randomText," + textLength + "," + breakLength + "," + textCase + ",none,0,0,0,0,0,0," + reverseLength + "," + reverseInterval + "," + reverseUnits 'We set the break status back to none
 
-                    settings.Blocks(blockId).Break = delayString
+                    settings.Blocks(blockId).Break = breakString
                     ' The database must be written before the reload message is sent, because the
                     ' service and helper reload from the database, not from memory.
                     WriteSettingsToDatabase()
@@ -88,14 +88,14 @@ Partial Public Class ZenriDex
                 End If
             Else
                 For Each sch As Schedule In settings.Blocks(blockId).Schedule
-                    Dim start() As String = Tools.Split(sch.StartTime, ",")
-                    Dim [end]() As String = Tools.Split(sch.EndTime, ",")
+                    Dim startFields() As String = Tools.Split(sch.StartTime, ",")
+                    Dim endFields() As String = Tools.Split(sch.EndTime, ",")
                     ' Field 0 is compared with DayOfWeek, so 0 is Sunday through 6 Saturday.
                     ' Fields 1 and 2 are hour and minute.
-                    If Integer.Parse(start(0)) = Now.DayOfWeek Then
-                        Dim endHour As Integer = Integer.Parse([end](1))
-                        Dim endMinute As Integer = Integer.Parse([end](2))
-                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(start(1)), Integer.Parse(start(2)), 0, 0)
+                    If Integer.Parse(startFields(0)) = Now.DayOfWeek Then
+                        Dim endHour As Integer = Integer.Parse(endFields(1))
+                        Dim endMinute As Integer = Integer.Parse(endFields(2))
+                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(startFields(1)), Integer.Parse(startFields(2)), 0, 0)
                         Dim endTime As New Date(Now.Year, Now.Month, Now.Day, endHour, endMinute, 0, 0)
                         ' An end of 00:00 means midnight at the end of the same day. A 22:00 to
                         ' 00:00 slot therefore still matches at 23:30.
@@ -109,18 +109,18 @@ Partial Public Class ZenriDex
                         ' continues.
                         If startTime <= Now AndAlso Now < endTime Then
                             If sch.Break.StartsWith("randomText,") Then ' If it does start with a random text break,
-                                Dim lowBreak As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                                Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 13)
+                                Dim breakValue As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                                Dim breakArr As String() = breakValue.Split(New Char() {","c}, 13)
                                 Dim textLength As String = breakArr(0)
                                 Dim breakLength As String = breakArr(1)
-                                Dim startTypedTextSequence As String = breakArr(2)
-                                Dim savePasswordBreak As String = breakArr(3)
-                                Dim savepasswordTypedTextSequence As String = breakArr(10)
-                                Dim startPasswordBreak As String = breakArr(11)
-                                Dim passwordTypedTextSequence As String = breakArr(12)
-                                Dim delayString = "randomText," + textLength + "," + breakLength + "," + startTypedTextSequence + ",none,0,0,0,0,0,0," + savepasswordTypedTextSequence + "," + startPasswordBreak + "," + passwordTypedTextSequence 'We set the break status back to none
+                                Dim textCase As String = breakArr(2)
+                                Dim breakState As String = breakArr(3)
+                                Dim reverseLength As String = breakArr(10)
+                                Dim reverseInterval As String = breakArr(11)
+                                Dim reverseUnits As String = breakArr(12)
+                                Dim breakString = "randomText," + textLength + "," + breakLength + "," + textCase + ",none,0,0,0,0,0,0," + reverseLength + "," + reverseInterval + "," + reverseUnits 'We set the break status back to none
 
-                                sch.Break = delayString
+                                sch.Break = breakString
                                 WriteSettingsToDatabase()
                                 PipeSettingsReloadMessage()
                                 Exit For
@@ -138,15 +138,15 @@ Partial Public Class ZenriDex
         Try
             If settings.Blocks(blockId).Type = "continuous" Then
                 If settings.Blocks(blockId).Break.StartsWith("randomText,") Then ' If it does start with a random text break,
-                    Dim lowBreak As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                    Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 13)
+                    Dim breakValue As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                    Dim breakArr As String() = breakValue.Split(New Char() {","c}, 13)
                     Dim textLength As String = breakArr(0)
                     Dim breakLength As String = breakArr(1)
-                    Dim startTypedTextSequence As String = breakArr(2)
-                    Dim savePasswordBreak As String = breakArr(3)
-                    Dim savepasswordTypedTextSequence As String = breakArr(10)
-                    Dim startPasswordBreak As String = breakArr(11)
-                    Dim passwordTypedTextSequence As String = breakArr(12)
+                    Dim textCase As String = breakArr(2)
+                    Dim breakState As String = breakArr(3)
+                    Dim reverseLength As String = breakArr(10)
+                    Dim reverseInterval As String = breakArr(11)
+                    Dim reverseUnits As String = breakArr(12)
                     Dim breakLengthInt As Integer = 0
                     Integer.TryParse(breakLength, breakLengthInt)
                     ' The break length is in minutes. A value that fails to parse gives 0, and the
@@ -156,19 +156,19 @@ Partial Public Class ZenriDex
                     ' 2 minutes after 23:59:30 on 31 Dec gives next year,1,1,0,1,30.
                     Dim endDateString = endDate.Year.ToString + "," + endDate.Month.ToString + "," + endDate.Day.ToString + "," + endDate.Hour.ToString + "," + endDate.Minute.ToString + "," + endDate.Second.ToString 'We use that value to figure out when the break should end
 
-                    Dim delayString = "randomText," + textLength + "," + breakLength + "," + startTypedTextSequence + ",break," + endDateString + "," + savepasswordTypedTextSequence + "," + startPasswordBreak + "," + passwordTypedTextSequence 'We change the break status to break
-                    settings.Blocks(blockId).Break = delayString
+                    Dim breakString = "randomText," + textLength + "," + breakLength + "," + textCase + ",break," + endDateString + "," + reverseLength + "," + reverseInterval + "," + reverseUnits 'We change the break status to break
+                    settings.Blocks(blockId).Break = breakString
                     WriteSettingsToDatabase()
                     PipeSettingsReloadMessage()
                 End If
             Else
                 For Each sch As Schedule In settings.Blocks(blockId).Schedule
-                    Dim start() As String = Tools.Split(sch.StartTime, ",")
-                    Dim [end]() As String = Tools.Split(sch.EndTime, ",")
-                    If Integer.Parse(start(0)) = Now.DayOfWeek Then
-                        Dim endHour As Integer = Integer.Parse([end](1))
-                        Dim endMinute As Integer = Integer.Parse([end](2))
-                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(start(1)), Integer.Parse(start(2)), 0, 0)
+                    Dim startFields() As String = Tools.Split(sch.StartTime, ",")
+                    Dim endFields() As String = Tools.Split(sch.EndTime, ",")
+                    If Integer.Parse(startFields(0)) = Now.DayOfWeek Then
+                        Dim endHour As Integer = Integer.Parse(endFields(1))
+                        Dim endMinute As Integer = Integer.Parse(endFields(2))
+                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(startFields(1)), Integer.Parse(startFields(2)), 0, 0)
                         Dim endTime As New Date(Now.Year, Now.Month, Now.Day, endHour, endMinute, 0, 0)
                         If endHour = 0 AndAlso endMinute = 0 Then
                             endTime = endTime.AddDays(1)
@@ -176,22 +176,22 @@ Partial Public Class ZenriDex
 
                         If startTime <= Now AndAlso Now < endTime Then
                             If sch.Break.StartsWith("randomText,") Then ' If it does start with a random text break,
-                                Dim lowBreak As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                                Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 13)
+                                Dim breakValue As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                                Dim breakArr As String() = breakValue.Split(New Char() {","c}, 13)
                                 Dim textLength As String = breakArr(0)
                                 Dim breakLength As String = breakArr(1)
-                                Dim startTypedTextSequence As String = breakArr(2)
-                                Dim savePasswordBreak As String = breakArr(3)
-                                Dim savepasswordTypedTextSequence As String = breakArr(10)
-                                Dim startPasswordBreak As String = breakArr(11)
-                                Dim passwordTypedTextSequence As String = breakArr(12)
+                                Dim textCase As String = breakArr(2)
+                                Dim breakState As String = breakArr(3)
+                                Dim reverseLength As String = breakArr(10)
+                                Dim reverseInterval As String = breakArr(11)
+                                Dim reverseUnits As String = breakArr(12)
                                 Dim breakLengthInt As Integer = 0
                                 Integer.TryParse(breakLength, breakLengthInt)
                                 Dim endDate As Date = Now.AddMinutes(breakLengthInt)
                                 Dim endDateString = endDate.Year.ToString + "," + endDate.Month.ToString + "," + endDate.Day.ToString + "," + endDate.Hour.ToString + "," + endDate.Minute.ToString + "," + endDate.Second.ToString 'We use that value to figure out when the break should end
 
-                                Dim delayString = "randomText," + textLength + "," + breakLength + "," + startTypedTextSequence + ",break," + endDateString + "," + savepasswordTypedTextSequence + "," + startPasswordBreak + "," + passwordTypedTextSequence 'We change the break status to break
-                                sch.Break = delayString
+                                Dim breakString = "randomText," + textLength + "," + breakLength + "," + textCase + ",break," + endDateString + "," + reverseLength + "," + reverseInterval + "," + reverseUnits 'We change the break status to break
+                                sch.Break = breakString
                                 WriteSettingsToDatabase()
                                 PipeSettingsReloadMessage()
                                 Exit For
@@ -208,14 +208,14 @@ Partial Public Class ZenriDex
         Try
             If settings.Blocks(blockId).Type = "continuous" Then
                 If settings.Blocks(blockId).Break.StartsWith("delay,") Then ' If it does start with a delay break,
-                    Dim lowBreak As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                    Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 12)
-                    Dim breakType As String = breakArr(0)
-                    Dim breakLength As String = breakArr(1)
-                    Dim breakUnit As String = breakArr(2)
-                    Dim startPasswordBreak As String = breakArr(3)
+                    Dim breakValue As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                    Dim breakArr As String() = breakValue.Split(New Char() {","c}, 12)
+                    Dim startDelay As String = breakArr(0)
+                    Dim delayUnit As String = breakArr(1)
+                    Dim breakLength As String = breakArr(2)
+                    Dim breakState As String = breakArr(3)
 
-                    Dim delayString = "delay," + breakType + "," + breakLength + "," + breakUnit + ",none,0,0,0,0,0,0" 'We set the break status back to none
+                    Dim delayString = "delay," + startDelay + "," + delayUnit + "," + breakLength + ",none,0,0,0,0,0,0" 'We set the break status back to none
 
                     settings.Blocks(blockId).Break = delayString
                     WriteSettingsToDatabase()
@@ -223,12 +223,12 @@ Partial Public Class ZenriDex
                 End If
             Else
                 For Each sch As Schedule In settings.Blocks(blockId).Schedule
-                    Dim start() As String = Tools.Split(sch.StartTime, ",")
-                    Dim [end]() As String = Tools.Split(sch.EndTime, ",")
-                    If Integer.Parse(start(0)) = Now.DayOfWeek Then
-                        Dim endHour As Integer = Integer.Parse([end](1))
-                        Dim endMinute As Integer = Integer.Parse([end](2))
-                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(start(1)), Integer.Parse(start(2)), 0, 0)
+                    Dim startFields() As String = Tools.Split(sch.StartTime, ",")
+                    Dim endFields() As String = Tools.Split(sch.EndTime, ",")
+                    If Integer.Parse(startFields(0)) = Now.DayOfWeek Then
+                        Dim endHour As Integer = Integer.Parse(endFields(1))
+                        Dim endMinute As Integer = Integer.Parse(endFields(2))
+                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(startFields(1)), Integer.Parse(startFields(2)), 0, 0)
                         Dim endTime As New Date(Now.Year, Now.Month, Now.Day, endHour, endMinute, 0, 0)
                         If endHour = 0 AndAlso endMinute = 0 Then
                             endTime = endTime.AddDays(1)
@@ -236,14 +236,14 @@ Partial Public Class ZenriDex
 
                         If startTime <= Now AndAlso Now < endTime Then
                             If sch.Break.StartsWith("delay,") Then ' If it does start with a delay break,
-                                Dim lowBreak As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                                Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 12)
-                                Dim breakType As String = breakArr(0)
-                                Dim breakLength As String = breakArr(1)
-                                Dim breakUnit As String = breakArr(2)
-                                Dim startPasswordBreak As String = breakArr(3)
+                                Dim breakValue As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                                Dim breakArr As String() = breakValue.Split(New Char() {","c}, 12)
+                                Dim startDelay As String = breakArr(0)
+                                Dim delayUnit As String = breakArr(1)
+                                Dim breakLength As String = breakArr(2)
+                                Dim breakState As String = breakArr(3)
 
-                                Dim delayString = "delay," + breakType + "," + breakLength + "," + breakUnit + ",none,0,0,0,0,0,0" 'We set the break status back to none
+                                Dim delayString = "delay," + startDelay + "," + delayUnit + "," + breakLength + ",none,0,0,0,0,0,0" 'We set the break status back to none
 
                                 sch.Break = delayString
                                 WriteSettingsToDatabase()
@@ -262,31 +262,31 @@ Partial Public Class ZenriDex
         Try
             If settings.Blocks(blockId).Type = "continuous" Then
                 If settings.Blocks(blockId).Break.StartsWith("delay,") Then ' If it does start with a delay break,
-                    Dim lowBreak As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                    Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 12)
-                    Dim breakType As String = breakArr(0)
-                    Dim breakLength As String = breakArr(1)
-                    Dim breakUnit As String = breakArr(2)
-                    Dim breakLengthByTime As Integer = 0
-                    Dim breakLengthByPassword As Integer = 0
-                    Integer.TryParse(breakType, breakLengthByTime)
-                    Integer.TryParse(breakUnit, breakLengthByPassword)
-                    If breakLength = "m" Then
-                        breakLengthByTime *= 60 'If the break is minutes it's converted to seconds
-                    ElseIf breakLength = "h" Then
-                        breakLengthByTime = breakLengthByTime * 60 * 60 'If the break is hours it's converted to seconds 
+                    Dim breakValue As String = settings.Blocks(blockId).Break.Substring(settings.Blocks(blockId).Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                    Dim breakArr As String() = breakValue.Split(New Char() {","c}, 12)
+                    Dim startDelay As String = breakArr(0)
+                    Dim delayUnit As String = breakArr(1)
+                    Dim breakLength As String = breakArr(2)
+                    Dim startDelaySeconds As Integer = 0
+                    Dim breakLengthMinutes As Integer = 0
+                    Integer.TryParse(startDelay, startDelaySeconds)
+                    Integer.TryParse(breakLength, breakLengthMinutes)
+                    If delayUnit = "m" Then
+                        startDelaySeconds *= 60 'If the break is minutes it's converted to seconds
+                    ElseIf delayUnit = "h" Then
+                        startDelaySeconds = startDelaySeconds * 60 * 60 'If the break is hours it's converted to seconds 
                     End If
                     ' Field 0 is the amount and field 1 the unit: "m" means minutes, "h" means
                     ' hours, anything else means seconds. Field 2 adds minutes on top. For
                     ' "delay,15,m,5", the end is now + 900 s + 5 min.
-                    Dim endDate As Date = Now.AddSeconds(breakLengthByTime) 'We use that value to figure out when the delay should end
-                    endDate = endDate.AddMinutes(breakLengthByPassword) 'We use that value to figure out when the delay should end
+                    Dim endDate As Date = Now.AddSeconds(startDelaySeconds) 'We use that value to figure out when the delay should end
+                    endDate = endDate.AddMinutes(breakLengthMinutes) 'We use that value to figure out when the delay should end
                     Dim endDateString As String = endDate.Year.ToString + "," + endDate.Month.ToString + "," + endDate.Day.ToString + "," + endDate.Hour.ToString + "," + endDate.Minute.ToString + "," + endDate.Second.ToString
 
                     ' Stored layout: delay, amount, unit, extra minutes, state "delay", then the
                     ' end time as year, month, day, hour, minute, second. StopDelayBreak resets
                     ' the state to "none" and the six time fields to 0.
-                    Dim delayString As String = "delay," + breakType + "," + breakLength + "," + breakUnit + "," + "delay" + "," + endDateString 'We change the break status to delay
+                    Dim delayString As String = "delay," + startDelay + "," + delayUnit + "," + breakLength + "," + "delay" + "," + endDateString 'We change the break status to delay
 
                     'OK the system now knows when the delay is supposed to end because of this and the delay will start timing down
                     settings.Blocks(blockId).Break = delayString
@@ -295,12 +295,12 @@ Partial Public Class ZenriDex
                 End If
             Else
                 For Each sch As Schedule In settings.Blocks(blockId).Schedule
-                    Dim start() As String = Tools.Split(sch.StartTime, ",")
-                    Dim [end]() As String = Tools.Split(sch.EndTime, ",")
-                    If Integer.Parse(start(0)) = Now.DayOfWeek Then
-                        Dim endHour As Integer = Integer.Parse([end](1))
-                        Dim endMinute As Integer = Integer.Parse([end](2))
-                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(start(1)), Integer.Parse(start(2)), 0, 0)
+                    Dim startFields() As String = Tools.Split(sch.StartTime, ",")
+                    Dim endFields() As String = Tools.Split(sch.EndTime, ",")
+                    If Integer.Parse(startFields(0)) = Now.DayOfWeek Then
+                        Dim endHour As Integer = Integer.Parse(endFields(1))
+                        Dim endMinute As Integer = Integer.Parse(endFields(2))
+                        Dim startTime As New Date(Now.Year, Now.Month, Now.Day, Integer.Parse(startFields(1)), Integer.Parse(startFields(2)), 0, 0)
                         Dim endTime As New Date(Now.Year, Now.Month, Now.Day, endHour, endMinute, 0, 0)
                         If endHour = 0 AndAlso endMinute = 0 Then
                             endTime = endTime.AddDays(1)
@@ -308,25 +308,25 @@ Partial Public Class ZenriDex
 
                         If startTime <= Now AndAlso Now < endTime Then
                             If sch.Break.StartsWith("delay,") Then ' If it does start with a delay break,
-                                Dim lowBreak As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
-                                Dim breakArr As String() = lowBreak.Split(New Char() {","c}, 12)
-                                Dim breakType As String = breakArr(0)
-                                Dim breakLength As String = breakArr(1)
-                                Dim breakUnit As String = breakArr(2)
-                                Dim breakLengthByTime As Integer = 0
-                                Dim breakLengthByPassword As Integer = 0
-                                Integer.TryParse(breakType, breakLengthByTime)
-                                Integer.TryParse(breakUnit, breakLengthByPassword)
-                                If breakLength = "m" Then
-                                    breakLengthByTime *= 60 'If the break is minutes it's converted to seconds
-                                ElseIf breakLength = "h" Then
-                                    breakLengthByTime = breakLengthByTime * 60 * 60 'If the break is hours it's converted to seconds 
+                                Dim breakValue As String = sch.Break.Substring(sch.Break.IndexOf(",") + 1) ' We take the value of the break without its type
+                                Dim breakArr As String() = breakValue.Split(New Char() {","c}, 12)
+                                Dim startDelay As String = breakArr(0)
+                                Dim delayUnit As String = breakArr(1)
+                                Dim breakLength As String = breakArr(2)
+                                Dim startDelaySeconds As Integer = 0
+                                Dim breakLengthMinutes As Integer = 0
+                                Integer.TryParse(startDelay, startDelaySeconds)
+                                Integer.TryParse(breakLength, breakLengthMinutes)
+                                If delayUnit = "m" Then
+                                    startDelaySeconds *= 60 'If the break is minutes it's converted to seconds
+                                ElseIf delayUnit = "h" Then
+                                    startDelaySeconds = startDelaySeconds * 60 * 60 'If the break is hours it's converted to seconds 
                                 End If
-                                Dim endDate As Date = Now.AddSeconds(breakLengthByTime) 'We use that value to figure out when the delay should end
-                                endDate = endDate.AddMinutes(breakLengthByPassword) 'We use that value to figure out when the delay should end
+                                Dim endDate As Date = Now.AddSeconds(startDelaySeconds) 'We use that value to figure out when the delay should end
+                                endDate = endDate.AddMinutes(breakLengthMinutes) 'We use that value to figure out when the delay should end
                                 Dim endDateString As String = endDate.Year.ToString + "," + endDate.Month.ToString + "," + endDate.Day.ToString + "," + endDate.Hour.ToString + "," + endDate.Minute.ToString + "," + endDate.Second.ToString
 
-                                Dim delayString As String = "delay," + breakType + "," + breakLength + "," + breakUnit + "," + "delay" + "," + endDateString 'We change the break status to delay
+                                Dim delayString As String = "delay," + startDelay + "," + delayUnit + "," + breakLength + "," + "delay" + "," + endDateString 'We change the break status to delay
 
                                 'OK the system now knows when the delay is supposed to end because of this and the delay will start timing down
                                 sch.Break = delayString

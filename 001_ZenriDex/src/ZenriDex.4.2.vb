@@ -183,9 +183,9 @@ Partial Public Class ZenriDex
                 Catch ex As Exception
                     content = "{}"
                 End Try
-                Dim currentUser As String = UserPrincipal.Current.Sid.ToString()
+                Dim sid As String = UserPrincipal.Current.Sid.ToString()
                 Dim parsedPcSettings As JObject = JsonConvert.DeserializeObject(Of JObject)(CStr(content))
-                If CBool(parsedPcSettings("ChildAccounts")(currentUser)("IsManagedUser")) AndAlso CBool(parsedPcSettings("ChildAccounts")(currentUser)("Enabled")) AndAlso CBool(parsedPcSettings("ChildAccounts")(currentUser)("ActivityReportingEnabled")) Then
+                If CBool(parsedPcSettings("ChildAccounts")(sid)("IsManagedUser")) AndAlso CBool(parsedPcSettings("ChildAccounts")(sid)("Enabled")) AndAlso CBool(parsedPcSettings("ChildAccounts")(sid)("ActivityReportingEnabled")) Then
                     ignoreEdgePrivateWindows = True
                     Exit Sub
                 End If
@@ -275,11 +275,11 @@ Partial Public Class ZenriDex
 
         Using proc As Process = Process.Start(psi)
             Using reader As StreamReader = proc.StandardOutput
-                Dim output() As String = reader.ReadToEnd().Split({Environment.NewLine}, StringSplitOptions.None)
+                Dim lines() As String = reader.ReadToEnd().Split({Environment.NewLine}, StringSplitOptions.None)
                 Dim profileRegex As Regex = New Regex("All User Profile\s*:\s*(.*)")
 
-                For Each Line As String In output
-                    Dim profileMatch As Match = profileRegex.Match(Line)
+                For Each line As String In lines
+                    Dim profileMatch As Match = profileRegex.Match(line)
 
                     If profileMatch.Success Then
                         ssidList.Add(profileMatch.Groups(1).Value.Trim())
